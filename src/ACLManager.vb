@@ -159,7 +159,7 @@ Public Class ACLManager
     ''' Liest die Benutzer-Tabelle aus und merkt sich, ob die ACL für den Rootnamespace initialisiert ist.
     ''' </summary>
     Public Shared Sub InitializeACL(RootNameSpace As String)
-        If isDBInitialised(RootNameSpace) Then
+        If DataBaseManager.isDBInitialised(RootNameSpace) Then
             logAccessDebug("InitializeACL requested for RNS " & RootNameSpace & ". DB is initialized.", True, Nothing)
             Dim _isACLInitializedLocal As Boolean = False
             ' The ACL counts as ready when at least one user, active or inactive, is loaded.

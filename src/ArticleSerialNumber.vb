@@ -17,6 +17,9 @@ Public Class ArticleSerialNumber
         End Get
     End Property
 
+    Private _articleSerialNumberID As Integer?
+    Private _serialNumber As String
+
     Sub New(ByVal createGuiObject As Boolean)
         _serialNumber = ""
         If createGuiObject Then

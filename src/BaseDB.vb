@@ -83,7 +83,7 @@ Partial Public MustInherit Class BaseDB
 	''' <summary>
 	''' Dictionary with English names as keys and German translations as values. Set in InitializeMe of each DB
 	''' </summary>
-	Protected Shared dictTABGermanNames As New Dictionary(Of String, String)
+	Protected Friend Shared dictTABGermanNames As New Dictionary(Of String, String)
 	''' <summary>
 	''' Translates the given English tablename into German text. Return the input if nothing found
 	''' </summary>
@@ -260,7 +260,7 @@ Partial Public MustInherit Class BaseDB
 					Return True
 				End SyncLock
 			Catch ex As Exception
-				If TypeOf ex Is Threading.ThreadAbortException _
+				If TypeOf ex Is System.Threading.ThreadAbortException _
 					OrElse TypeOf ex Is UnauthorizedAccessException Then
 					Throw ex
 				End If
@@ -285,12 +285,12 @@ Partial Public MustInherit Class BaseDB
 	Protected Connection As New SqlConnection
 	Protected cmd As New SqlCommand
 	Protected adapter As New SqlDataAdapter
-	Protected dsData As New DataSet
-	Protected writeOfflineData As New DataSet
-	Protected updateOfflineData As New DataSet
-	Protected deleteOfflineData As New DataSet
-	Protected extraFieldOfflineQueries As New DataSet
-	Protected dictionaryOfflineQueries As New DataSet
+	Public dsData As New DataSet
+	Public writeOfflineData As New DataSet
+	Public updateOfflineData As New DataSet
+	Public deleteOfflineData As New DataSet
+	Public extraFieldOfflineQueries As New DataSet
+	Public dictionaryOfflineQueries As New DataSet
 
 	''' <summary>
 	''' Reads fall back to the shared DataBaseManager.trans whenever this instance's own

@@ -7,10 +7,10 @@ Public Class DataToInverseVisibilityConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         ' Flips the shared result. Passing "invert" here cancels out and gives the plain rule.
-        If DataToVisibilityCollapsedConverter.convertToVisibility(value, targetType, parameter, culture) = Windows.Visibility.Visible Then
-            Return Windows.Visibility.Collapsed
+        If DataToVisibilityCollapsedConverter.convertToVisibility(value, targetType, parameter, culture) = System.Windows.Visibility.Visible Then
+            Return System.Windows.Visibility.Collapsed
         Else
-            Return Windows.Visibility.Visible
+            Return System.Windows.Visibility.Visible
         End If
     End Function
 

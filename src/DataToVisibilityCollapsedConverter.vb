@@ -16,7 +16,7 @@ Public Class DataToVisibilityCollapsedConverter
     ''' Shared so DataToInverseVisibilityConverter uses exactly the same rules. Non-empty text,
     ''' positive numbers, True, non-empty lists, images and data objects count as present.
     ''' </summary>
-    Public Shared Function convertToVisibility(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Windows.Visibility
+    Public Shared Function convertToVisibility(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As System.Windows.Visibility
 
         Dim internValue As Boolean = False
 
@@ -80,9 +80,9 @@ Public Class DataToVisibilityCollapsedConverter
 
         'convert to Visibility
         If internValue = True Then
-            Return Windows.Visibility.Visible
+            Return System.Windows.Visibility.Visible
         Else
-            Return Windows.Visibility.Collapsed
+            Return System.Windows.Visibility.Collapsed
         End If
     End Function
 

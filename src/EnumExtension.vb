@@ -4,6 +4,7 @@ Public Module EnumExtension
     ''' <summary>
     ''' Undefined values, such as out-of-range casts, get no name and return an empty string.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Function GetDescription(ByVal value As [Enum]) As String
 
         Dim type As Type = value.GetType()

@@ -6,6 +6,7 @@ Public Class ExcelImport
     ''' Thread used for background operations. Used to be able to abort the thread when closing the waitscreen by the close button.
     ''' </summary>
     Private Shared currentBackgroundThread As System.Threading.Thread
+    Private Shared importCancelled As Boolean = False
 #Region "WaitScreen"
 
     Private Shared _waitScreen As windowWaitScreen
@@ -71,26 +72,14 @@ skipMessyWaitScreen:
     Private Shared Sub handleWaitScreenCloseEvent()
         If Not IsNothing(currentBackgroundThread) Then
             If Not IsNothing(currentBackgroundThread) AndAlso currentBackgroundThread.IsAlive() Then
-                'Pause current thread to prevent forced thread change. Otherwise messagebox would be blocked by the waitscreen because it still is the application thread running.
-                'This caused the application to become unresponsive and the thread had to be aborted via the taskmanager.
-                currentBackgroundThread.Suspend()
                 If MessageBox.Show("Soll der Vorgang abgebrochen werden?", "Abbrechen?", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
-                    Try
-                        'Resume the thread to be able to abort it in the next step.
-                        currentBackgroundThread.Resume()
-                    Catch ex As Exception
-                        LogManager.logError(ex, "Failed to abort Thread", True, False)
-                    End Try
                     If Not IsNothing(_waitScreen) Then
                         _waitScreen.closeWaitScreen(windowWaitScreen.DisplayModeOption.None)
                     End If
 
-                    ' Abort raises a ThreadAbortException in the import thread, so its Finally
-                    ' block still closes the Excel connection and the wait screen.
-                    currentBackgroundThread.Abort()
-                Else
-                    ' On No, the import continues from where it was suspended.
-                    currentBackgroundThread.Resume()
+                    ' The import thread stops before its next row, so its Finally block still
+                    ' closes the Excel connection and the wait screen.
+                    importCancelled = True
                 End If
             Else
                 ' No thread is running, so the close click only closes the window.
@@ -119,6 +108,7 @@ skipMessyWaitScreen:
                 temp = waitScreen 'Refresh waitscreen if necessary
                 ' True only means the thread was started. The import's own result is not passed
                 ' back.
+                importCancelled = False
                 currentBackgroundThread = New System.Threading.Thread(AddressOf ExcelImport.importExcelArticleData)
                 currentBackgroundThread.Start()
                 Return True
@@ -213,6 +203,7 @@ skipMessyWaitScreen:
 
                 'Iterate through rows. Column 0 is the int type article number, column 1 is the article description. Column 2 is the type (item, device, part, labor, other)
                 For Each row As DataRow In dsDataSet.Tables(0).Rows
+                    If importCancelled Then Return -1
                     counter += 1
                     If counter Mod 50 = 0 Then
                         LogManager.logDebug("Importiere " & counter & " von " & dsDataSet.Tables(0).Rows.Count & " Artikeln.", True, Nothing)

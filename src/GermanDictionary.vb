@@ -339,7 +339,7 @@ Public Class GermanDictionary
     ''' </summary>
     Private Shared Sub loadDatabaseTranslationsToDictionary(ByVal rns As String)
         If Not dbTranslationsLoaded.Contains(rns) Then
-            Dim config As Configs.IConfig = Configs.ConfigManager.getConfig(rns)
+            Dim config As IConfig = Configs.ConfigManager.getConfig(rns)
             If Not IsNothing(config) Then
                 ' The BrisaTec root namespace reads from a different connection string than all
                 ' other namespaces.

@@ -66,6 +66,13 @@ Public Class HelperClasses
         End Function
 
         ''' <summary>
+        ''' Both bounds belong to the range.
+        ''' </summary>
+        Function ContainsValue(ByVal value As T) As Boolean
+            Return Minimum.CompareTo(value) <= 0 AndAlso value.CompareTo(Maximum) <= 0
+        End Function
+
+        ''' <summary>
         ''' Returns Nothing for null input, a missing '|' or ':', or a non-numeric part, which is
         ''' logged. Minimum is not checked against Maximum, so "5:3|1" gives a range with IsValid
         ''' False.

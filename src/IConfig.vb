@@ -9,7 +9,7 @@ Public Interface IConfig
     ReadOnly Property ITableName As String
     ReadOnly Property IisDefaultConfig As Boolean
     ReadOnly Property IConnectionString As String
-    ReadOnly Property IBelbeLiaConnectionString As String
+    ReadOnly Property IWiWaConnectionString As String
     ReadOnly Property ILogDebug As Boolean
     ReadOnly Property ILogACLDebug As Boolean
 

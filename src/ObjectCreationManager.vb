@@ -1200,3 +1200,20 @@ Public Class ObjectCreationManager
 #End Region
 
 End Class
+
+Public Module TypeExtensions
+
+    ''' <summary>
+    ''' True for the integer and floating point types and Decimal (also when Nullable).
+    ''' </summary>
+    <Runtime.CompilerServices.Extension>
+    Public Function IsNumericType(checkedType As Type) As Boolean
+        Select Case Type.GetTypeCode(If(Nullable.GetUnderlyingType(checkedType), checkedType))
+            Case TypeCode.Byte, TypeCode.SByte, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32, TypeCode.UInt32,
+                 TypeCode.Int64, TypeCode.UInt64, TypeCode.Single, TypeCode.Double, TypeCode.Decimal
+                Return True
+        End Select
+        Return False
+    End Function
+
+End Module

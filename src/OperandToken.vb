@@ -7,11 +7,18 @@ End Class
 Public Class OrToken
     Inherits OperandToken
 
+    Public Overrides Function ToString() As String
+        Return "OR"
+    End Function
 End Class
 
 <Serializable>
 Public Class AndToken
     Inherits OperandToken
+
+    Public Overrides Function ToString() As String
+        Return "AND"
+    End Function
 End Class
 
 <Serializable>
@@ -21,6 +28,12 @@ Public Class ValueToken
     Public Property operandValue As String
     Public Property operandNumber As Integer
 
+    ''' <summary>
+    ''' The quoted text, or the number for an unquoted one.
+    ''' </summary>
+    Public Overrides Function ToString() As String
+        Return If(IsNothing(operandValue), operandNumber.ToString(), operandValue)
+    End Function
 End Class
 
 <Serializable>
@@ -28,12 +41,19 @@ Public Class FieldToken
     Inherits Token
 
     Public Property fieldName As String
+
+    Public Overrides Function ToString() As String
+        Return fieldName
+    End Function
 End Class
 
 <Serializable>
 Public Class NothingToken
     Inherits ValueToken
 
+    Public Overrides Function ToString() As String
+        Return "NULL"
+    End Function
 End Class
 
 
@@ -89,11 +109,18 @@ End Class
 Public Class EqualsToken
     Inherits CompareToken
 
+    Public Overrides Function ToString() As String
+        Return "="
+    End Function
 End Class
 
 <Serializable>
 Public Class ContainsToken
     Inherits CompareToken
+
+    Public Overrides Function ToString() As String
+        Return "LIKE"
+    End Function
 End Class
 
 
@@ -101,6 +128,9 @@ End Class
 Public Class BiggerToken
     Inherits CompareToken
 
+    Public Overrides Function ToString() As String
+        Return ">"
+    End Function
 End Class
 
 
@@ -108,6 +138,9 @@ End Class
 Public Class SmallerToken
     Inherits CompareToken
 
+    Public Overrides Function ToString() As String
+        Return "<"
+    End Function
 End Class
 
 <Serializable>

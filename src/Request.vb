@@ -16,6 +16,32 @@ Partial Public Class Request
         End Get
     End Property
 
+    Private _requestID As Integer?
+    Private _articleID As Integer?
+    Private _article As Article
+    Private _lineID As Integer?
+    Private _articleLotNumberID As Integer?
+    Private _articleLotNumber As ArticleLotNumber
+    Private _amount As Decimal
+    Private _stockLocationID As Integer?
+    Private _stockLocation As StockLocation
+    Private _usersID As Integer?
+    Private _users As Users
+    Private _stateID As Integer?
+    Private _state As State
+
+    Enum RequestState
+        ''' <summary>
+        ''' The numbers are not used to map states. stateEnum parses stateText by member name, and
+        ''' Enum.TryParse also accepts numeric text, so "1" maps to Open.
+        ''' </summary>
+        Unknown = 3
+        Open = 1
+        InProgress = 2
+        Closed = 0
+        Cancelled = 4
+    End Enum
+
 #Region "constructors"
 
 

@@ -376,8 +376,8 @@ Public Class State
             ' The shared autocomplete cache is loaded once through the Customer stateGroup filter.
             ' The string list is rebuilt on each call and returned typed as Object.
             If IsNothing(_stateAutoCompleteList) OrElse _stateAutoCompleteList.Count = 0 Then
-                _stateAutoCompleteList = ObjectCreationManager.getListByFilter(NameOf(Customer),
-                                                                           NameOf(Customer.stateGroup),
+                _stateAutoCompleteList = ObjectCreationManager.getListByFilter("Customer",
+                                                                           NameOf(stateGroup),
                                                                            GetType(State),
                                                                            RootNameSpace, False).Cast(Of State).ToList
             End If

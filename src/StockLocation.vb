@@ -120,7 +120,7 @@ Public Class StockLocation
     ''' <summary>
     ''' Key is the property name; value is the column caption shown for filtering.
     ''' </summary>
-    Public Overrides Property filterColumns As New Dictionary(Of String, String) From {{NameOf(stockLocationID), NameOf(stockLocationID)}, {NameOf(description), "Beschreibung"}, {NameOf(stock), "Lagerbestand"}, {NameOf(articleNo), NameOf(articleNo)}, {NameOf(internalBarcode), "Interner Barcode"}}
+    Public Overrides Property filterColumns As New Dictionary(Of String, String) From {{NameOf(stockLocationID), NameOf(stockLocationID)}, {NameOf(description), "Beschreibung"}, {NameOf(stock), "Lagerbestand"}, {"articleNo", "articleNo"}, {"internalBarcode", "Interner Barcode"}}
 
     ''' <summary>
     ''' Deleted is not in this list; inDeletedState relies on that state.
@@ -354,6 +354,12 @@ Public Class StockLocation
             End If
         End Set
     End Property
+
+    ''' <summary>
+    ''' The quantity when the current edit began, so a stock-taking correction can book the
+    ''' difference.
+    ''' </summary>
+    Public Property previousQuantity As Decimal
 
     Private Sub handleBeginEdit() Handles Me.BegunEdit
         ' Remembers the quantity at the start of an edit.

@@ -6,10 +6,24 @@
 Public Class StockRotation
     Inherits BaseClassData
 
+    ''' <summary>
+    ''' The member names are the StateText of the StockRotation states, so State.getStockRotationState
+    ''' finds a state by name.
+    ''' </summary>
+    Enum StockRotationTypes
+        IncomingStock
+        StockToProduction
+        IncomingToProduction
+        ProductionReturn
+        StockTaking
+    End Enum
+
 
 #Region "Properties"
 
     Private _referencedTable As String = String.Empty
+    Private _referencedID As Integer?
+    Private _referencedObject As BaseClassData
 
     Private _amount As Decimal
     Private _quantity As Decimal
@@ -75,6 +89,9 @@ Public Class StockRotation
                 ' these lookups still reads the same column.
                 _packageNumber = If(IsDBNull(.Item("PackageNumber")), String.Empty, .Item("packageNumber"))
                 _stateID = If(IsDBNull(.Item("StateiD")), Nothing, .Item("StateiD"))
+                _requestID = If(IsDBNull(.Item("RequestID")), Nothing, .Item("RequestID"))
+                _palletLocked = If(IsDBNull(.Item("PalletLocked")), False, .Item("PalletLocked"))
+                _comment = If(IsDBNull(.Item("Comment")), String.Empty, .Item("Comment"))
                 _createTime = If(IsDBNull(.Item("CreateTime")), Nothing, .Item("CreateTime"))
                 _modifyTime = If(IsDBNull(.Item("ModifyTime")), Nothing, .Item("ModifyTime"))
                 _modifiedByString = If(IsDBNull(.Item("ModifiedBy")), String.Empty, .Item("ModifiedBy"))
@@ -103,7 +120,7 @@ Public Class StockRotation
     ''' A new object is flagged modified so it will be saved. Amount starts at 0, so Error reports
     ''' it until a real amount is entered.
     ''' </summary>
-    Public Overrides Sub CreateNewGUIObject()
+    Public Overrides Sub CreateNewGUIObject(Optional resetAll As Boolean = True)
         _isModified = True
         stockRotationID = Nothing
         articleID = Nothing
@@ -374,6 +391,50 @@ Public Class StockRotation
 #End Region ' ArticleLotNumber
 
 
+#Region "Request"
+
+    Private _requestID As Integer?
+    Public Property requestID() As Integer?
+        Get
+            Return _requestID
+        End Get
+        Set(ByVal value As Integer?)
+            If Not Object.Equals(_requestID, value) Then
+                _requestID = value
+                OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("requestID"))
+                OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("request"))
+            End If
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The production request this movement books out. It is loaded by requestID on first read.
+    ''' </summary>
+    Private _request As Request
+    Public Property request() As Request
+        Get
+            If (IsNothing(_request) OrElse Not _request.ID.HasValue) And _requestID.HasValue Then
+                Try
+                    _request = If(_requestID < 0, Nothing, ObjectCreationManager.getObjectByID(_requestID, GetType(Request), RootNameSpace, ObjectCreationManager.LoadSource.All, System.Data.IsolationLevel.ReadUncommitted))
+                Catch ex As Exception
+                    LogManager.logError(ex, "Error retrieving request using ID " & _requestID & ". ", True)
+                End Try
+            End If
+            Return _request
+        End Get
+        Set(ByVal value As Request)
+            If Not Object.Equals(_request, value) Then
+                _request = value
+                _requestID = If(IsNothing(value), Nothing, value.ID)
+                OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("requestID"))
+                OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("request"))
+            End If
+        End Set
+    End Property
+
+#End Region ' Request
+
+
 #End Region ' To Other Tables
 
 #Region "Plain Properties"
@@ -417,6 +478,38 @@ Public Class StockRotation
             If Not Object.Equals(_packageNumber, value) Then
                 _packageNumber = value
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("packageNumber"))
+            End If
+        End Set
+    End Property
+
+    Private _palletLocked As Boolean
+    ''' <summary>
+    ''' The pallet was booked in as locked (goods receipt in "gesperrt" mode).
+    ''' </summary>
+    Public Property palletLocked() As Boolean
+        Get
+            Return _palletLocked
+        End Get
+        Set(value As Boolean)
+            If Not Object.Equals(_palletLocked, value) Then
+                _palletLocked = value
+                OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("palletLocked"))
+            End If
+        End Set
+    End Property
+
+    Private _comment As String = String.Empty
+    ''' <summary>
+    ''' Free text of the delivery, taken from the goods-receipt banner.
+    ''' </summary>
+    Public Property comment() As String
+        Get
+            Return _comment
+        End Get
+        Set(value As String)
+            If Not Object.Equals(_comment, value) Then
+                _comment = value
+                OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("comment"))
             End If
         End Set
     End Property
@@ -476,9 +569,9 @@ Public Class StockRotation
     Public ReadOnly Property isIncoming() As Boolean
         Get
             If Not IsNothing(state) Then
-                If state.Equals(ObjectCreationManager.rotationTypeIncomingStock) Then
+                If state.Equals(AlraVex.rotationTypeIncomingStock) Then
                     Return True
-                ElseIf state.Equals(ObjectCreationManager.rotationTypeProductionReturn) Then
+                ElseIf state.Equals(AlraVex.rotationTypeProductionReturn) Then
                     Return True
                 Else
                     Return False

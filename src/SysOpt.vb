@@ -77,7 +77,7 @@ Public Class SysOpt
     ''' <summary>
     ''' Flagged modified with no ID, so the object is saved as a new record.
     ''' </summary>
-    Public Overrides Sub CreateNewGUIObject()
+    Public Overrides Sub CreateNewGUIObject(Optional resetAll As Boolean = True)
         _isModified = True
         sysOptID = Nothing
         createTime = Date.Now

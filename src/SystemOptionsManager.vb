@@ -10,6 +10,9 @@ Public NotInheritable Class SystemOptionsManager
 
     Private Shared snapshot As New SystemOptionsManager
 
+    Private Shared _sysOptionsList As List(Of SysOpt)
+    Private Shared _UNCPathList As List(Of UNCPath)
+
     Private Shared Sub findOrCreateSysopt(description As String, value As Object)
         ' Option names are matched case-insensitively, so "licensekey" and "LicenseKey" address
         ' the same entry.
@@ -160,7 +163,7 @@ Public NotInheritable Class SystemOptionsManager
 
         Dim leSystemOpt As SysOpt = _sysOptionsList.Find(Function(x) String.Equals(x.description, sysOptName, StringComparison.CurrentCultureIgnoreCase))
         If Not IsNothing(leSystemOpt) Then
-            Dim value As DateTime? = New DateTime
+            Dim value As DateTime = New DateTime
             ' When parsing fails, TryParse sets the value to DateTime.MinValue instead of leaving
             ' it Nothing, so an unreadable date comes back as MinValue. LastArticleImportDate then
             ' turns that into its 1900-01-01 fallback.

@@ -73,7 +73,7 @@ Public Class Tokenizer
 
                 Case Else
 
-                    If Char.IsLetter(ChrW(_reader.Peek)) Or Char.IsNumber(ChrW(_reader.Peek)) Then
+                    If Char.IsLetter(ChrW(_reader.Peek)) Or Char.IsNumber(ChrW(_reader.Peek)) Or ChrW(_reader.Peek) = "_"c Then
                         Dim token As Token = ParseKeyword()
                         tokens.Add(token)
                     Else
@@ -94,15 +94,15 @@ Public Class Tokenizer
 
 
     ''' <summary>
-    ''' Reads a run of letters and digits. Keywords match in any case, and anything else becomes a
-    ''' field name with its original casing.
+    ''' Reads a run of letters, digits and underscores (column names such as Users_Name). Keywords
+    ''' match in any case, and anything else becomes a field name with its original casing.
     ''' </summary>
     Private Function ParseKeyword() As Token
 
 
         Dim keyword As StringBuilder = New StringBuilder()
 
-        While Char.IsLetter(ChrW(_reader.Peek())) Or Char.IsNumber(ChrW(_reader.Peek()))
+        While Char.IsLetter(ChrW(_reader.Peek())) Or Char.IsNumber(ChrW(_reader.Peek())) Or ChrW(_reader.Peek()) = "_"c
             keyword.Append(ChrW(_reader.Read()))
         End While
 

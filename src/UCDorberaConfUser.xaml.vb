@@ -67,13 +67,13 @@ Public Class UCDorberaConfUser
     End Sub
 
     Private Sub btnOpenConfigFolder_Click(sender As Object, e As RoutedEventArgs) Handles btnOpenConfigFolder.Click
-        ' With shell execution, the default on .NET Framework, a folder path opens in Explorer. If
-        ' the folder is missing, Process.Start throws and the exception leaves this handler.
-        Process.Start(ConfigManager.UserConfigPath)
+        ' With shell execution a folder path opens in Explorer. If the folder is missing,
+        ' Process.Start throws and the exception leaves this handler.
+        Process.Start(New ProcessStartInfo(ConfigManager.UserConfigPath) With {.UseShellExecute = True})
     End Sub
 
     Private Sub btnOpenLogFolder_Click(sender As Object, e As RoutedEventArgs) Handles btnOpenLogFolder.Click
-        System.Diagnostics.Process.Start(ConfigManager.UserLogPath)
+        System.Diagnostics.Process.Start(New ProcessStartInfo(ConfigManager.UserLogPath) With {.UseShellExecute = True})
     End Sub
 
 End Class

@@ -74,7 +74,7 @@ Public Class UCGoodsArrival
                     ' The list for the rotation's calendar day (time part dropped) gets the
                     ' rotation if it is missing. adaptResults then replaces ItemsSource with the
                     ' selected day's filtered list.
-                    Dim rotList As List(Of StockRotation) = ObjectCreationManager.getStockRotationList(New Date(addedOrChangedObject.createTime.Year, addedOrChangedObject.createTime.Month, addedOrChangedObject.createTime.Day), False)
+                    Dim rotList As List(Of StockRotation) = AlraVex.getStockRotationList(New Date(addedOrChangedObject.createTime.Year, addedOrChangedObject.createTime.Month, addedOrChangedObject.createTime.Day), True, False, False)
                     If (Not rotList.Contains(CType(addedOrChangedObject, StockRotation))) Then
                         rotList.Add(CType(addedOrChangedObject, StockRotation))
                     End If
@@ -83,7 +83,7 @@ Public Class UCGoodsArrival
                 End If
             Case GetType(StockLocation)
                 ' The returned list is not used here; adaptResults loads the list again.
-                ObjectCreationManager.getStockRotationList(dpDate.SelectedDate.Value, True)
+                AlraVex.getStockRotationList(dpDate.SelectedDate.Value, True, False, False)
                 adaptResults()
         End Select
     End Sub
@@ -127,7 +127,7 @@ Public Class UCGoodsArrival
             ' "ab12".
             Dim articleSearchFilter As String = Me.txtArticleSearch.Text.Replace("'", "").Replace(";", "").ToLower()
 
-            Dim rotations As List(Of StockRotation) = ObjectCreationManager.getStockRotationList(dpDate.SelectedDate.Value, False)
+            Dim rotations As List(Of StockRotation) = AlraVex.getStockRotationList(dpDate.SelectedDate.Value, True, False, False)
 
             If (Not String.IsNullOrEmpty(articleSearchFilter)) Then
                 ' Keeps rotations from midnight of the selected day up to, but not including, the

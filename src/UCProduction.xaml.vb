@@ -67,11 +67,11 @@ Public Class UCProduction
     Public Sub New()
 
         ' Dieser Aufruf ist für den Designer erforderlich.
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(Configs.BrisaTecConfig.LanguageCode)
-        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(Configs.BrisaTecConfig.LanguageCode)
+        System.Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(Configs.BrisaTecConfig.LanguageCode)
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(Configs.BrisaTecConfig.LanguageCode)
         InitializeComponent()
         If Not IsNothing(dgArticleList) Then
-            dgArticleList.ItemsSource = ObjectCreationManager.getArticleList()
+            dgArticleList.ItemsSource = AlraVex.getArticleList()
             ' Count of the unfiltered list; validateArticleInput compares against it to tell
             ' whether the grid is filtered.
             allArticlesCount = dgArticleList.Items.Count
@@ -95,7 +95,7 @@ Public Class UCProduction
         Dim addObjType As Type = addedOrChangedObject.GetType
         If addObjType = GetType(Request) Then
             'added object is a request.
-            Dim _tmp_reqList As List(Of Request) = ObjectCreationManager.getRequestList
+            Dim _tmp_reqList As List(Of Request) = AlraVex.getRequestList
             If Not _tmp_reqList.Contains(CType(addedOrChangedObject, Request)) Then
                 _tmp_reqList.Add(CType(addedOrChangedObject, Request))
             End If
@@ -106,7 +106,7 @@ Public Class UCProduction
             End If
         ElseIf addObjType = GetType(Article) OrElse addObjType = GetType(StockRotation) OrElse addObjType = GetType(StockLocation) Then
             ' Replacing the source drops any current search filter in the grid.
-            dgArticleList.ItemsSource = ObjectCreationManager.getArticleList() 'do it the easy way..
+            dgArticleList.ItemsSource = AlraVex.getArticleList() 'do it the easy way..
         End If
     End Sub
 
@@ -123,7 +123,7 @@ Public Class UCProduction
     Private Sub loadRequests()
         Try
             If Not IsNothing(dgRequestList) Then
-                dgRequestList.ItemsSource = ObjectCreationManager.getRequestList
+                dgRequestList.ItemsSource = AlraVex.getRequestList
             End If
         Catch ex As Exception
             logError(ex, "Error loading requests")
@@ -134,11 +134,11 @@ Public Class UCProduction
     Private Sub UCProduction_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
         Me.FontSize = Configs.BrisaTecConfig.ResultingFontSize
         If Not IsNothing(dgArticleList) AndAlso IsNothing(dgArticleList.ItemsSource) Then
-            dgArticleList.ItemsSource = ObjectCreationManager.getArticleList()
+            dgArticleList.ItemsSource = AlraVex.getArticleList()
             allArticlesCount = dgArticleList.Items.Count
         End If
         If Not IsNothing(dgRequestList) AndAlso IsNothing(dgRequestList.ItemsSource) Then
-            dgRequestList.ItemsSource = ObjectCreationManager.getRequestList
+            dgRequestList.ItemsSource = AlraVex.getRequestList
         End If
         txtLineID.Text = Configs.BrisaTecConfig.LineID & ""
         txtArticleSearch.Focus()

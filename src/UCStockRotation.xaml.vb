@@ -21,8 +21,8 @@ Public Class UCStockRotation
     Public Sub New()
 
         ' This call is required by the designer.
-        Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo(BrisaTecConfig.LanguageCode)
-        Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(BrisaTecConfig.LanguageCode)
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo(BrisaTecConfig.LanguageCode)
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(BrisaTecConfig.LanguageCode)
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
@@ -139,7 +139,7 @@ Public Class UCStockRotation
                     Thread.Sleep(100)
                     ' Invoke blocks this worker thread until the refresh on the UI thread has
                     ' finished.
-                    Dispatcher.Invoke(New WrongThreadDelegate(AddressOf adaptResults), Windows.Threading.DispatcherPriority.Normal)
+                    Dispatcher.Invoke(New WrongThreadDelegate(AddressOf adaptResults), System.Windows.Threading.DispatcherPriority.Normal)
                 Catch ex As ThreadInterruptedException
                     ' Try again on correct thread
                 End Try
@@ -159,12 +159,12 @@ Public Class UCStockRotation
             Dim z_StockRotationList As List(Of StockRotation)
             ' With an empty search the date decides the list; a name search ignores the date.
             If String.IsNullOrEmpty(searchString) Then
-                z_StockRotationList = ObjectCreationManager.getStockRotationList(dpDate.SelectedDate.Value,
+                z_StockRotationList = AlraVex.getStockRotationList(dpDate.SelectedDate.Value,
                                                                                  chkIncoming.IsChecked.Value,
                                                                                  chkOutgoing.IsChecked.Value,
                                                                                  chkStockTaking.IsChecked.Value)
             Else
-                z_StockRotationList = ObjectCreationManager.getStockRotationListByArticleNameQuery(searchString,
+                z_StockRotationList = AlraVex.getStockRotationListByArticleNameQuery(searchString,
                                                                                                    chkIncoming.IsChecked.Value,
                                                                                                    chkOutgoing.IsChecked.Value,
                                                                                                    chkStockTaking.IsChecked.Value)

@@ -28,7 +28,7 @@ Public Class UCStockTaking
         ' Add any initialization after the InitializeComponent() call.
 
         If Not IsNothing(dgLocationList) Then
-            dgLocationList.ItemsSource = ObjectCreationManager.getStockLocationList(False, False)
+            dgLocationList.ItemsSource = AlraVex.getStockLocationList(False, False)
         End If
 
         toggleEditMode(False)
@@ -44,7 +44,7 @@ Public Class UCStockTaking
         ' Any change to these types reloads the grid with (False, False). The current name filter
         ' and the show-deleted choice are not applied to this list.
         If objType = GetType(StockLocation) OrElse objType = GetType(StockRotation) OrElse objType = GetType(Article) OrElse objType = GetType(ArticleLotNumber) Then
-            dgLocationList.ItemsSource = ObjectCreationManager.getStockLocationList(False, False)
+            dgLocationList.ItemsSource = AlraVex.getStockLocationList(False, False)
         End If
     End Sub
 
@@ -115,7 +115,7 @@ Public Class UCStockTaking
         ' This list stays displayed only while isInit is True. Once it is False,
         ' validateStockLocationInput replaces it with a (False, …) list that has the name filter
         ' applied.
-        dgLocationList.ItemsSource = ObjectCreationManager.getStockLocationList(True, chkShowDeleted.IsChecked.Value)
+        dgLocationList.ItemsSource = AlraVex.getStockLocationList(True, chkShowDeleted.IsChecked.Value)
         validateStockLocationInput()
     End Sub
 
@@ -123,7 +123,7 @@ Public Class UCStockTaking
         ' The constructor has normally loaded the list already. In that case this call only clears
         ' isInit.
         If Not IsNothing(dgLocationList) AndAlso IsNothing(dgLocationList.ItemsSource) Then
-            dgLocationList.ItemsSource = ObjectCreationManager.getStockLocationList(False, chkShowDeleted.IsChecked.Value)
+            dgLocationList.ItemsSource = AlraVex.getStockLocationList(False, chkShowDeleted.IsChecked.Value)
         End If
 
         isInit = False
@@ -186,13 +186,13 @@ Public Class UCStockTaking
                 ' filter on "a".
                 If txtStockLocationFilter.Text.Contains("*") Then
                     filter = filter.Replace("*", "")
-                    dgLocationList.ItemsSource = ObjectCreationManager.getStockLocationList(False, chkShowDeleted.IsChecked.Value).FindAll(Function(x) x.description.ToLower.StartsWith(filter))
+                    dgLocationList.ItemsSource = AlraVex.getStockLocationList(False, chkShowDeleted.IsChecked.Value).FindAll(Function(x) x.description.ToLower.StartsWith(filter))
                 Else
-                    dgLocationList.ItemsSource = ObjectCreationManager.getStockLocationList(False, chkShowDeleted.IsChecked.Value).FindAll(Function(x) x.description.ToLower.Equals(filter))
+                    dgLocationList.ItemsSource = AlraVex.getStockLocationList(False, chkShowDeleted.IsChecked.Value).FindAll(Function(x) x.description.ToLower.Equals(filter))
                 End If
 
             Else
-                dgLocationList.ItemsSource = ObjectCreationManager.getStockLocationList(False, chkShowDeleted.IsChecked.Value)
+                dgLocationList.ItemsSource = AlraVex.getStockLocationList(False, chkShowDeleted.IsChecked.Value)
             End If
 
 

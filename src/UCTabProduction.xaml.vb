@@ -99,7 +99,7 @@ Public Class UCTabProduction
     End Sub
 
     Private Sub txtArticleSearch_KeyUp(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles txtArticleSearch.KeyUp
-        If e.Key = Windows.Input.Key.Enter Then
+        If e.Key = System.Windows.Input.Key.Enter Then
             validateArticleInput(True)
 
             If dgArticleList.Items.Count = 1 AndAlso Not IsNothing(dgArticleList.SelectedItem) Then

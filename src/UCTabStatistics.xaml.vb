@@ -145,8 +145,8 @@ Public Class UCTabStatistics
     Public Sub HandleRibbonButtonEvent(ByVal sender As Object, e As RoutedEventArgs)
 
         Try
-            Dim ribbonBtn As New Windows.Controls.Button
-            Dim activeDataGrid As Windows.Controls.DataGrid = dgDatabaseView
+            Dim ribbonBtn As New System.Windows.Controls.Button
+            Dim activeDataGrid As System.Windows.Controls.DataGrid = dgDatabaseView
 
             If dgDatabaseViewProc.IsVisible Then
                 activeDataGrid = dgDatabaseViewProc
@@ -385,7 +385,7 @@ Public Class UCTabStatistics
                             ' The tag is "Statistics.Procedures.<name>". DisplayPanel,
                             ' treeViewItemSelected and executeSelectedProcedure all rely on this
                             ' prefix.
-                            Dim tvi As New TreeViewItem() With {.Tag = tagProcedurePrefix + "." + singleView, .Header = viewNameDescription, .MinHeight = 25, .VerticalAlignment = Windows.VerticalAlignment.Center, .VerticalContentAlignment = Windows.VerticalAlignment.Center, .FontWeight = FontWeights.Regular}
+                            Dim tvi As New TreeViewItem() With {.Tag = tagProcedurePrefix + "." + singleView, .Header = viewNameDescription, .MinHeight = 25, .VerticalAlignment = System.Windows.VerticalAlignment.Center, .VerticalContentAlignment = System.Windows.VerticalAlignment.Center, .FontWeight = FontWeights.Regular}
 
                             If Not IsNothing(tableDescription) AndAlso tableDescription.Tables.Count > 0 Then
 
@@ -439,7 +439,7 @@ Public Class UCTabStatistics
 
                                 'create a group node
                                 If IsNothing(parentNode) Then
-                                    parentNode = New TreeViewItem() With {.Tag = tagProcedurePrefix + "." + parentTreeViewItemName, .Header = GermanDictionary.translate(parentTreeViewItemName) + "-Prozeduren", .Foreground = Brushes.Blue, .MinHeight = 25, .Padding = New Thickness(0, 6, 0, 6), .VerticalAlignment = Windows.VerticalAlignment.Center, .FontWeight = FontWeights.Bold, .VerticalContentAlignment = Windows.VerticalAlignment.Center}
+                                    parentNode = New TreeViewItem() With {.Tag = tagProcedurePrefix + "." + parentTreeViewItemName, .Header = GermanDictionary.translate(parentTreeViewItemName) + "-Prozeduren", .Foreground = Brushes.Blue, .MinHeight = 25, .Padding = New Thickness(0, 6, 0, 6), .VerticalAlignment = System.Windows.VerticalAlignment.Center, .FontWeight = FontWeights.Bold, .VerticalContentAlignment = System.Windows.VerticalAlignment.Center}
 
                                     If parentTreeViewItemName = "Mandates" Then
                                         parentNode.Header = "Auftrags-Prozeduren"
@@ -702,7 +702,7 @@ Public Class UCTabStatistics
                         AddHandler smallFilterTextBox.PreviewKeyDown, AddressOf paramProcedure_Enter
                         smallFilterElementStackPanel.Children.Add(smallFilterTextBox)
                     Else
-                        Dim smallFilterCheckBox As New CheckBox() With {.MinWidth = 100, .VerticalAlignment = Windows.VerticalAlignment.Center, .VerticalContentAlignment = Windows.VerticalAlignment.Center}
+                        Dim smallFilterCheckBox As New CheckBox() With {.MinWidth = 100, .VerticalAlignment = System.Windows.VerticalAlignment.Center, .VerticalContentAlignment = System.Windows.VerticalAlignment.Center}
                         ' The fixed tag sends 'true' only while the box is checked; unchecked, the
                         ' parameter is left out of EXEC.
                         smallFilterCheckBox.Tag = Row("PARAMETER_NAME") & " = 'true'"
@@ -804,32 +804,32 @@ Public Class UCTabStatistics
     Private Sub RecursiveGetFilter(ByRef parentElement As Object)
         If Not IsNothing(parentElement) Then
 
-            Dim actChildren As Windows.Controls.UIElementCollection = Nothing
+            Dim actChildren As System.Windows.Controls.UIElementCollection = Nothing
 
-            If parentElement.GetType().Equals(GetType(Windows.Controls.Grid)) Then
-                actChildren = DirectCast(parentElement, Windows.Controls.Grid).Children
-            ElseIf GetType(Windows.Controls.Panel).IsAssignableFrom(parentElement.GetType()) Then
-                actChildren = DirectCast(parentElement, Windows.Controls.Panel).Children
-            ElseIf parentElement.GetType().Equals(GetType(Windows.Controls.StackPanel)) Then
-                actChildren = DirectCast(parentElement, Windows.Controls.StackPanel).Children
-            ElseIf parentElement.GetType().Equals(GetType(Windows.Controls.DockPanel)) Then
-                actChildren = DirectCast(parentElement, Windows.Controls.DockPanel).Children
-            ElseIf parentElement.GetType().Equals(GetType(Windows.Controls.GroupBox)) Then
-                Dim mainGrp As Windows.Controls.GroupBox = DirectCast(parentElement, Windows.Controls.GroupBox)
+            If parentElement.GetType().Equals(GetType(System.Windows.Controls.Grid)) Then
+                actChildren = DirectCast(parentElement, System.Windows.Controls.Grid).Children
+            ElseIf GetType(System.Windows.Controls.Panel).IsAssignableFrom(parentElement.GetType()) Then
+                actChildren = DirectCast(parentElement, System.Windows.Controls.Panel).Children
+            ElseIf parentElement.GetType().Equals(GetType(System.Windows.Controls.StackPanel)) Then
+                actChildren = DirectCast(parentElement, System.Windows.Controls.StackPanel).Children
+            ElseIf parentElement.GetType().Equals(GetType(System.Windows.Controls.DockPanel)) Then
+                actChildren = DirectCast(parentElement, System.Windows.Controls.DockPanel).Children
+            ElseIf parentElement.GetType().Equals(GetType(System.Windows.Controls.GroupBox)) Then
+                Dim mainGrp As System.Windows.Controls.GroupBox = DirectCast(parentElement, System.Windows.Controls.GroupBox)
                 ' Only a StackPanel or Grid as content is descended into; other content is
                 ' ignored.
-                If mainGrp.Content.GetType().Equals(GetType(Windows.Controls.StackPanel)) Then
+                If mainGrp.Content.GetType().Equals(GetType(System.Windows.Controls.StackPanel)) Then
                     actChildren = mainGrp.Content.children
-                ElseIf mainGrp.Content.GetType().Equals(GetType(Windows.Controls.Grid)) Then
+                ElseIf mainGrp.Content.GetType().Equals(GetType(System.Windows.Controls.Grid)) Then
                     actChildren = mainGrp.Content.children
                 End If
-            ElseIf parentElement.GetType().Equals(GetType(Windows.Controls.Expander)) Then
-                Dim mainExpander As Windows.Controls.Expander = DirectCast(parentElement, Windows.Controls.Expander)
+            ElseIf parentElement.GetType().Equals(GetType(System.Windows.Controls.Expander)) Then
+                Dim mainExpander As System.Windows.Controls.Expander = DirectCast(parentElement, System.Windows.Controls.Expander)
                 If Not IsNothing(mainExpander.Content) Then
 
-                    If mainExpander.Content.GetType().Equals(GetType(Windows.Controls.StackPanel)) Then
+                    If mainExpander.Content.GetType().Equals(GetType(System.Windows.Controls.StackPanel)) Then
                         actChildren = mainExpander.Content.children
-                    ElseIf mainExpander.Content.GetType().Equals(GetType(Windows.Controls.Grid)) Then
+                    ElseIf mainExpander.Content.GetType().Equals(GetType(System.Windows.Controls.Grid)) Then
                         actChildren = mainExpander.Content.children
                     End If
                 End If
@@ -841,22 +841,22 @@ Public Class UCTabStatistics
                 Next
             Else
                 ' handle the actual element
-                If parentElement.GetType().Equals(GetType(Windows.Controls.CheckBox)) Then
-                    Dim checkBox As Windows.Controls.CheckBox = CType(parentElement, Windows.Controls.CheckBox)
+                If parentElement.GetType().Equals(GetType(System.Windows.Controls.CheckBox)) Then
+                    Dim checkBox As System.Windows.Controls.CheckBox = CType(parentElement, System.Windows.Controls.CheckBox)
                     ' Only a checked box contributes, with a placeholder in its tag replaced by
                     ' "True".
                     If (Not checkBox.IsChecked OrElse checkBox.IsChecked) AndAlso Not String.IsNullOrEmpty(checkBox.Tag) AndAlso checkBox.IsChecked Then
                         FilterString &= checkBox.Tag.replace(PLACEHOLDER_TEXT, checkBox.IsChecked.ToString()) & ", "
                     End If
 
-                ElseIf parentElement.GetType().Equals(GetType(Windows.Controls.RadioButton)) Then
-                    Dim radioBtn As Windows.Controls.RadioButton = CType(parentElement, Windows.Controls.RadioButton)
+                ElseIf parentElement.GetType().Equals(GetType(System.Windows.Controls.RadioButton)) Then
+                    Dim radioBtn As System.Windows.Controls.RadioButton = CType(parentElement, System.Windows.Controls.RadioButton)
                     If (Not radioBtn.IsChecked OrElse radioBtn.IsChecked) AndAlso Not String.IsNullOrEmpty(radioBtn.Tag) AndAlso radioBtn.IsChecked Then
                         FilterString &= radioBtn.Tag.replace(PLACEHOLDER_TEXT, radioBtn.IsChecked.ToString()) & ", "
                     End If
 
-                ElseIf parentElement.GetType().Equals(GetType(Windows.Controls.DatePicker)) Then
-                    Dim dtPicker As Windows.Controls.DatePicker = CType(parentElement, Windows.Controls.DatePicker)
+                ElseIf parentElement.GetType().Equals(GetType(System.Windows.Controls.DatePicker)) Then
+                    Dim dtPicker As System.Windows.Controls.DatePicker = CType(parentElement, System.Windows.Controls.DatePicker)
                     If Not String.IsNullOrEmpty(dtPicker.Text) AndAlso Not String.IsNullOrEmpty(dtPicker.Tag) Then
                         ' Dates are written in ISO 8601 form with a T separator, which SQL Server
                         ' reads the same under any language setting. The placeholder is replaced
@@ -865,16 +865,16 @@ Public Class UCTabStatistics
                     End If
 
                     'is combobox filter
-                ElseIf parentElement.GetType().Equals(GetType(Windows.Controls.ComboBox)) Then
-                    Dim comboBx As Windows.Controls.ComboBox = CType(parentElement, Windows.Controls.ComboBox)
+                ElseIf parentElement.GetType().Equals(GetType(System.Windows.Controls.ComboBox)) Then
+                    Dim comboBx As System.Windows.Controls.ComboBox = CType(parentElement, System.Windows.Controls.ComboBox)
                     ' Only a non-empty string SelectedValue lets the box count, but the displayed
                     ' Text is what gets substituted.
                     If Not IsNothing(comboBx.SelectedValue) AndAlso comboBx.SelectedValue.GetType() Is GetType(String) AndAlso Not String.IsNullOrEmpty(comboBx.SelectedValue) AndAlso Not String.IsNullOrEmpty(comboBx.Tag) Then
                         FilterString &= fillPlaceholder(comboBx.Tag, comboBx.Text) & ", "
                     End If
                     'is text filter
-                ElseIf parentElement.GetType().Equals(GetType(Windows.Controls.TextBox)) Then
-                    Dim activeTxtFilterBox As Windows.Controls.TextBox = DirectCast(parentElement, Windows.Controls.TextBox)
+                ElseIf parentElement.GetType().Equals(GetType(System.Windows.Controls.TextBox)) Then
+                    Dim activeTxtFilterBox As System.Windows.Controls.TextBox = DirectCast(parentElement, System.Windows.Controls.TextBox)
                     ' The watermark text "Suchbegriff eingeben" counts as empty input.
                     If Not String.IsNullOrEmpty(activeTxtFilterBox.Text.Trim()) AndAlso activeTxtFilterBox.Text <> "Suchbegriff eingeben" AndAlso Not String.IsNullOrEmpty(activeTxtFilterBox.Tag) Then
                         FilterString &= fillPlaceholder(activeTxtFilterBox.Tag, activeTxtFilterBox.Text.Trim()) & ", "
@@ -996,7 +996,7 @@ Public Class UCTabStatistics
                         Dim parentTreeViewItemName As String = If(singleView.Contains("_"), singleView.Substring(0, singleView.IndexOf("_")), "")
 
                         Dim viewNameDescription As String = singleView
-                        Dim tvi As New TreeViewItem() With {.Tag = tagViewPrefix + "." + singleView, .Header = viewNameDescription, .MinHeight = 25, .VerticalAlignment = Windows.VerticalAlignment.Center, .VerticalContentAlignment = Windows.VerticalAlignment.Center, .FontWeight = FontWeights.Regular}
+                        Dim tvi As New TreeViewItem() With {.Tag = tagViewPrefix + "." + singleView, .Header = viewNameDescription, .MinHeight = 25, .VerticalAlignment = System.Windows.VerticalAlignment.Center, .VerticalContentAlignment = System.Windows.VerticalAlignment.Center, .FontWeight = FontWeights.Regular}
 
                         If Not IsNothing(viewDescriptions) AndAlso viewDescriptions.Tables.Count > 0 Then
 
@@ -1047,7 +1047,7 @@ Public Class UCTabStatistics
 
                             'create a group node
                             If IsNothing(parentNode) Then
-                                parentNode = New TreeViewItem() With {.Tag = tagViewPrefix + "." + parentTreeViewItemName, .Header = GermanDictionary.translate(parentTreeViewItemName) + "-Statistiken", .Foreground = Brushes.Blue, .MinHeight = 25, .Padding = New Thickness(0, 6, 0, 6), .VerticalAlignment = Windows.VerticalAlignment.Center, .FontWeight = FontWeights.Bold, .VerticalContentAlignment = Windows.VerticalAlignment.Center}
+                                parentNode = New TreeViewItem() With {.Tag = tagViewPrefix + "." + parentTreeViewItemName, .Header = GermanDictionary.translate(parentTreeViewItemName) + "-Statistiken", .Foreground = Brushes.Blue, .MinHeight = 25, .Padding = New Thickness(0, 6, 0, 6), .VerticalAlignment = System.Windows.VerticalAlignment.Center, .FontWeight = FontWeights.Bold, .VerticalContentAlignment = System.Windows.VerticalAlignment.Center}
 
                                 statisticsGroupTviList.Add(parentNode)
                                 ' A group expands when it is selected. Selecting one of its views

@@ -52,7 +52,7 @@ Public Class UCTabStockRotation
                     ' Stock change events can arrive off the UI thread; they are queued to the
                     ' dispatcher without waiting.
                     Application.Current.Dispatcher.BeginInvoke(New handleObjectManagerEventDelegate(AddressOf handleObjectManagerEvent), addedOrChangedObject)
-                Catch ex As Threading.ThreadInterruptedException
+                Catch ex As System.Threading.ThreadInterruptedException
                 End Try
             Else
                 adaptResults()
@@ -83,7 +83,7 @@ Public Class UCTabStockRotation
                     ' Marshals the call synchronously to this control's dispatcher after a 100 ms
                     ' pause.
                     Dispatcher.Invoke(New WrongThreadDelegate(AddressOf adaptResults), DispatcherPriority.Normal)
-                Catch ex As Threading.ThreadInterruptedException
+                Catch ex As System.Threading.ThreadInterruptedException
                 End Try
             Else
                 If IsNothing(dpDate) Then Exit Sub

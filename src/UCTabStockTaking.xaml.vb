@@ -27,8 +27,8 @@ Public Class UCTabStockTaking
 
 
     Public Sub New()
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(BrisaTecConfig.LanguageCode)
-        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(BrisaTecConfig.LanguageCode)
+        System.Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(BrisaTecConfig.LanguageCode)
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(BrisaTecConfig.LanguageCode)
         Me.InitializeComponent()
         If Not IsNothing(dgLocationList) Then
             dgLocationList.ItemsSource = AlraVex.getStockLocationList(False, False)
@@ -97,7 +97,7 @@ Public Class UCTabStockTaking
         End If
     End Sub
 
-    Private Sub Me_Loaded(sender As Object, e As Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub Me_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         Me.FontSize = BrisaTecConfig.ResultingFontSize
         loadStockLocations()
     End Sub

@@ -9,6 +9,7 @@ Public Class Users
 
     Inherits BaseClassData
 
+    Private _RNS As String
 
     Public Overrides Property RootNameSpace As String
         Get

@@ -43,6 +43,7 @@ Public Class frmMain
     Private _errorLogWindow As New Window
     Private fOptions As windowOptions
     Private _dbCheckTimer As System.Timers.Timer
+    Private DataBase As Object
     Public Shared isDorberaDatabaseLoaded As Boolean = False
     Public Shared Event DataChangedEvent(ByVal data As BaseClassData)
 
@@ -91,7 +92,7 @@ Public Class frmMain
             If Not IsNothing(tbControlMain) Then
                 For Each moduleInstance As TabItem In tbControlMain.Items
                     If moduleInstance.Name <> tabMain.Name Then
-                        moduleInstance.Visibility = Windows.Visibility.Collapsed
+                        moduleInstance.Visibility = System.Windows.Visibility.Collapsed
                     End If
                 Next
             End If
@@ -110,7 +111,7 @@ Public Class frmMain
             AddHandler storyBoardSlowHide.Completed, AddressOf hideBlinkStatusIcon
             AddHandler storyBoardIconBlinking.Completed, AddressOf showIncomingRequestIcon
             AddHandler ObjectCreationManager.ObjectAddedOrChanged, AddressOf handleObjectAddedOrChanged
-            btnUpdate.Visibility = Windows.Visibility.Collapsed
+            btnUpdate.Visibility = System.Windows.Visibility.Collapsed
         Catch ex As Exception
             LogManager.logError(ex, "Error initialising Main Window", True, False)
         End Try
@@ -212,14 +213,14 @@ Public Class frmMain
             Catch ex As ThreadInterruptedException
             End Try
         Else
-            btnUpdate.Visibility = Windows.Visibility.Visible
+            btnUpdate.Visibility = System.Windows.Visibility.Visible
         End If
     End Sub
 
     Private Sub InitBase()
         Try
             'Konfiguration aktuallsieren.
-            progressBarGlobal.Visibility = Windows.Visibility.Visible
+            progressBarGlobal.Visibility = System.Windows.Visibility.Visible
             statusBar.Text = My.Resources.Messages_Loading_Database()
             infoBar.Content = ""
 
@@ -237,7 +238,7 @@ Public Class frmMain
                 fOptions = New windowOptions(True)
                 If fOptions.ShowDialog = True Then
                     If (BrisaTecConfig.ConnectionString <> "") Or (BrisaTecConfig.WiWaConnectionString <> "") Then
-                        Process.Start(Application.ResourceAssembly.Location)
+                        Process.Start(Environment.ProcessPath)
                         Environment.Exit(0)
                     Else
                         Environment.Exit(1)
@@ -296,7 +297,7 @@ Public Class frmMain
             End Try
         Else
             isDorberaDatabaseLoaded = True
-            progressBarGlobal.Visibility = Windows.Visibility.Collapsed
+            progressBarGlobal.Visibility = System.Windows.Visibility.Collapsed
             statusBar.Text = ""
 
             If Not DataBaseManager.IsDataBaseOnline(config.connectionString) Then
@@ -377,19 +378,19 @@ Public Class frmMain
                 If Not IsNothing(messageType) Then
                     Select Case messageType
                         Case LogManager.Logtype.INFO
-                            infoBar.Background = Windows.Media.Brushes.LightGreen
+                            infoBar.Background = System.Windows.Media.Brushes.LightGreen
                             infoBar.Content = message
                         Case LogManager.Logtype.INFO_MINOR
                             infoBar.Content = message
-                            infoBar.Foreground = Windows.Media.Brushes.Black
+                            infoBar.Foreground = System.Windows.Media.Brushes.Black
                         Case LogManager.Logtype.WARNING
-                            infoBar.Background = Windows.Media.Brushes.Orange
+                            infoBar.Background = System.Windows.Media.Brushes.Orange
                             infoBar.Content = message
                             infoBar.BeginStoryboard(blinkingStoryBoard)
                         Case LogManager.Logtype.ERR
                             infoBar.Content = message
-                            infoBar.Background = Windows.Media.Brushes.Red
-                            infoBar.Foreground = Windows.Media.Brushes.Yellow
+                            infoBar.Background = System.Windows.Media.Brushes.Red
+                            infoBar.Foreground = System.Windows.Media.Brushes.Yellow
                             infoBar.BeginStoryboard(blinkingStoryBoard)
                         Case Else
                             Exit Sub
@@ -399,7 +400,7 @@ Public Class frmMain
                     tmeClearInfoBar.AutoReset = False
                     tmeClearInfoBar.Stop()
                     tmeClearInfoBar.Start()
-                Catch ex As Threading.ThreadAbortException
+                Catch ex As System.Threading.ThreadAbortException
                 End Try
             End If
         End If
@@ -482,11 +483,11 @@ Public Class frmMain
             Try
                 If Not IsNothing(tabStock) AndAlso tabStock.IsVisible Then
                     If Not IsNothing(incomingRequests) AndAlso incomingRequests.Count > 0 Then
-                        tabHeaderStockBlinkImage.Visibility = Windows.Visibility.Visible
-                        tabHeaderStockDefaultImage.Visibility = Windows.Visibility.Hidden
+                        tabHeaderStockBlinkImage.Visibility = System.Windows.Visibility.Visible
+                        tabHeaderStockDefaultImage.Visibility = System.Windows.Visibility.Hidden
                         tabHeaderStockBlinkImage.BeginStoryboard(storyBoardIconBlinking)
 
-                        spHeaderStockIncomingRequest.Visibility = Windows.Visibility.Visible
+                        spHeaderStockIncomingRequest.Visibility = System.Windows.Visibility.Visible
                         tabHeaderStockTextCount.Text = " (" & incomingRequests.Count & ")"
                         tabHeaderStockText.ToolTip = incomingRequests.Count & " Anfragen "
 
@@ -501,9 +502,9 @@ Public Class frmMain
                             End If
                         Next
                     Else
-                        tabHeaderStockBlinkImage.Visibility = Windows.Visibility.Hidden
-                        tabHeaderStockDefaultImage.Visibility = Windows.Visibility.Visible
-                        spHeaderStockIncomingRequest.Visibility = Windows.Visibility.Hidden
+                        tabHeaderStockBlinkImage.Visibility = System.Windows.Visibility.Hidden
+                        tabHeaderStockDefaultImage.Visibility = System.Windows.Visibility.Visible
+                        spHeaderStockIncomingRequest.Visibility = System.Windows.Visibility.Hidden
 
                     End If
                 End If                
@@ -566,7 +567,7 @@ Public Class frmMain
             End Try
         Else
             lblBlinkIcon.Opacity = 1
-            lblBlinkIcon.Visibility = Windows.Visibility.Visible
+            lblBlinkIcon.Visibility = System.Windows.Visibility.Visible
         End If
     End Sub
 
@@ -591,7 +592,7 @@ Public Class frmMain
             Catch ex As ThreadInterruptedException
             End Try
         Else
-            lblBlinkIcon.Visibility = Windows.Visibility.Hidden
+            lblBlinkIcon.Visibility = System.Windows.Visibility.Hidden
         End If
     End Sub
 
@@ -603,9 +604,9 @@ Public Class frmMain
             Catch ex As ThreadInterruptedException
             End Try
         Else
-            tabHeaderStockBlinkImage.Visibility = Windows.Visibility.Visible
+            tabHeaderStockBlinkImage.Visibility = System.Windows.Visibility.Visible
             tabHeaderStockBlinkImage.Opacity = 1
-            tabHeaderStockDefaultImage.Visibility = Windows.Visibility.Hidden
+            tabHeaderStockDefaultImage.Visibility = System.Windows.Visibility.Hidden
         End If
     End Sub
 
@@ -623,7 +624,7 @@ Public Class frmMain
             End Try
         Else
             infoBar.Content = "                                                        "
-            infoBar.Foreground = Windows.Media.Brushes.Black
+            infoBar.Foreground = System.Windows.Media.Brushes.Black
             infoBar.Background = Nothing
         End If
     End Sub
@@ -638,7 +639,7 @@ Public Class frmMain
             End Try
         Else
             statusBar.Text = ""
-            progressBarGlobal.Visibility = Windows.Visibility.Collapsed
+            progressBarGlobal.Visibility = System.Windows.Visibility.Collapsed
         End If
     End Sub
 
@@ -659,7 +660,7 @@ Public Class frmMain
                     If (currentUser.modulesEnabled.Contains(sender.Tag)) Then
                         For Each moduleInstance As TabItem In tbControlMain.Items
                             If moduleInstance.Tag = sender.Tag Then
-                                moduleInstance.Visibility = Windows.Visibility.Visible
+                                moduleInstance.Visibility = System.Windows.Visibility.Visible
                                 moduleInstance.IsSelected = True
                                 If IsNothing(moduleInstance.Content) Then
                                     If Not openModules.ContainsKey(sender.tag) OrElse IsNothing(openModules(sender.Tag)) Then
@@ -695,7 +696,7 @@ Public Class frmMain
             Dim moduleType As String = ""
             For Each moduleInstance As TabItem In tbControlMain.Items
                 If moduleInstance.Tag = sender.Tag Then
-                    moduleInstance.Visibility = Windows.Visibility.Collapsed
+                    moduleInstance.Visibility = System.Windows.Visibility.Collapsed
                     If Not IsNothing(moduleInstance.Content) Then
                         moduleType = moduleInstance.Content.GetType().Name()
                         moduleInstance.Content = Nothing
@@ -726,7 +727,7 @@ Public Class frmMain
     Private Sub btnUpdate_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Try
             If AutoUpdater.OpenDownloadPage Then
-                Diagnostics.Process.Start(New ProcessStartInfo(AutoUpdater.DownloadURL))
+                System.Diagnostics.Process.Start(New ProcessStartInfo(AutoUpdater.DownloadURL) With {.UseShellExecute = True})
             Else
                 AutoUpdater.DownloadUpdate()
             End If

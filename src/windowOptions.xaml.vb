@@ -43,7 +43,7 @@ Public Class windowOptions
             Dim nameSpaceTip As New List(Of String) From {RootNameSpace}
 
             Dim filterStrings As New List(Of String)
-            For Each space In nameSpaceTip
+            For Each space As String In nameSpaceTip
                 filterStrings.Add(IO.Path.GetFileName(ConfigManager.getConfigFile(space)))
             Next
             Dim fdlgOpen As New Forms.OpenFileDialog()
@@ -53,7 +53,7 @@ Public Class windowOptions
             fdlgOpen.Filter = "Konfigurationsdateien (*_config.xml)|" + String.Join(";", filterStrings) + "|XML Dateien (*.xml)|*.xml|All files (*.*)|*.*"
             fdlgOpen.FilterIndex = 0
             With fdlgOpen
-                If .ShowDialog() = Windows.Forms.DialogResult.OK Then
+                If .ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                     For Each file In fdlgOpen.FileNames
                         ' Adds a backslash only when the folder path lacks one, e.g. "cfg" and
                         ' "x_config.xml" give "cfg\x_config.xml".
@@ -64,7 +64,7 @@ Public Class windowOptions
                                                 targetFile, True)
                     Next
 
-                    For Each space In nameSpaceTip
+                    For Each space As String In nameSpaceTip
                         Dim currentConfig = ConfigManager.getConfig(space)
                     Next
 

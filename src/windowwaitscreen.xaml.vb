@@ -76,7 +76,7 @@ Public Class windowWaitScreen
             Try
                 ' If the UI thread is interrupted, the call is skipped silently.
                 Dispatcher.Invoke(New InWrongThreadDelegate(AddressOf initWaitScreen))
-            Catch ex As Threading.ThreadInterruptedException
+            Catch ex As System.Threading.ThreadInterruptedException
                 'In this case threads > 1 will result in error (e.g. racing events)
             End Try
         Else
@@ -112,7 +112,7 @@ Public Class windowWaitScreen
                 Try
                     Dispatcher.Invoke(New InWrongThreadDelegateInitialize(AddressOf initialize),
 displayMode)
-                Catch ex As Threading.ThreadInterruptedException
+                Catch ex As System.Threading.ThreadInterruptedException
                     'In this case threads > 1 will result in error (e.g. racing events)
                 End Try
             Else
@@ -146,7 +146,7 @@ displayMode)
         If Not Dispatcher.CheckAccess Then
             Try
                 Dispatcher.Invoke(New InWrongThreadDelegateInitialize(AddressOf closeWaitScreen), unnecessary)
-            Catch ex As Threading.ThreadInterruptedException
+            Catch ex As System.Threading.ThreadInterruptedException
                 'In this case threads > 1 will result in error (e.g. racing events)
             End Try
         Else
@@ -166,7 +166,7 @@ displayMode)
         If Not Dispatcher.CheckAccess Then
             Try
                 Dispatcher.Invoke(New InWrongThreadDelegateUpdateProgressBar(AddressOf updateProgressBar), progressBar, textblock, text, value, maximum)
-            Catch ex As Threading.ThreadInterruptedException
+            Catch ex As System.Threading.ThreadInterruptedException
                 'In this case threads > 1 will result in error (e.g. racing events)
             End Try
         Else
@@ -232,7 +232,7 @@ Not text.StartsWith("[") Then
         If Not Dispatcher.CheckAccess Then
             Try
                 Dispatcher.Invoke(New InWrongThreadDelegate(AddressOf isAlive))
-            Catch ex As Threading.ThreadInterruptedException
+            Catch ex As System.Threading.ThreadInterruptedException
                 'In this case threads > 1 will result in error (e.g. racing events)
             End Try
             Return False

@@ -340,8 +340,6 @@ Namespace DBs
 
 
 #Region "Properties"
-        ''' bool that, if true, does extra debugging
-        Public Shared Property logDebug As Boolean
 
 #End Region
     End Class

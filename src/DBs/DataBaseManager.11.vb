@@ -309,6 +309,25 @@ Partial Public Class DataBaseManager
 
 
     ''' <summary>
+    ''' Puts the table lists of both databases into dsData: "TableList_" & TableName for
+    ''' ConnectionString and "TableList_WiWa" for WiWaConnectionString (FindInTableList reads them).
+    ''' A database that cannot be read leaves its list out.
+    ''' </summary>
+    Private Shared Sub ReadTableLists(RootNameSpace As String)
+        Dim listNames As New Dictionary(Of String, String) From {
+            {"TableList_" & DBDictionary(RootNameSpace).TableName, DBDictionary(RootNameSpace).Config.ConnectionString},
+            {"TableList_WiWa", DBDictionary(RootNameSpace).Config.WiWaConnectionString}}
+        For Each listName In listNames
+            Dim tableList As DataTable = getTableList(listName.Value)
+            If IsNothing(tableList) Then Continue For
+            tableList.TableName = listName.Key
+            If DBDictionary(RootNameSpace).dsData.Tables.Contains(listName.Key) Then DBDictionary(RootNameSpace).dsData.Tables.Remove(listName.Key)
+            tableList.DataSet.Tables.Remove(tableList)
+            DBDictionary(RootNameSpace).dsData.Tables.Add(tableList)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' For Access this throws NotImplementedException instead of returning Nothing, so callers must
     ''' catch it.
     ''' </summary>

@@ -58,6 +58,10 @@ Partial Public Class DataBaseManager
     Public Enum DataBaseType
         Standard
         WiWa
+        ''' <summary>The database of ConnectionString (Access or SQL Server), as Standard.</summary>
+        Access = Standard
+        ''' <summary>The database of WiWaConnectionString, as WiWa.</summary>
+        remote = WiWa
     End Enum
     Public Structure ProgressMessage
         Public message As String
@@ -207,8 +211,8 @@ Partial Public Class DataBaseManager
             Dim updateCommand As New StringBuilder("UPDATE " & tableName & " SET ")
             Dim updateValues As New StringBuilder("")
             ' The table must have a primary key, or Item(0) throws. Only its first column is used.
-            Dim primeKey As String = extraFieldTable.PrimaryKey.Item(0).ColumnName
-            Dim IDInd As Integer = extraFieldTable.Columns.IndexOf(extraFieldTable.PrimaryKey.Item(0).ColumnName)
+            Dim primeKey As String = extraFieldTable.PrimaryKey(0).ColumnName
+            Dim IDInd As Integer = extraFieldTable.Columns.IndexOf(extraFieldTable.PrimaryKey(0).ColumnName)
             ' For columns [Article_ExtraID (key), Color, Size] and tableName "Article_Extra", this
             ' yields "INSERT INTO Article_Extra (Article_ExtraID, Color, Size) VALUES ({0}, {1},
             ' {2})" and "UPDATE Article_Extra SET Color = {1}, Size = {2}  WHERE Article_ExtraID =
@@ -267,7 +271,7 @@ Partial Public Class DataBaseManager
             Update3("CommandType") = "Delete"
             ' The delete template always uses {0}, whatever the key column's index, so callers
             ' must pass the key value first for this command.
-            Update3("CommandText") = "DELETE FROM " & tableName & " WHERE " & extraFieldTable.PrimaryKey.Item(0).ColumnName & " = {0}"
+            Update3("CommandText") = "DELETE FROM " & tableName & " WHERE " & extraFieldTable.PrimaryKey(0).ColumnName & " = {0}"
             commandsTable.Rows.Add(Update3)
             Return commandsTable
         Else

@@ -191,8 +191,8 @@ Partial Public Class DataBaseManager
 
             'Lokale Datenbank, MS Access, DateTime.now checken
             If ConnectionString.StartsWith("Provider") Then
-                Dim cnn As New Data.OleDb.OleDbConnection
-                Dim cmd As New Data.OleDb.OleDbCommand
+                Dim cnn As New System.Data.OleDb.OleDbConnection
+                Dim cmd As New System.Data.OleDb.OleDbCommand
 
                 If cnn.State = ConnectionState.Open Then
                     RaiseEvent connectionStringOnline(ConnectionString)
@@ -221,16 +221,16 @@ Partial Public Class DataBaseManager
 
             'Create a new SqlConnection object.
             '-----------------------------------
-            Dim Connection As New Data.SqlClient.SqlConnection
-            Dim Command As Data.SqlClient.SqlCommand
-            Dim DataReader As Data.SqlClient.SqlDataReader
+            Dim Connection As New System.Data.SqlClient.SqlConnection
+            Dim Command As System.Data.SqlClient.SqlCommand
+            Dim DataReader As System.Data.SqlClient.SqlDataReader
 
 
             If Connection.State <> ConnectionState.Open Then
 
                 'Create an empty SqlCommand object.
                 '-----------------------------------
-                Command = New Data.SqlClient.SqlCommand
+                Command = New System.Data.SqlClient.SqlCommand
 
                 Connection.ConnectionString = ConnectionString
                 ' A five-second timeout makes an unreachable server fail quickly; the EndsWith
@@ -407,7 +407,7 @@ Partial Public Class DataBaseManager
     Private Shared Sub XMLtoDataSet(RootNameSpace As String, ByRef targetDataSet As DataSet, dataBasePath As String)
         Try
             'Read XmL into Table
-            If File.Exists(dataBasePath) Then targetDataSet.ReadXml(dataBasePath, Data.XmlReadMode.ReadSchema)
+            If File.Exists(dataBasePath) Then targetDataSet.ReadXml(dataBasePath, System.Data.XmlReadMode.ReadSchema)
         Catch ex As Exception
             LogManager.logFatalError(ex, "Konnte offlineDatenbank für auszuführende Aktionen nicht laden. ", True)
         End Try
@@ -510,9 +510,9 @@ Partial Public Class DataBaseManager
                     If Not Directory.Exists(LOCALDB_PATH) Then Directory.CreateDirectory(LOCALDB_PATH)
                     ' WriteSchema embeds the schema in the same file, matching the ReadSchema read
                     ' in XMLtoDataSet(RootNameSpace, targetDataSet, dataBasePath).
-                    dataSet.WriteXml(dataBasePath, Data.XmlWriteMode.WriteSchema)
+                    dataSet.WriteXml(dataBasePath, System.Data.XmlWriteMode.WriteSchema)
                     Return True
-                Catch ex As Data.ConstraintException
+                Catch ex As System.Data.ConstraintException
                     LogManager.logFatalError(Nothing, "Konnte Offline-Datenbank für auszuführende Aktionen nicht speichern, da das Datenformat nicht valide ist: ", True)
                 End Try
             Else
@@ -537,7 +537,7 @@ Partial Public Class DataBaseManager
                 'Write complete table schema information.
                 dataSet.WriteXmlSchema(GetSchemaFilePath(RootNameSpace))
                 dataSet.WriteXml(dataBasePath)
-            Catch ex As Data.ConstraintException
+            Catch ex As System.Data.ConstraintException
                 LogManager.logFatalError(Nothing, "Konnte nicht speichern, da das Datenformat nicht valide ist: ", True)
             End Try
         Else

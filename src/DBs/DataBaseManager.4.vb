@@ -312,6 +312,27 @@ Partial Public Class DataBaseManager
         Return extraFieldQueryTable
     End Function
 
+    ''' <summary>
+    ''' A table "offlineDictionaryQueryTable" with one row per dictionary query of the object with
+    ''' ReferencedID; DictionaryID is filled with the new ID when the query is replayed.
+    ''' </summary>
+    Private Shared Function CreateDictionaryQueryTable(ByVal ReferencedID As Integer, ByVal offlineDictionaryQueries As System.Collections.ArrayList, ByVal RootNameSpace As String) As DataTable
+        Dim dictionaryQueryTable As New DataTable With {.TableName = "offlineDictionaryQueryTable"}
+        dictionaryQueryTable.Columns.Add("ReferencedID", GetType(Integer))
+        dictionaryQueryTable.Columns.Add("DictionaryName", GetType(String))
+        dictionaryQueryTable.Columns.Add("DictionaryID", GetType(Integer))
+        dictionaryQueryTable.Columns.Add("Query", GetType(String))
+        dictionaryQueryTable.Columns.Add("RootNameSpace", GetType(String))
+        For Each query As Object In offlineDictionaryQueries
+            Dim queryRow As DataRow = dictionaryQueryTable.NewRow
+            queryRow("ReferencedID") = ReferencedID
+            queryRow("Query") = CStr(query)
+            queryRow("RootNameSpace") = RootNameSpace
+            dictionaryQueryTable.Rows.Add(queryRow)
+        Next
+        Return dictionaryQueryTable
+    End Function
+
 #End Region
 
 

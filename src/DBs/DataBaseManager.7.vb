@@ -197,8 +197,6 @@ Partial Public Class DataBaseManager
             additionalWhere = " WHERE " & Filter
         End If
 
-        Dim Table As New Table
-
         If DBDictionary(RootNameSpace).dsData.Tables.Contains(tableName) AndAlso DBDictionary(RootNameSpace).dsData.Tables(tableName).Rows.Count > 0 And FetchNext <= 0 Then
             If Not Filter = "" Then
                 DBDictionary(RootNameSpace).dsData.Tables.Remove(tableName)

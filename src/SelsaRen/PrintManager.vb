@@ -27,6 +27,8 @@ Namespace SelsaRen
             CreateAndSendSMTPMail = 2
             CreateFaxMail = 3
         End Enum
+        Private Shared _currentUser As Users
+        Private Shared _printRelationList As List(Of PrintRelation)
         ''' <summary>
         ''' Loaded on first access and cached; while the lookup returns Nothing, it is retried on
         ''' every access.
@@ -215,8 +217,8 @@ Namespace SelsaRen
                                 End If
                             End Try
                         End Using
-                        LogManager.logInfo("Dokument" & If(Not IsNothing(reportName), "(" & reportName & ")", "") & " wurde an Drucker '" & printerName & "' gesendet.", True, True)
-                    ElseIf previewOnly OrElse IsNothing(printRel) Then
+                    End If
+                    If previewOnly OrElse IsNothing(printRel) Then
                         LogManager.logDebug("Calling Crystal Reports to open preview.." & If(IsNothing(printRel), " because no PrintRelation found.", ""))
                         Dim ReportWindow As New windowReport
                         ReportWindow.printReport = printReport
@@ -231,14 +233,14 @@ Namespace SelsaRen
                         LogManager.logDebug("Exporting PDF to " & fileName)
                         printReport.ExportToDisk(ExportFormatType.PortableDocFormat, fileName)
                         LogManager.logInfo("Dokument" & If(Not IsNothing(reportName), "(" & reportName & ")", "") & " wurde gespeichert: " & fileName, True, True)
-                        System.Diagnostics.Process.Start(fileName)
+                        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(fileName) With {.UseShellExecute = True})
                     Else
                         ' printRel is not Nothing here, since the branch above takes every case
                         ' without a relation.
                         LogManager.logDebug("Sending print to printer..")
                         printReport.PrintToPrinter(printRel.numberOfCopies, False, 0, 0)
                         printReport.Close()
-                        LogManager.logInfo("Dokument" & If(Not IsNothing(reportName), "(" & reportName & ")", "") & " Vorschau erstellt.", True, True)
+                        LogManager.logInfo("Dokument" & If(Not IsNothing(reportName), "(" & reportName & ")", "") & " wurde an Drucker '" & printerName & "' gesendet.", True, True)
                     End If
                     Return True
                 Else

@@ -7,6 +7,7 @@ Public Enum ReportName
     TransportPDF
     OfferPrint
     OfferPDF
+    BestellungRemedi
 End Enum
 
 End Namespace
