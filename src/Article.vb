@@ -183,7 +183,7 @@ Public Class Article
     Public Property state As State
         Get
             If (IsNothing(_state) OrElse Not _state.ID.HasValue) And _stateID.HasValue Then
-                state = ObjectCreationManager.getObjectByID(_stateID, GetType(State), RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted)
+                Me.state = ObjectCreationManager.getObjectByID(_stateID, GetType(State), RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted)
             End If
             Return _state
         End Get

@@ -562,7 +562,24 @@ Public MustInherit Class BaseClassData
     End Sub
 #End Region
 
-#Region "Clone, Dispose, ToString"
+#Region "Clone, Dispose, Equals, ToString"
+    ''' <summary>
+    ''' The same instance, or the same row: same class and same ID (ObjectCreationManager.doReplaceObjects
+    ''' finds the cached instance of a loaded object this way).
+    ''' </summary>
+    Public Overrides Function Equals(obj As Object) As Boolean
+        If ReferenceEquals(Me, obj) Then Return True
+        Dim other As BaseClassData = TryCast(obj, BaseClassData)
+        Return Not IsNothing(other) AndAlso other.GetType Is Me.GetType AndAlso ID.HasValue AndAlso other.ID.HasValue AndAlso ID.Value = other.ID.Value
+    End Function
+
+    ''' <summary>
+    ''' Only the class counts, because a new object gets its ID when it is saved.
+    ''' </summary>
+    Public Overrides Function GetHashCode() As Integer
+        Return Me.GetType.GetHashCode
+    End Function
+
     ''' <summary>
     ''' A shallow copy without subscribers and not in edit mode.
     ''' </summary>

@@ -161,7 +161,9 @@ Partial Public MustInherit Class BaseDB
 			If Not referenced.ID.HasValue Then pendingReferences.Add(Tuple.Create(obj, columnName, referenced))
 			Return referenced.ID
 		End If
-		Dim newID As Integer? = getID(referenced, False, obj.ID, obj.tableName)
+		' No calling object is passed: writingObjects already stops a save loop, and the referenced
+		' object keeps its own referencedTable/referencedID.
+		Dim newID As Integer? = getID(referenced, False)
 		If hasIDProperty Then setPropertyValue(obj, columnName, newID)
 		Return newID
 	End Function

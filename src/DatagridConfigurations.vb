@@ -11,7 +11,7 @@ Public Class DatagridConfigurations
     ''' <summary>
     ''' Members of StockLocation shown in the goods release list.
     ''' </summary>
-    Public Shared ReadOnly StockLocationConfigStockRelease As New List(Of String) From {"description", "article", "stock", "quantity", "incomingDate", "palletLocked"}
+    Public Shared ReadOnly StockLocationConfigStockRelease As New List(Of String) From {"description", "stock", "quantity", "incomingDate", "palletLocked"}
 
     Public Shared ReadOnly AutoGenerateColumnForMemberNamesProperty As DependencyProperty =
         DependencyProperty.RegisterAttached("AutoGenerateColumnForMemberNames", GetType(List(Of String)), GetType(DatagridConfigurations), New PropertyMetadata(Nothing, AddressOf onAutoGenerateColumnForMemberNamesChanged))

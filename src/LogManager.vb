@@ -7,8 +7,9 @@ Imports BrisaTec.Configs
 ''' Application log: every entry is raised as logEntryOccured (info bar), kept for the log window and
 ''' written to log_&lt;RootNameSpace&gt;.txt in ConfigManager.UserLogPath. The two booleans follow
 ''' LogManagerNoXaml.Write: withNewline ends the entry with a line break, isKeyInfo marks an info that
-''' goes to the file even when debug logging is off. Debug entries are only kept while
-''' logDebugToFile is set. Unlike LogManagerNoXaml, a fatal error is never mailed.
+''' goes to the file even when debug logging is off (errors and warnings always go there). Debug
+''' entries are only kept while logDebugToFile is set. Unlike LogManagerNoXaml, a fatal error is
+''' never mailed.
 ''' </summary>
 Public Class LogManager
 

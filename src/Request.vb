@@ -192,7 +192,7 @@ Partial Public Class Request
             ' cleared.
             If (IsNothing(_article) OrElse IsNothing(_article.ID)) And _articleID.HasValue Then
                 Try
-                    article = If(_articleID < 0, Nothing, getObjectByID(_articleID, GetType(Article), RootNameSpace))
+                    Me.article = If(_articleID < 0, Nothing, getObjectByID(_articleID, GetType(Article), RootNameSpace))
                 Catch ex As Exception
                     logError(ex, "Error retrieving Article using ID " & _articleID & ". ")
                 End Try

@@ -166,7 +166,7 @@ Public Class StockLocation
             ' raise PropertyChanged.
             If (IsNothing(_article) OrElse Not _article.ID.HasValue) AndAlso _articleID.HasValue Then
                 Try
-                    article = If(_articleID < 0, Nothing, ObjectCreationManager.getObjectByID(_articleID, GetType(Article), RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted))
+                    Me.article = If(_articleID < 0, Nothing, ObjectCreationManager.getObjectByID(_articleID, GetType(Article), RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted))
                 Catch ex As Exception
                     LogManager.logError(ex, "Error retrieving Article using ID " & _articleID & ". ")
                 End Try
@@ -338,7 +338,7 @@ Public Class StockLocation
     Public Property state As State
         Get
             If (IsNothing(_state) OrElse Not _state.ID.HasValue) And _stateID.HasValue Then
-                state = ObjectCreationManager.getObjectByID(_stateID, GetType(State), RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted)
+                Me.state = ObjectCreationManager.getObjectByID(_stateID, GetType(State), RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted)
             End If
             Return _state
         End Get

@@ -296,7 +296,7 @@ Public Class StockRotation
             ' Reloads when no article is cached or the cached one has no ID yet. Assigning through
             ' the setter means this getter can raise PropertyChanged.
             If (IsNothing(_article) OrElse Not _article.ID.HasValue) And _articleID.HasValue Then
-                article = ObjectCreationManager.getObjectByID(_articleID, GetType(Article), RootNameSpace, ObjectCreationManager.LoadSource.All, System.Data.IsolationLevel.ReadUncommitted)
+                Me.article = ObjectCreationManager.getObjectByID(_articleID, GetType(Article), RootNameSpace, ObjectCreationManager.LoadSource.All, System.Data.IsolationLevel.ReadUncommitted)
             End If
             Return _article
         End Get
@@ -543,7 +543,7 @@ Public Class StockRotation
     Public Property state() As State
         Get
             If (IsNothing(_state) OrElse Not _state.ID.HasValue) And _stateID.HasValue Then
-                state = ObjectCreationManager.getObjectByID(_stateID, GetType(State), RootNameSpace, ObjectCreationManager.LoadSource.All, System.Data.IsolationLevel.ReadUncommitted)
+                Me.state = ObjectCreationManager.getObjectByID(_stateID, GetType(State), RootNameSpace, ObjectCreationManager.LoadSource.All, System.Data.IsolationLevel.ReadUncommitted)
             End If
             Return _state
         End Get

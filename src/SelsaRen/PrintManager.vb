@@ -220,10 +220,7 @@ Namespace SelsaRen
                     End If
                     If previewOnly OrElse IsNothing(printRel) Then
                         LogManager.logDebug("Calling Crystal Reports to open preview.." & If(IsNothing(printRel), " because no PrintRelation found.", ""))
-                        Dim ReportWindow As New windowReport
-                        ReportWindow.printReport = printReport
-                        ReportWindow.Title = statisticDescription
-                        ReportWindow.Show()
+                        showReportWindow(printReport, statisticDescription)
 
                     ElseIf printType = PrintType.PDF OrElse (String.IsNullOrEmpty(SystemOptionsManager.DefaultPDFPrinter) And String.IsNullOrEmpty(printerName)) Then
                         ' The file name is the report file name with ":" removed and "/" and "\"
@@ -254,6 +251,17 @@ Namespace SelsaRen
             End Try
             Return False
         End Function
+
+        ''' <summary>
+        ''' The preview window of PrintStatistics, kept out of it so that printing and exporting
+        ''' never load the window's types.
+        ''' </summary>
+        Private Shared Sub showReportWindow(printReport As ReportDocument, title As String)
+            Dim ReportWindow As New windowReport
+            ReportWindow.printReport = printReport
+            ReportWindow.Title = title
+            ReportWindow.Show()
+        End Sub
 
         Private Shared Function ActualPrintDocument(printRel As PrintRelation, documentName As ReportName, dataToPrint As Object, Optional parArray() As Object = Nothing, Optional printCopy As Boolean = False) As Boolean
             Dim printReport As New ReportDocument

@@ -6,7 +6,6 @@ Namespace System.Data.SqlClient
 
     Public Class SqlCommand
         Friend ReadOnly Inner As New MySqlCommand
-        Private _connection As SqlConnection
         Private _transaction As SqlTransaction
 
         Public Property CommandText As String = ""
@@ -23,13 +22,6 @@ Namespace System.Data.SqlClient
         End Property
 
         Public Property Connection As SqlConnection
-            Get
-                Return _connection
-            End Get
-            Set(value As SqlConnection)
-                _connection = value
-            End Set
-        End Property
 
         ''' <summary>As with SQL Server, a finished transaction reads Nothing.</summary>
         Public Property Transaction As SqlTransaction
@@ -56,7 +48,7 @@ Namespace System.Data.SqlClient
         ''' <summary>The MySqlConnector command as it is to run now: connection, transaction,
         ''' parameters and the rewritten text.</summary>
         Friend Function Prepared() As MySqlCommand
-            Inner.Connection = _connection?.Inner
+            Inner.Connection = Connection?.Inner
             Inner.Transaction = Transaction?.Inner
             Inner.Parameters.Clear()
             For Each parameter As SqlParameter In Parameters.Items

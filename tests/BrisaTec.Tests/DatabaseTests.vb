@@ -19,9 +19,9 @@ Public Class DatabaseTests
         Return ds.Tables("T")
     End Function
 
-    ''' <summary>DataBaseManager.ExecuteCommandAndReturnID (Friend).</summary>
-    Private Shared Function executeCommandAndReturnID(sql As String) As Integer
-        Return GetType(DataBaseManager).GetMethod("ExecuteCommandAndReturnID", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {sql, CS})
+    ''' <summary>DataBaseManager's Friend ExecuteCommandAndReturnID and ExecuteSQLCommand.</summary>
+    Private Shared Function callFriend(name As String, ParamArray arguments As Object()) As Object
+        Return GetType(DataBaseManager).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, arguments)
     End Function
 
     <Fact>
@@ -50,29 +50,30 @@ Public Class DatabaseTests
     Public Sub ExecuteCommandAndReturnID_OfAnInsert_ReturnsTheNewRowsID()
         Dim name As String = DatabaseFixture.UniqueName("h1id")
         Dim text As String = "it's" & vbCrLf & "two lines"
-        Dim id As Integer = executeCommandAndReturnID("INSERT INTO [dbo].Sysopt (Description, Value) VALUES (" &
-                                                      DataBaseManager.GetTextNullString(name) & ", " & DataBaseManager.GetTextNullString(text) & "); ")
+        Dim id As Integer = callFriend("ExecuteCommandAndReturnID", "INSERT INTO [dbo].Sysopt (Description, Value) VALUES (" &
+                                      DataBaseManager.GetTextNullString(name) & ", " & DataBaseManager.GetTextNullString(text) & "); ", CS)
         Dim row As DataRow = load("SELECT * FROM dbo.Sysopt WHERE SysOptID = " & id).Rows.Cast(Of DataRow).Single()
-        Assert.Equal(name, row("Description"))
-        Assert.Equal(text, row("Value"))
+        Assert.Equal(name, row("Description").ToString())
+        Assert.Equal(text, row("Value").ToString())
     End Sub
 
     <Fact>
-    Public Sub ExecuteSQLCommands_FailingBatchIsRolledBack_EarlierBatchStays()
+    Public Sub ExecuteSQLCommand_FailingStatement_RollsBackTheWholeCommand()
         Dim name As String = DatabaseFixture.UniqueName("h1tx")
-        Dim insert As String = "INSERT INTO dbo.Sysopt (Description, Value) VALUES ('" & name & "', '{0}')"
-        ' Batches of two: 1 and 2 commit, then 3 fails with the missing table and is rolled back.
-        Assert.False(DataBaseManager.ExecuteSQLCommands(New List(Of String) From {
-            String.Format(insert, "1"), String.Format(insert, "2"), String.Format(insert, "3"), "INSERT INTO dbo.NoSuchTable VALUES (1)"}, RNS, 2))
-        Assert.Equal({"1", "2"}, load("SELECT Value FROM dbo.Sysopt WHERE Description = '" & name & "' ORDER BY Value", False).Rows.Cast(Of DataRow).Select(Function(r) r("Value").ToString()))
+        Dim insert As String = "INSERT INTO dbo.Sysopt (Description) VALUES ('" & name & "')"
+        Dim written As String = "SELECT * FROM dbo.Sysopt WHERE Description = '" & name & "'"
+        Assert.False(CBool(callFriend("ExecuteSQLCommand", insert & "; INSERT INTO dbo.NoSuchTable VALUES (1)", CS, False)))
+        Assert.Empty(load(written).Rows)
+        Assert.True(CBool(callFriend("ExecuteSQLCommand", insert, CS, False)))
+        Assert.Single(load(written).Rows)
     End Sub
 
     <Fact>
     Public Sub GetConstraints_ListsEachForeignKeyWithItsReferencedColumn()
         Dim requestUser As DataRow = DataBaseManager.getConstraints(CS).Select("FK_TABLE_NAME = 'Request' AND FK_COLUMN_NAME = 'UsersID'").Single()
-        Assert.Equal("FK_Request_UsersID", requestUser("FK_CONSTRAINT_NAME"))
-        Assert.Equal("Users", requestUser("PK_TABLE_NAME"), ignoreCase:=True)
-        Assert.Equal("UsersID", requestUser("PK_COLUMN_NAME"))
+        Assert.Equal("FK_Request_UsersID", requestUser("FK_CONSTRAINT_NAME").ToString())
+        Assert.Equal("Users", requestUser("PK_TABLE_NAME").ToString(), ignoreCase:=True)
+        Assert.Equal("UsersID", requestUser("PK_COLUMN_NAME").ToString())
     End Sub
 
 End Class

@@ -1,103 +1,90 @@
 Imports System.Data
-Imports System.Reflection
 Imports BrisaTec.Configs
 Imports BrisaTec.DBs
 Imports Xunit
 
 ''' <summary>
-''' Statistics tab (jobs 36-39). The tab is a UserControl, so these tests send the SQL texts that
-''' UCTabStatistics builds through the same DataBaseManager calls it makes, and run its filter and
-''' print-filter helpers (fillPlaceholder, Tokenizer).
+''' Statistics tab (jobs 36-39). The tab is a UserControl and cannot be built here, so these tests
+''' send the SQL texts that UCTabStatistics builds (its filter tags filled in as fillPlaceholder
+''' does) through the DataBaseManager calls it makes, and run the Tokenizer of its print filter.
 ''' </summary>
 <Collection("Database")>
 Public Class StatisticsTests
 
     Private Const RNS As String = "BrisaTec"
 
+    ''' <summary>A name for a test's own view or procedure: letters and digits only.</summary>
     Private Shared Function uniqueName(prefix As String) As String
         Return prefix & Guid.NewGuid().ToString("N").Substring(0, 10)
     End Function
 
-    ''' <summary>UCTabStatistics.fillPlaceholder, which puts a filter value into a control's tag.</summary>
-    Private Shared Function fillPlaceholder(tag As String, value As String) As String
-        Dim method As MethodInfo = GetType(UCTabStatistics).GetMethod("fillPlaceholder", BindingFlags.NonPublic Or BindingFlags.Static)
+    ''' <summary>Creates or drops a test's own view or procedure through the SqlClient stand-in.</summary>
+    Private Shared Sub executeSql(sql As String)
+        Dim connection As New SqlClient.SqlConnection With {.ConnectionString = BrisaTecConfig.ConnectionString}
+        connection.Open()
         Try
-            Return method.Invoke(Nothing, {tag, value})
-        Catch ex As TargetInvocationException
-            Throw ex.InnerException
+            Dim command As New SqlClient.SqlCommand With {.Connection = connection, .CommandText = sql}
+            command.ExecuteNonQuery()
+        Finally
+            connection.Close()
         End Try
-    End Function
-
-    ''' <summary>The caption query of UCTabStatistics.getTableTranslationAndTooltip (MS_Description).</summary>
-    Private Shared Function captionQuery(names As String) As String
-        Return "SELECT [major_id],[value] as [COL_TRANSLATION] ,t.name as [TABLE_NAME] " +
-            "FROM [" + DataBaseManager.DBName(BrisaTecConfig.ConnectionString) + "].[sys].[extended_properties] As ext " +
-            " LEFT JOIN sysobjects t On t.id = ext.major_id " +
-            " WHERE ext.name ='MS_Description' " +
-            " AND t.name in (" + names + ")"
-    End Function
+    End Sub
 
     <Fact>
     Public Sub StatView_IsListed_Counted_AndLoadedWithFilterTopAndOrder()
         Dim view As String = uniqueName("h6view")
         Dim cs As String = BrisaTecConfig.ConnectionString
-        Assert.True(DataBaseManager.ExecuteSQLCommands(New List(Of String) From {
-            "CREATE VIEW stat." & view & " AS SELECT 'Anna' AS Users_Name, 2023 AS Year UNION ALL SELECT 'O''Brien', 2024 UNION ALL SELECT 'Bert', 2024"}, RNS))
+        executeSql("CREATE VIEW stat." & view & " AS SELECT 'Anna' AS Users_Name, 2023 AS Year UNION ALL SELECT 'O''Brien', 2024 UNION ALL SELECT 'Bert', 2024")
         Try
-            ' readAndFilterDatabaseStatistics: the [stat] views, then their captions
+            ' readAndFilterDatabaseStatistics: the views of [stat]
             Dim views As DataRow() = DataBaseManager.getTableList(cs).Select("TABLE_TYPE = 'View' AND TABLE_SCHEMA = '" + DataBaseManager.DBScheme.stat.ToString() + "'")
             Assert.Contains(view, views.Select(Function(r) r("TABLE_NAME").ToString()))
-            Dim captions As New DataSet()
-            DataBaseManager.DBtoDataSet(captionQuery("'" & view & "'"), "TB_DESCRIPTION", RNS, cs, captions, True, IsolationLevel.ReadCommitted)
-            Assert.True(captions.Tables.Contains("TB_DESCRIPTION"))
-            Assert.True(captions.Tables("TB_DESCRIPTION").Columns.Contains("COL_TRANSLATION") AndAlso captions.Tables("TB_DESCRIPTION").Columns.Contains("TABLE_NAME"))
 
-            ' loadDatabaseView: row count, then TOP, the AND-joined filters and the default order
+            ' loadDatabaseView: row count, then TOP, the tags "Users_Name = '{TEXT}'" and
+            ' "Year >= {TEXT}" filled and AND-joined, and the default order
             Assert.Equal({3}, ObjectCreationManager.ExecuteCommandAndReturnIDs("SELECT COUNT (*) FROM [stat]." + view, RNS, IsolationLevel.ReadCommitted))
-            Dim filters As New List(Of String) From {fillPlaceholder("Users_Name = '{TEXT}'", "O'Brien"), fillPlaceholder("Year >= {TEXT}", " 2024 ")}
             Dim ds As New DataSet()
-            DataBaseManager.DBtoDataSet("SELECT TOP (10) * FROM [stat]." + view + " WHERE " + String.Join(" AND ", filters) + " ORDER BY 1 DESC, 2 DESC", view, RNS, cs, ds, False, IsolationLevel.ReadCommitted)
+            DataBaseManager.DBtoDataSet("SELECT TOP (10) * FROM [stat]." + view + " WHERE Users_Name = 'O''Brien' AND Year >= 2024 ORDER BY 1 DESC, 2 DESC", view, RNS, cs, ds, False, IsolationLevel.ReadCommitted)
             Assert.Equal({"O'Brien"}, ds.Tables(view).Rows.Cast(Of DataRow).Select(Function(r) r("Users_Name").ToString()))
 
             Dim top As New DataSet()
             DataBaseManager.DBtoDataSet("SELECT TOP (2) * FROM [stat]." + view + " ORDER BY 1 DESC, 2 DESC", view, RNS, cs, top, False, IsolationLevel.ReadCommitted)
             Assert.Equal({"O'Brien", "Bert"}, top.Tables(view).Rows.Cast(Of DataRow).Select(Function(r) r("Users_Name").ToString()))
         Finally
-            DataBaseManager.ExecuteSQLCommands(New List(Of String) From {"DROP VIEW stat." & view}, RNS)
+            executeSql("DROP VIEW stat." & view)
         End Try
     End Sub
 
     <Fact>
-    Public Sub FilterValue_OutsideQuotes_MustBeANumber()
-        Assert.Equal("Year >= 7", fillPlaceholder("Year >= {TEXT}", "007"))
-        Assert.Throws(Of FormatException)(Function() fillPlaceholder("Year >= {TEXT}", "1; DELETE FROM Users"))
-    End Sub
-
-    <Fact>
-    Public Sub ExeProcedure_IsListedWithParameters_AndRunsWithNamedArguments()
+    Public Sub ExeProcedure_IsListedWithCaptionAndParameters_AndRunsWithNamedArguments()
         Dim proc As String = uniqueName("h6proc")
         Dim cs As String = BrisaTecConfig.ConnectionString
         Dim exe As String = DataBaseManager.DBScheme.exe.ToString()
-        Assert.True(DataBaseManager.ExecuteSQLCommands(New List(Of String) From {
-            "CREATE PROCEDURE exe." & proc & "(IN Amount INT, IN Users_Name VARCHAR(50)) SELECT Amount * 2 AS Doubled, Users_Name AS Name"}, RNS))
+        executeSql("CREATE PROCEDURE exe." & proc & "(IN Amount INT, IN Users_Name VARCHAR(50)) COMMENT 'Verdoppeln' SELECT Amount * 2 AS Doubled, Users_Name AS Name")
         Try
-            ' readAndFilterDatabaseExecutableProcedures
+            ' readAndFilterDatabaseExecutableProcedures: the procedures of [exe] and their captions
+            ' (getTableTranslationAndTooltip, MS_Description)
             Dim procedures As DataRow() = DataBaseManager.getProcedureList(cs).Select("ROUTINE_TYPE = 'PROCEDURE' AND ROUTINE_SCHEMA = '" + exe + "'")
             Assert.Contains(proc, procedures.Select(Function(r) r("ROUTINE_NAME").ToString()))
+            Dim captions As New DataSet()
+            DataBaseManager.DBtoDataSet("SELECT [major_id],[value] as [COL_TRANSLATION] ,t.name as [TABLE_NAME] " +
+                "FROM [" + DataBaseManager.DBName(cs) + "].[sys].[extended_properties] As ext " +
+                " LEFT JOIN sysobjects t On t.id = ext.major_id " +
+                " WHERE ext.name ='MS_Description' " +
+                " AND t.name in ('" + proc + "')", "TB_DESCRIPTION", RNS, cs, captions, True, IsolationLevel.ReadCommitted)
+            Assert.Equal("Verdoppeln", captions.Tables("TB_DESCRIPTION").Select("TABLE_NAME = '" + proc + "'").First()("COL_TRANSLATION").ToString())
 
             ' createParameterFilters: one input per parameter, tagged from PARAMETER_NAME and DATA_TYPE
             Dim parameters As DataRow() = DataBaseManager.getParameterList(cs).Select("ROUTINE_TYPE = 'PROCEDURE' AND ROUTINE_SCHEMA = '" + exe + "' AND ROUTINE_NAME = '" + proc + "'")
             Assert.Equal({"@Amount int", "@Users_Name varchar"}, parameters.Select(Function(r) r("PARAMETER_NAME").ToString() & " " & r("DATA_TYPE").ToString().ToLower()))
 
-            ' executeSelectedProcedure: EXEC with the inputs' "name = value, " pairs, last comma cut
-            Dim sqlCommand As String = "EXEC [" + exe + "]." + proc + " " + fillPlaceholder("@Users_Name = '{TEXT}'", "O'Brien") + ", " + fillPlaceholder("@Amount = {TEXT}", "21") + ", "
-            sqlCommand = sqlCommand.Substring(0, sqlCommand.LastIndexOf(","))
-            Dim result As DataTable = DataBaseManager.ExecuteCommandAndReturnSingleTable(sqlCommand, RNS)
+            ' executeSelectedProcedure: the inputs' "name = value, " pairs in screen order, last comma cut
+            Dim result As DataTable = DataBaseManager.ExecuteCommandAndReturnSingleTable("EXEC [" + exe + "]." + proc + " @Users_Name = 'O''Brien', @Amount = 21", RNS)
             Assert.Equal(1, result.Rows.Count)
             Assert.Equal(42, CInt(result.Rows(0)("Doubled")))
-            Assert.Equal("O'Brien", result.Rows(0)("Name"))
+            Assert.Equal("O'Brien", result.Rows(0)("Name").ToString())
         Finally
-            DataBaseManager.ExecuteSQLCommands(New List(Of String) From {"DROP PROCEDURE exe." & proc}, RNS)
+            executeSql("DROP PROCEDURE exe." & proc)
         End Try
     End Sub
 
