@@ -115,8 +115,9 @@ Public NotInheritable Class SystemOptionsManager
 
 
     Public Shared Function beginEditSystemOptions() As Boolean
-        ' This works on the list already loaded and does not load it itself. It stops at the first
-        ' option whose nested edit fails and returns False; options before it stay in edit.
+        ' Loads the list if no option has been read yet. It stops at the first option whose nested
+        ' edit fails and returns False; options before it stay in edit.
+        InitializeData()
         For Each leSysOpt In _sysOptionsList
             Dim succeeded = leSysOpt.BeginNestedEdit(leSysOpt, False, False)
             If Not succeeded Then

@@ -166,8 +166,13 @@ Public Class StartTests
         Dim importPath As String = "/tmp/" & DatabaseFixture.UniqueName("Artikelliste") & ".xls"
         Dim uncPath As New UNCPath(True) With {.UNCPath = "/tmp/" & DatabaseFixture.UniqueName("Berichte"), .UNCDescription = DatabaseFixture.UniqueName("Report")}
 
-        Assert.NotEqual(importPath, SystemOptionsManager.ArticleImportPath)
+        ' As at the program's start, before the settings window's Loaded begins the edit: no option read yet.
+        For Each name In {"_sysOptionsList", "_isDataInitialized"}
+            Dim field = GetType(SystemOptionsManager).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+            field.SetValue(Nothing, If(field.FieldType Is GetType(Boolean), CObj(False), Nothing))
+        Next
         Assert.True(SystemOptionsManager.beginEditSystemOptions())
+        Assert.NotEqual(importPath, SystemOptionsManager.ArticleImportPath)
         SystemOptionsManager.ArticleImportPath = importPath
         Assert.True(SystemOptionsManager.saveSystemOptions())
         Assert.True(uncPath.Save > 0)
