@@ -39,7 +39,7 @@ CREATE TABLE Article (
     ArticleID INT AUTO_INCREMENT PRIMARY KEY,
     ArticleNo VARCHAR(50), Description VARCHAR(255), Description2 VARCHAR(255),
     ArticleTypeToken VARCHAR(20), IsLotNumberArticle BOOLEAN NOT NULL DEFAULT 0,
-    RetailPrice DECIMAL(18,2),
+    QuantityUnit VARCHAR(20),
     StateID INT, CONSTRAINT FK_Article_StateID FOREIGN KEY (StateID) REFERENCES State (StateID),
     CreateTime DATETIME(3), ModifyTime DATETIME(3), CreatedBy VARCHAR(100), ModifiedBy VARCHAR(100)
 );

@@ -64,6 +64,7 @@ Public Class Article
                 _description = If(IsDBNull(.Item("Description")), String.Empty, .Item("Description"))
                 _articleTypeToken = If(IsDBNull(.Item("ArticleTypeToken")), String.Empty, .Item("ArticleTypeToken"))
                 _stateID = If(IsDBNull(.Item("StateID")), Nothing, .Item("StateID"))
+                _quantityUnit = If(IsDBNull(.Item("QuantityUnit")), String.Empty, .Item("QuantityUnit"))
 
                 AcceptChanges()
             End With
@@ -241,6 +242,57 @@ Public Class Article
         End Get
     End Property
 
+    Private _quantityUnit As String = String.Empty
+    ''' <summary>
+    ''' The unit the stock is counted in (column "Einheit" of the inventory list).
+    ''' </summary>
+    Public Property quantityUnit As String
+        Get
+            Return _quantityUnit
+        End Get
+        Set(value As String)
+            If Not Object.Equals(_quantityUnit, value) Then
+                _quantityUnit = value
+                OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(quantityUnit)))
+            End If
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The German name of this article's type (column "Artikelgruppe" of the inventory list).
+    ''' </summary>
+    Public ReadOnly Property articleTypeTranslated As String
+        Get
+            Return Article.articleTypeTranslated(articleTypeToken)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Last change of the article, as the inventory list shows it.
+    ''' </summary>
+    Public ReadOnly Property lastChangedFormatted As String
+        Get
+            Return modifyTime.ToString("dd.MM.yyyy HH:mm")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The colour of the article's state behind its number in the inventory list; transparent for
+    ''' a state without colour.
+    ''' </summary>
+    Public ReadOnly Property articleStateTranslatedBackgroundBrush As System.Windows.Media.Brush
+        Get
+            If Not IsNothing(state) AndAlso state.hasColor Then Return state.stateColorBrush
+            Return System.Windows.Media.Brushes.Transparent
+        End Get
+    End Property
+
+    Public ReadOnly Property articleStateTranslatedForegroundBrush As System.Windows.Media.Brush
+        Get
+            Return System.Windows.Media.Brushes.Black
+        End Get
+    End Property
+
 #End Region
 
 #Region "Shared helpers"
@@ -249,14 +301,16 @@ Public Class Article
     ''' The German name of an article type token, from the Description of the matching
     ''' ObjectType.ArticleTypes member: "L" gives "Chargen". An unknown token is returned as it is.
     ''' </summary>
-    Public Shared Function articleTypeTranslated(token As String) As String
-        For Each articleType As ObjectType.ArticleTypes In [Enum].GetValues(GetType(ObjectType.ArticleTypes))
-            If Not String.IsNullOrEmpty(token) AndAlso String.Equals(ObjectType.getArticleTypeToken(articleType), token, StringComparison.OrdinalIgnoreCase) Then
-                Return articleType.GetDescription()
-            End If
-        Next
-        Return token
-    End Function
+    Public Shared ReadOnly Property articleTypeTranslated(token As String) As String
+        Get
+            For Each articleType As ObjectType.ArticleTypes In [Enum].GetValues(GetType(ObjectType.ArticleTypes))
+                If Not String.IsNullOrEmpty(token) AndAlso String.Equals(ObjectType.getArticleTypeToken(articleType), token, StringComparison.OrdinalIgnoreCase) Then
+                    Return articleType.GetDescription()
+                End If
+            Next
+            Return token
+        End Get
+    End Property
 
     ''' <summary>
     ''' The type token for a type text: the token letter itself, the German type name
