@@ -330,6 +330,7 @@ Public Class State
                                 ' every state it has to create, so a missing default state is
                                 ' written to the database on first request.
                                 tmpState.Save()
+                                If tmpState.ID.HasValue Then _stateList?.Add(tmpState)
                             Else
                                 ' update
                                 tmpState.BeginEdit(tmpState)
@@ -349,6 +350,7 @@ Public Class State
                             tmpState.groupOrder = stateEnum
 
                             tmpState.Save()
+                            If tmpState.ID.HasValue Then _stateList?.Add(tmpState)
                         End If
 
                     End If

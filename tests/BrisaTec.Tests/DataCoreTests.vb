@@ -149,4 +149,17 @@ Public Class DataCoreTests
         Assert.Equal(rotation.ID, lot.incomingStockRotationID)
     End Sub
 
+    ''' <summary>
+    ''' A default state missing from the database is made on first request, and later requests in the
+    ''' same run find that one (a location's deleted state must be the state the lists filter by).
+    ''' </summary>
+    <Fact>
+    Public Sub GetState_MadeOnFirstRequest_IsTheSameStateLater()
+        Dim group As String = DatabaseFixture.UniqueName("Grp")
+        Dim made As State = State.getState(State.DefaultStates.Deleted, group)
+
+        Assert.True(made.ID.HasValue)
+        Assert.Equal(made.ID, State.getState(State.DefaultStates.Deleted, group).ID)
+    End Sub
+
 End Class
