@@ -284,6 +284,27 @@ Public Class StockJobsTests
     End Sub
 
     <Fact>
+    Public Sub DeletingAnEmptyLocation_HidesItUntilItIsRestored()
+        Dim location As New StockLocation(True)
+        location.BeginEdit(location)
+        location.description = DatabaseFixture.UniqueName("LOC")
+        location.state = State.getState(State.DefaultStates.None, "StockLocation")
+        Assert.True(location.Save > 0)
+
+        ' Job 32: UCTabStockTaking.toggleDeleteStockLocation, delete and then restore.
+        location.BeginEdit(location)
+        location.state = State.getState(State.DefaultStates.Deleted, location.GetType.Name)
+        Assert.True(location.Save > 0)
+        Assert.True(fromDB(Of StockLocation)(location.ID).inDeletedState)
+        Assert.Null(AlraVex.getUnDeletedStockLocation(location.ID.Value))
+
+        location.BeginEdit(location)
+        location.state = State.getState(State.DefaultStates.None, location.GetType.Name)
+        Assert.True(location.Save > 0)
+        Assert.NotNull(AlraVex.getUnDeletedStockLocation(location.ID.Value))
+    End Sub
+
+    <Fact>
     Public Sub LotNumberCheck_AcceptsLNumbersAndRejectsMalformedOnes()
         Assert.Equal("", ArticleLotNumber.checkIsValidLotNumber("LB123"))
         Assert.Equal("", ArticleLotNumber.checkIsValidLotNumber("lb123"))
