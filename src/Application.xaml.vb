@@ -42,8 +42,8 @@ Class Application
 
     ''' <summary>
     ''' The culture is set before the new frmMain is built so the window picks up the language. The
-    ''' new window is shown before the old one closes, since with the default shutdown mode closing
-    ''' the last window ends the application.
+    ''' new window becomes the main window before the old one closes, since closing the main window
+    ''' ends the application (ShutdownMode OnMainWindowClose).
     ''' </summary>
     Public Shared Sub ChangeUICulture(languageCode As String)
         Try

@@ -62,8 +62,9 @@ Namespace Configs
         ''' <summary>
         ''' Reads the user's config file into the config class. Without reload, a namespace that is
         ''' already loaded is left as it is. A missing file keeps the defaults (isDefaultConfig stays
-        ''' True); a file that was read clears isDefaultConfig. Raises configInitialized on the first
-        ''' load and configChanged on a reload. Returns True when a file was read.
+        ''' True) and leaves the namespace not loaded, so that the first start opens the settings; a
+        ''' file that was read clears isDefaultConfig and marks it loaded. Raises configInitialized on
+        ''' the first load and configChanged on a reload. Returns True when a file was read.
         ''' </summary>
         Public Shared Function loadConfig(ByVal rns As String, ByVal reload As Boolean) As Boolean
             If Not reload AndAlso confIsInitialized.ContainsKey(rns) AndAlso confIsInitialized(rns) Then
@@ -85,7 +86,7 @@ Namespace Configs
             Catch ex As Exception
                 LogManager.logError(ex, "Die Konfiguration " & getConfigFile(rns) & " konnte nicht gelesen werden.", True, False)
             End Try
-            confIsInitialized(rns) = True
+            confIsInitialized(rns) = fileRead
             If reload Then
                 RaiseEvent configChanged()
             Else

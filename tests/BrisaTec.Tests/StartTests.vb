@@ -15,8 +15,9 @@ Public Class StartTests
     Private Const RNS As String = DatabaseFixture.RootNameSpace
 
     ''' <summary>
-    ''' The first start finds no config file and keeps the defaults; settings saved with saveConfig
-    ''' are what the next start loads.
+    ''' The first start finds no config file, keeps the defaults and leaves the namespace not loaded
+    ''' (so that frmMain.InitBase opens the settings); settings saved with saveConfig are what the
+    ''' next start loads.
     ''' </summary>
     <Fact>
     Public Sub Config_SavedAndLoaded_GivesTheSameSettings()
@@ -28,8 +29,9 @@ Public Class StartTests
         Try
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), DatabaseFixture.UniqueName("BrisaTecConfig"))).FullName)
             BrisaTecConfig.isDefaultConfig = True
-            Assert.False(ConfigManager.loadConfig(RNS, True))
+            Assert.False(ConfigManager.loadConfig(RNS, False))
             Assert.True(BrisaTecConfig.isDefaultConfig)
+            Assert.False(ConfigManager.confIsInitialized(RNS))
 
             BrisaTecConfig.LanguageCode = "cs-CZ"
             BrisaTecConfig.FontSize = 17
@@ -44,6 +46,7 @@ Public Class StartTests
             Assert.Equal("cs-CZ", BrisaTecConfig.LanguageCode)
             Assert.Equal(17, BrisaTecConfig.FontSize)
             Assert.False(BrisaTecConfig.isDefaultConfig)
+            Assert.True(ConfigManager.confIsInitialized(RNS))
             Assert.Equal(connectionString, ConfigManager.getConfig(RNS).IConnectionString)
         Finally
             BrisaTecConfig.ConnectionString = connectionString
@@ -55,11 +58,22 @@ Public Class StartTests
     End Sub
 
     ''' <summary>
-    ''' The status bar text of InitBase comes from the embedded German resources.
+    ''' The status bar text of InitBase comes from the embedded German resources, and in the
+    ''' languages of the EN and CZ buttons (Application.ChangeUICulture) from their satellites.
     ''' </summary>
     <Fact>
     Public Sub Resources_AreReadFromTheAssembly()
-        Assert.Equal("Lade Datenbank...", Global.BrisaTec.My.Resources.Resources.Messages_Loading_Database)
+        Dim savedCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentUICulture
+        Try
+            Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("de-DE")
+            Assert.Equal("Lade Datenbank...", Global.BrisaTec.My.Resources.Resources.Messages_Loading_Database)
+            Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("en-US")
+            Assert.Equal("Loading database...", Global.BrisaTec.My.Resources.Resources.Messages_Loading_Database)
+            Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("cs-CZ")
+            Assert.Equal("Načítání databáze...", Global.BrisaTec.My.Resources.Resources.Messages_Loading_Database)
+        Finally
+            Threading.Thread.CurrentThread.CurrentUICulture = savedCulture
+        End Try
     End Sub
 
     <Fact>
