@@ -153,7 +153,8 @@ Partial Public MustInherit Class BaseDB
 	''' <summary>
 	''' The ID for the column of a referenced object. If the object's own ID property holds another
 	''' ID, the ID property wins (the reference was changed by ID). A reference to
-	''' an object being written right now gets its ID once that object has one.
+	''' an object being written right now gets its ID once that object has one. An unmodified
+	''' object without ID (a placeholder) is no new reference: the column keeps idValue.
 	''' </summary>
 	Private Function referencedID(obj As BaseClassData, columnName As String, idValue As Object, referenced As BaseClassData, hasIDProperty As Boolean) As Object
 		If hasIDProperty AndAlso referenced.ID.HasValue AndAlso Not IsNothing(idValue) AndAlso Not IsDBNull(idValue) AndAlso Not Object.Equals(idValue, referenced.ID.Value) Then Return idValue
@@ -161,6 +162,7 @@ Partial Public MustInherit Class BaseDB
 			If Not referenced.ID.HasValue Then pendingReferences.Add(Tuple.Create(obj, columnName, referenced))
 			Return referenced.ID
 		End If
+		If Not referenced.ID.HasValue AndAlso Not referenced.isModified Then Return idValue
 		' No calling object is passed: writingObjects already stops a save loop, and the referenced
 		' object keeps its own referencedTable/referencedID.
 		Dim newID As Integer? = getID(referenced, False)

@@ -4,7 +4,8 @@ Imports System.Windows.Controls
 ''' <summary>
 ''' Column sets for data grids that generate their columns. A grid given a list through
 ''' AutoGenerateColumnForMemberNames generates columns only for the members named in the list
-''' (UCTabGoodsRelease.xaml).
+''' (UCTabGoodsRelease.xaml). The generated columns are read-only: the grid's edits would change
+''' only the cached objects (a pallet is released through btnRelease).
 ''' </summary>
 Public Class DatagridConfigurations
 
@@ -40,6 +41,7 @@ Public Class DatagridConfigurations
         If Not IsNothing(memberNames) AndAlso Not memberNames.Contains(e.PropertyName) Then
             e.Cancel = True
         End If
+        e.Column.IsReadOnly = True
     End Sub
 
 End Class

@@ -210,16 +210,16 @@ Public Class UCTabStockTaking
         Try
             If isInit Then Exit Sub
             If Not IsNothing(baseStockLocation) Then
+                Dim tmpQuantity As Decimal = 0
+                Try
+                    tmpQuantity = Decimal.Parse(txtQuantity.Text)
+                Catch ex As Exception
+                    Throw New Exception("Wert in Stückzahl nicht lesbar.")
+                End Try
+                baseStockLocation.quantity = tmpQuantity
 
                 If baseStockLocation.isModified Then
                     Dim stockRot As StockRotation = createStockTakingStockRotation(baseStockLocation)
-                    Dim tmpQuantity As Decimal = 0
-                    Try
-                        tmpQuantity = Decimal.Parse(txtQuantity.Text)
-                    Catch ex As Exception
-                        Throw New Exception("Wert in Stückzahl nicht lesbar.")
-                    End Try
-                    baseStockLocation.quantity = tmpQuantity
 
                     If baseStockLocation.quantity > baseStockLocation.previousQuantity Then
                         stockRot.amount = 1

@@ -68,6 +68,25 @@ Public Class DataCoreTests
         Assert.False(location.isModified)
     End Sub
 
+    ''' <summary>
+    ''' A location read from a row keeps an ID-less State until its state is read; saving a change
+    ''' must keep its StateID, else getUnDeletedStockLocation no longer finds it (jobs 17, 24, 30).
+    ''' </summary>
+    <Fact>
+    Public Sub Save_LocationWhoseStateWasNotRead_KeepsItsStateID()
+        Dim location As StockLocation = newStockLocation(DatabaseFixture.UniqueName("Loc"))
+        location.Save()
+        Dim stateID As Integer? = location.stateID
+
+        Dim loaded As StockLocation = readFromDataBase(Of StockLocation)(location.ID)
+        loaded.BeginEdit(loaded)
+        loaded.quantity = 3
+        Assert.Equal(location.ID, loaded.Save())
+
+        Assert.Equal(stateID, readFromDataBase(Of StockLocation)(location.ID).stateID)
+        Assert.NotNull(AlraVex.getUnDeletedStockLocation(location.ID.Value))
+    End Sub
+
     <Fact>
     Public Sub Save_WithoutChangesOrInvalid_WritesNothing()
         Dim location As StockLocation = newStockLocation(DatabaseFixture.UniqueName("Loc"))

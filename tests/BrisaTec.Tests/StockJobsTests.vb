@@ -220,8 +220,9 @@ Public Class StockJobsTests
 
         ' Job 30: UCTabStockTaking.btnEditQuantity/btnSaveStockLocation with 45 counted.
         location.BeginEdit(location)
+        location.quantity = Decimal.Parse("45")
+        Assert.True(location.isModified)
         Dim correction = stockTakingRotation(location)
-        location.quantity = 45
         correction.amount = If(location.quantity > location.previousQuantity, 1, If(location.quantity < location.previousQuantity, -1, 0))
         correction.quantity = Math.Abs(location.quantity - location.previousQuantity)
         Assert.True(BaseClassData.SaveObjects(New List(Of BaseClassData) From {correction, location}, False))
