@@ -131,3 +131,27 @@ INSERT INTO State (StateText, StateGroup, GroupOrder, CreateTime, ModifyTime, Cr
     ('IncomingToProduction', 'StockRotation', 2, NOW(3), NOW(3), 'setup'),
     ('ProductionReturn', 'StockRotation', 3, NOW(3), NOW(3), 'setup'),
     ('StockTaking', 'StockRotation', 4, NOW(3), NOW(3), 'setup');
+
+-- The statistics tab's view in [stat] and procedure in [exe] (names without "_": the tab's tree reads
+-- the part before one as a group), with their captions as SQL Server keeps them in its extended
+-- properties: here the table extended_properties that stubs/mariadb-setup.sh creates.
+CREATE OR REPLACE VIEW stat.StockPerLocation AS
+    SELECT l.Description AS Location, a.ArticleNo, a.Description, n.LotNumber, l.Stock
+    FROM dbo.StockLocation l JOIN dbo.Article a ON a.ArticleID = l.ArticleID
+    LEFT JOIN dbo.ArticleLotNumber n ON n.ArticleLotNumberID = l.ArticleLotNumberID;
+
+CREATE OR REPLACE PROCEDURE exe.StockMovements(IN ArticleNo VARCHAR(50), IN DateFrom DATETIME, IN DateTo DATETIME)
+    SELECT r.CreateTime, a.ArticleNo, a.Description, n.LotNumber, s.StateText, r.Amount, r.CreatedBy
+    FROM dbo.StockRotation r JOIN dbo.Article a ON a.ArticleID = r.ArticleID
+    LEFT JOIN dbo.ArticleLotNumber n ON n.ArticleLotNumberID = r.ArticleLotNumberID
+    LEFT JOIN dbo.State s ON s.StateID = r.StateID
+    WHERE a.ArticleNo = ArticleNo AND r.CreateTime >= DateFrom AND r.CreateTime < DateTo + INTERVAL 1 DAY;
+
+INSERT INTO extended_properties (SchemaName, ObjectName, MinorName, Name, Value) VALUES
+    ('stat', 'StockPerLocation', '', 'MS_Description', 'Lagerbestand je Lagerplatz'),
+    ('stat', 'StockPerLocation', '', 'MS_Tooltip', 'Bestand jedes Lagerplatzes mit Artikel und Charge'),
+    ('exe', 'StockMovements', '', 'MS_Description', 'Lagerbewegungen eines Artikels'),
+    ('exe', 'StockMovements', '', 'MS_Tooltip', 'Zu- und Abgänge eines Artikels zwischen zwei Daten'),
+    ('exe', 'StockMovements', '@ArticleNo', 'MS_Description', 'Artikel-Nr.'),
+    ('exe', 'StockMovements', '@DateFrom', 'MS_Description', 'Von'),
+    ('exe', 'StockMovements', '@DateTo', 'MS_Description', 'Bis');

@@ -29,10 +29,11 @@ Public Class ValueToken
     Public Property operandNumber As Integer
 
     ''' <summary>
-    ''' The quoted text, or the number for an unquoted one.
+    ''' The text in its quotes, or the number for an unquoted one. A doubled quote splits a text into
+    ''' two tokens, which written one after the other give it back: 'O''Brien'.
     ''' </summary>
     Public Overrides Function ToString() As String
-        Return If(IsNothing(operandValue), operandNumber.ToString(), operandValue)
+        Return If(IsNothing(operandValue), operandNumber.ToString(), "'" & operandValue & "'")
     End Function
 End Class
 
@@ -60,6 +61,10 @@ End Class
 <Serializable>
 Public Class BooleanValueToken
     Inherits ValueToken
+
+    Public Overrides Function ToString() As String
+        Return operandValue
+    End Function
 End Class
 
 <Serializable>
@@ -140,6 +145,24 @@ Public Class SmallerToken
 
     Public Overrides Function ToString() As String
         Return "<"
+    End Function
+End Class
+
+<Serializable>
+Public Class BiggerOrEqualToken
+    Inherits BiggerToken
+
+    Public Overrides Function ToString() As String
+        Return ">="
+    End Function
+End Class
+
+<Serializable>
+Public Class SmallerOrEqualToken
+    Inherits SmallerToken
+
+    Public Overrides Function ToString() As String
+        Return "<="
     End Function
 End Class
 

@@ -52,10 +52,20 @@ Public Class Tokenizer
                 Case "<"c
                     tokens.Add(New SmallerToken())
                     _reader.Read()
+                    ' Followed by = it is one operator: "<=".
+                    If ChrW(_reader.Peek()) = "="c Then
+                        tokens(tokens.Count - 1) = New SmallerOrEqualToken()
+                        _reader.Read()
+                    End If
 
                 Case ">"c
                     tokens.Add(New BiggerToken())
                     _reader.Read()
+                    ' Followed by = it is one operator: ">=".
+                    If ChrW(_reader.Peek()) = "="c Then
+                        tokens(tokens.Count - 1) = New BiggerOrEqualToken()
+                        _reader.Read()
+                    End If
 
                 ' A quoted value runs to the next quote, spaces included, with no escape sequence.
                 ' A missing closing quote takes the rest of the text, and the Read below then does

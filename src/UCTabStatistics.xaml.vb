@@ -1196,6 +1196,8 @@ Public Class UCTabStatistics
 
                     'save filterdescription for printing
                     printFilter = String.Join(" AND ", filtersToApply)
+                Else
+                    printFilter = ""
                 End If
 
                 'apply newly defined orderby SQL
@@ -1329,8 +1331,8 @@ Public Class UCTabStatistics
                             End If
                         End If
 
-                        If TypeOf UICtrl Is StackPanel AndAlso Equals(UICtrl, spPrintOptions) Then
-                            CType(UICtrl, StackPanel).Visibility = Visibility.Visible
+                        If Equals(activeSender, dgDatabaseView) Then
+                            spPrintOptions.Visibility = Visibility.Visible
                         End If
 
                     Next

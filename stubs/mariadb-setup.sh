@@ -57,6 +57,11 @@ done
 SUM=$(sha256sum db/schema.sql | cut -d' ' -f1)
 if [ "$($SUDO cat "$STAMP" 2>/dev/null)" != "$SUM" ] || [ -z "$(sql -N -e "SHOW TABLES FROM dbo LIKE 'users'")" ]; then
     sql -e "DROP DATABASE dbo; CREATE DATABASE dbo"
+    # SQL Server's extended properties (MS_Description, MS_Tooltip) of an object, or of its column or
+    # parameter (MinorName, '' for the object itself): MariaDB keeps none for a view or a parameter, so
+    # they live in this table, which db/schema.sql fills and TSqlRewriter.vb reads.
+    sql dbo -e "CREATE TABLE extended_properties (SchemaName VARCHAR(64) NOT NULL, ObjectName VARCHAR(64) NOT NULL,
+        MinorName VARCHAR(128) NOT NULL DEFAULT '', Name VARCHAR(128) NOT NULL, Value VARCHAR(4000))"
     sql dbo < db/schema.sql
     echo "$SUM" | $SUDO tee "$STAMP" >/dev/null
 fi

@@ -24,9 +24,7 @@ Namespace System.Data.SqlClient
             If sql.Contains("INNER JOIN  syscolumns c") Then Return ColumnCaptions()
             If sql.Contains("INNER JOIN  sys.parameters c") Then Return ParameterCaptions()
             Dim captions As Match = ExtendedPropertiesPattern.Match(sql)
-            If captions.Success Then Return ObjectCaptions(captions.Groups(1).Value, captions.Groups(2).Value)
-            Dim execMatch As Match = ExecPattern.Match(sql)
-            If execMatch.Success Then Return ProcedureCall(execMatch, command)
+            If captions.Success Then Return ObjectCaptions(captions.Groups(1).Value, captions.Groups(2).Value, command)
 
             sql = LimitForTop(sql)
             sql = Regex.Replace(sql, "\bSCOPE_IDENTITY\s*\(\s*\)", "LAST_INSERT_ID()", RegexOptions.IgnoreCase)
@@ -41,6 +39,9 @@ Namespace System.Data.SqlClient
                                                                     If(m.Groups(4).Success, CInt(m.Groups(4).Value), 0),
                                                                     If(m.Groups(5).Success, m.Groups(5).Value, "00"),
                                                                     If(m.Groups(6).Success, m.Groups(6).Value, "00")))
+            ' EXEC after the date swap, so that its arguments get it too.
+            Dim execMatch As Match = ExecPattern.Match(sql)
+            If execMatch.Success Then Return ProcedureCall(execMatch, command)
             Return sql
         End Function
 
@@ -94,38 +95,47 @@ Namespace System.Data.SqlClient
         End Function
 
         ''' <summary>DataBaseManager.getParameterList: the procedure parameters with the same columns,
-        ''' their names with SQL Server's @.</summary>
+        ''' their names with SQL Server's @ and a BOOLEAN (tinyint(1)) as SQL Server's bit.</summary>
         Private Function ProcedureParameters() As String
-            Return "SELECT R.ROUTINE_NAME, R.ROUTINE_TYPE, R.ROUTINE_SCHEMA, CONCAT('@', P.PARAMETER_NAME) AS PARAMETER_NAME, P.DATA_TYPE, " &
+            Return "SELECT R.ROUTINE_NAME, R.ROUTINE_TYPE, R.ROUTINE_SCHEMA, CONCAT('@', P.PARAMETER_NAME) AS PARAMETER_NAME, " &
+                   "IF(P.DTD_IDENTIFIER = 'tinyint(1)', 'bit', P.DATA_TYPE) AS DATA_TYPE, " &
                    "P.CHARACTER_MAXIMUM_LENGTH, P.NUMERIC_PRECISION, IF(P.NUMERIC_PRECISION IS NULL, NULL, 10) AS NUMERIC_PRECISION_RADIX, " &
                    "P.NUMERIC_SCALE FROM INFORMATION_SCHEMA.PARAMETERS P JOIN INFORMATION_SCHEMA.ROUTINES R " &
                    "ON P.SPECIFIC_SCHEMA = R.ROUTINE_SCHEMA AND P.SPECIFIC_NAME = R.SPECIFIC_NAME WHERE P.PARAMETER_NAME IS NOT NULL"
         End Function
 
         ''' <summary>GermanDictionary's column captions (MS_Description of columns): the column
-        ''' comments.</summary>
+        ''' comments, then those kept in dbo.extended_properties (a view's columns have no comment).</summary>
         Private Function ColumnCaptions() As String
             Return "SELECT C.TABLE_NAME AS [table], C.TABLE_SCHEMA AS table_scheme, " &
                    "IF(T.TABLE_TYPE = 'VIEW' OR T.TABLE_COMMENT = '', NULL, T.TABLE_COMMENT) AS table_desc, " &
                    "C.COLUMN_NAME AS [column], C.COLUMN_COMMENT AS column_desc FROM INFORMATION_SCHEMA.COLUMNS C " &
                    "JOIN INFORMATION_SCHEMA.TABLES T ON T.TABLE_SCHEMA = C.TABLE_SCHEMA AND T.TABLE_NAME = C.TABLE_NAME " &
-                   "WHERE C.TABLE_SCHEMA IN " & SCHEMAS & " AND C.COLUMN_COMMENT <> ''"
+                   "WHERE C.TABLE_SCHEMA IN " & SCHEMAS & " AND C.COLUMN_COMMENT <> ''" &
+                   " UNION ALL SELECT E.ObjectName, E.SchemaName, T.Value, E.MinorName, E.Value FROM dbo.extended_properties E " &
+                   "LEFT JOIN dbo.extended_properties T ON T.SchemaName = E.SchemaName AND T.ObjectName = E.ObjectName " &
+                   "AND T.MinorName = '' AND T.Name = 'MS_Description' WHERE E.Name = 'MS_Description' AND E.MinorName <> ''"
         End Function
 
         ''' <summary>UCTabStatistics' parameter captions: MariaDB keeps no comment for a parameter, so
-        ''' no parameter has one, as when none is set on SQL Server.</summary>
+        ''' they are the MS_Description rows of dbo.extended_properties named by the parameter.</summary>
         Private Function ParameterCaptions() As String
             Return "SELECT R.ROUTINE_NAME AS table_Name, R.ROUTINE_SCHEMA AS table_scheme, R.ROUTINE_COMMENT AS table_desc, " &
-                   "CONCAT('@', P.PARAMETER_NAME) AS param_name, CAST(NULL AS CHAR) AS param_desc FROM INFORMATION_SCHEMA.PARAMETERS P " &
-                   "JOIN INFORMATION_SCHEMA.ROUTINES R ON P.SPECIFIC_SCHEMA = R.ROUTINE_SCHEMA AND P.SPECIFIC_NAME = R.SPECIFIC_NAME WHERE 1 = 0"
+                   "CONCAT('@', P.PARAMETER_NAME) AS param_name, E.Value AS param_desc FROM INFORMATION_SCHEMA.PARAMETERS P " &
+                   "JOIN INFORMATION_SCHEMA.ROUTINES R ON P.SPECIFIC_SCHEMA = R.ROUTINE_SCHEMA AND P.SPECIFIC_NAME = R.SPECIFIC_NAME " &
+                   "JOIN dbo.extended_properties E ON E.SchemaName = R.ROUTINE_SCHEMA AND E.ObjectName = R.ROUTINE_NAME " &
+                   "AND E.MinorName = CONCAT('@', P.PARAMETER_NAME) AND E.Name = 'MS_Description'"
         End Function
 
-        ''' <summary>UCTabStatistics' captions of views and procedures: MS_Description is the table or
-        ''' routine comment (MariaDB keeps none for a view); there is no second comment for
-        ''' MS_Tooltip.</summary>
-        Private Function ObjectCaptions(propertyName As String, nameList As String) As String
+        ''' <summary>UCTabStatistics' captions of views and procedures: the object's own rows of
+        ''' dbo.extended_properties with that property, then for MS_Description the table or routine
+        ''' comment (MariaDB keeps none for a view); there is no second comment for MS_Tooltip.</summary>
+        Private Function ObjectCaptions(propertyName As String, nameList As String, command As MySqlCommand) As String
             Dim none As String = If(propertyName.Equals("MS_Description", StringComparison.OrdinalIgnoreCase), "", " AND 1 = 0")
-            Return "SELECT 0 AS major_id, TABLE_COMMENT AS COL_TRANSLATION, TABLE_NAME FROM INFORMATION_SCHEMA.TABLES " &
+            command.Parameters.AddWithValue("@propertyName", propertyName)
+            Return "SELECT 0 AS major_id, Value AS COL_TRANSLATION, ObjectName AS TABLE_NAME FROM dbo.extended_properties " &
+                   "WHERE MinorName = '' AND Name = @propertyName AND ObjectName IN (" & nameList & ")" &
+                   " UNION ALL SELECT 0, TABLE_COMMENT, TABLE_NAME FROM INFORMATION_SCHEMA.TABLES " &
                    "WHERE TABLE_SCHEMA IN " & SCHEMAS & " AND TABLE_TYPE <> 'VIEW' AND TABLE_COMMENT <> '' AND TABLE_NAME IN (" & nameList & ")" & none &
                    " UNION ALL SELECT 0, ROUTINE_COMMENT, ROUTINE_NAME FROM INFORMATION_SCHEMA.ROUTINES " &
                    "WHERE ROUTINE_SCHEMA IN " & SCHEMAS & " AND ROUTINE_COMMENT <> '' AND ROUTINE_NAME IN (" & nameList & ")" & none

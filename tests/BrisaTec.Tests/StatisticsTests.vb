@@ -30,6 +30,17 @@ Public Class StatisticsTests
         End Try
     End Sub
 
+    ''' <summary>getTableTranslationAndTooltip's caption query for one view or procedure.</summary>
+    Private Shared Function objectCaption(propertyName As String, name As String) As String
+        Dim captions As New DataSet()
+        DataBaseManager.DBtoDataSet("SELECT [major_id],[value] as [COL_TRANSLATION] ,t.name as [TABLE_NAME] " +
+            "FROM [" + DataBaseManager.DBName(BrisaTecConfig.ConnectionString) + "].[sys].[extended_properties] As ext " +
+            " LEFT JOIN sysobjects t On t.id = ext.major_id " +
+            " WHERE ext.name ='" + propertyName + "' " +
+            " AND t.name in ('" + name + "')", "TB_DESCRIPTION", RNS, BrisaTecConfig.ConnectionString, captions, True, IsolationLevel.ReadCommitted)
+        Return captions.Tables("TB_DESCRIPTION").Select("TABLE_NAME = '" + name + "'").First()("COL_TRANSLATION").ToString()
+    End Function
+
     <Fact>
     Public Sub StatView_IsListed_Counted_AndLoadedWithFilterTopAndOrder()
         Dim view As String = uniqueName("h6view")
@@ -60,42 +71,67 @@ Public Class StatisticsTests
         Dim proc As String = uniqueName("h6proc")
         Dim cs As String = BrisaTecConfig.ConnectionString
         Dim exe As String = DataBaseManager.DBScheme.exe.ToString()
-        executeSql("CREATE PROCEDURE exe." & proc & "(IN Amount INT, IN Users_Name VARCHAR(50)) COMMENT 'Verdoppeln' SELECT Amount * 2 AS Doubled, Users_Name AS Name")
+        executeSql("CREATE PROCEDURE exe." & proc & "(IN Amount INT, IN Users_Name VARCHAR(50), IN Locked BOOLEAN, IN Datum DATETIME) COMMENT 'Verdoppeln' SELECT Amount * 2 AS Doubled, Users_Name AS Name, Locked, Datum")
         Try
             ' readAndFilterDatabaseExecutableProcedures: the procedures of [exe] and their captions
             ' (getTableTranslationAndTooltip, MS_Description)
             Dim procedures As DataRow() = DataBaseManager.getProcedureList(cs).Select("ROUTINE_TYPE = 'PROCEDURE' AND ROUTINE_SCHEMA = '" + exe + "'")
             Assert.Contains(proc, procedures.Select(Function(r) r("ROUTINE_NAME").ToString()))
-            Dim captions As New DataSet()
-            DataBaseManager.DBtoDataSet("SELECT [major_id],[value] as [COL_TRANSLATION] ,t.name as [TABLE_NAME] " +
-                "FROM [" + DataBaseManager.DBName(cs) + "].[sys].[extended_properties] As ext " +
-                " LEFT JOIN sysobjects t On t.id = ext.major_id " +
-                " WHERE ext.name ='MS_Description' " +
-                " AND t.name in ('" + proc + "')", "TB_DESCRIPTION", RNS, cs, captions, True, IsolationLevel.ReadCommitted)
-            Assert.Equal("Verdoppeln", captions.Tables("TB_DESCRIPTION").Select("TABLE_NAME = '" + proc + "'").First()("COL_TRANSLATION").ToString())
+            Assert.Equal("Verdoppeln", objectCaption("MS_Description", proc))
 
             ' createParameterFilters: one input per parameter, tagged from PARAMETER_NAME and DATA_TYPE
+            ' (a check box for bit)
             Dim parameters As DataRow() = DataBaseManager.getParameterList(cs).Select("ROUTINE_TYPE = 'PROCEDURE' AND ROUTINE_SCHEMA = '" + exe + "' AND ROUTINE_NAME = '" + proc + "'")
-            Assert.Equal({"@Amount int", "@Users_Name varchar"}, parameters.Select(Function(r) r("PARAMETER_NAME").ToString() & " " & r("DATA_TYPE").ToString().ToLower()))
+            Assert.Equal({"@Amount int", "@Users_Name varchar", "@Locked bit", "@Datum datetime"}, parameters.Select(Function(r) r("PARAMETER_NAME").ToString() & " " & r("DATA_TYPE").ToString().ToLower()))
 
             ' executeSelectedProcedure: the inputs' "name = value, " pairs in screen order, last comma cut
-            Dim result As DataTable = DataBaseManager.ExecuteCommandAndReturnSingleTable("EXEC [" + exe + "]." + proc + " @Users_Name = 'O''Brien', @Amount = 21", RNS)
+            ' (the check box's 'true', a date typed into its text box)
+            Dim result As DataTable = DataBaseManager.ExecuteCommandAndReturnSingleTable("EXEC [" + exe + "]." + proc + " @Users_Name = 'O''Brien', @Amount = 21, @Locked = 'true', @Datum = '15.03.2024'", RNS)
             Assert.Equal(1, result.Rows.Count)
             Assert.Equal(42, CInt(result.Rows(0)("Doubled")))
             Assert.Equal("O'Brien", result.Rows(0)("Name").ToString())
+            Assert.True(CBool(result.Rows(0)("Locked")))
+            Assert.Equal(New Date(2024, 3, 15), CDate(result.Rows(0)("Datum")))
         Finally
             executeSql("DROP PROCEDURE exe." & proc)
         End Try
     End Sub
 
     <Fact>
-    Public Sub PrintFilter_IsSplitIntoFieldCompareValueAndOperandTokens()
-        Dim tokens As List(Of Token) = New Tokenizer("Users_Name = 'O Brien' AND Year > 2023 OR ArticleGroup like '%A%'").Tokenize().ToList()
+    Public Sub SchemaStatViewAndExeProcedure_HaveTheirSeededCaptions()
+        ' db/schema.sql's view as the tree lists and captions it, and a parameter of its procedure as
+        ' createParameterFilters captions it
+        Dim cs As String = BrisaTecConfig.ConnectionString
+        Dim view As String = DataBaseManager.getTableList(cs).Select("TABLE_TYPE = 'View' AND TABLE_SCHEMA = 'stat' AND TABLE_NAME = 'StockPerLocation'").Single()("TABLE_NAME")
+        Assert.Equal("Lagerbestand je Lagerplatz", objectCaption("MS_Description", view))
+        Assert.Equal("Bestand jedes Lagerplatzes mit Artikel und Charge", objectCaption("MS_Tooltip", view))
 
-        Assert.Equal({GetType(FieldToken), GetType(EqualsToken), GetType(ValueToken), GetType(AndToken),
-                      GetType(FieldToken), GetType(BiggerToken), GetType(ValueToken), GetType(OrToken),
-                      GetType(FieldToken), GetType(ContainsToken), GetType(ValueToken)}, tokens.Select(Function(t) t.GetType()))
-        Assert.Equal("Users_Name = O Brien AND Year > 2023 OR ArticleGroup LIKE %A%", String.Join(" ", tokens))
+        Dim parameters As New DataSet()
+        DataBaseManager.DBtoDataSet("   SELECT      t.name AS [table_Name], u.name as [table_scheme], td.value AS [table_desc], c.name AS [param_name], cd.value AS [param_desc] " +
+            "FROM        sysobjects t INNER JOIN  sys.schemas u On      u.schema_id = t.uid " +
+            "LEFT OUTER JOIN sys.extended_properties td On      td.major_id = t.id And     td.minor_id = 0 And     td.name = 'MS_Description' " +
+            "INNER JOIN  sys.parameters c On      c.object_id = t.id " +
+            "LEFT OUTER JOIN sys.extended_properties cd On      cd.major_id = c.object_id And     cd.minor_id = c.parameter_id And     cd.name = 'MS_Description' " +
+            "WHERE  Not cd.value Is null ", "parameterTrans", RNS, cs, parameters, True, IsolationLevel.ReadCommitted)
+        Assert.Equal("Von", parameters.Tables(0).Select("TABLE_NAME = 'StockMovements' AND PARAM_NAME = '@DateFrom'").Single()("PARAM_DESC").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub PrintFilter_BecomesTheReportsSelectionFormula()
+        ' printOrPreviewStatistic: loadDatabaseView's AND-joined filters, token by token
+        Dim printDescription As String = ""
+        For Each token As Token In New Tokenizer("Users_Name = 'O''Brien' AND ArticleGroup like '%A%' AND Year >= 2024").Tokenize()
+            If TypeOf (token) Is FieldToken Then
+                printDescription += "{v." & token.ToString() & "}"
+            ElseIf TypeOf (token) Is CompareToken Then
+                printDescription += " " + token.ToString() + " "
+            ElseIf TypeOf (token) Is ValueToken Then
+                printDescription += token.ToString.Replace("%", "*")
+            ElseIf TypeOf (token) Is AndToken Or TypeOf (token) Is OrToken Then
+                printDescription += " " + token.ToString() + " "
+            End If
+        Next
+        Assert.Equal("{v.Users_Name} = 'O''Brien' AND {v.ArticleGroup} LIKE '*A*' AND {v.Year} >= 2024", printDescription)
     End Sub
 
     <Fact>
