@@ -75,7 +75,7 @@ Public Class ACLManager
     Public Shared ReadOnly Property getUserObjectByWindowsUsername(RootNameSpace As String, windowsUserName As String) As Users
         Get
             Try
-                Return ACLManager.userList.Find(
+                Return ACLManager.userList(RootNameSpace, True).Find(
                 Function(x)
                     ' The first match wins if several users share a Windows login.
                     Return x.windowsUserName.Equals(windowsUserName, StringComparison.CurrentCultureIgnoreCase)
@@ -105,9 +105,9 @@ Public Class ACLManager
     Public Shared ReadOnly Property getCurrentUser(RootNameSpace As String) As Users
         Get
             Try
-                ' Searches only the active users of the default root namespace, matching
+                ' Searches only the active users of the given root namespace, matching
                 ' case-insensitively with the current culture.
-                Dim retVal As Users = userList.Find(Function(x) x.windowsUserName.Equals(Environment.UserName, StringComparison.CurrentCultureIgnoreCase))
+                Dim retVal As Users = userList(RootNameSpace, True).Find(Function(x) x.windowsUserName.Equals(Environment.UserName, StringComparison.CurrentCultureIgnoreCase))
                 If Not IsNothing(retVal) Then
                     Return retVal
                 Else
