@@ -448,8 +448,8 @@ saveThis:
 					End If
 
 					If savObj.isDeleted AndAlso savObj.canMoveOrDelete Then
-						' Deletion yields 1 or 0, not an ID. Both count as a value below.
-						retVal = If(DeleteObject(CTypeDynamic(savObj, dbTypeThis), useCurrentConn), 1, 0)
+						' Deletion yields 1, not an ID, or Nothing when no row was removed.
+						retVal = If(DeleteObject(CTypeDynamic(savObj, dbTypeThis), useCurrentConn), 1, CType(Nothing, Integer?))
 					Else
 #Disable Warning BC42016 ' A late-bound call has an argument that is inferred to be "Object." This will be an error when Option Strict is set to "On".
 						' The insert or update is done late-bound by writeThatObject of the
