@@ -74,9 +74,11 @@ Namespace DBs
 
 
                                 Dim doRefresh As Boolean = False
+                                Dim table_changed As DataTable = table_update.Clone
                                 'For each row in table_update that's been Updated 
                                 For Each item As DataRow In A
                                     doRefresh = True
+                                    table_changed.ImportRow(item)
                                     'Create or update any objects associated with the row
                                     ObjectCreationManager.CreateObjectByDataRow(item, RootNameSpace, False)
                                     'Delete the existing copy of the row
@@ -97,7 +99,7 @@ Namespace DBs
 
                                 If doRefresh Then
                                     'Merge the updated rows into the DB DataSet
-                                    DBDictionary(RootNameSpace).dsData.Merge(newData)
+                                    DBDictionary(RootNameSpace).dsData.Merge(table_changed)
                                     ' The event fires once per table and stage, so one table can
                                     ' be announced twice: here and again after new rows are
                                     ' merged.
