@@ -521,6 +521,7 @@ Partial Public Class DataBaseManager
 
                 DBStateDictionary(RootNameSpace).isInitInProgress = True
 
+                Try
                 If IsNothing(tableList) Then
                     RefreshDataSet(RootNameSpace, GetRefreshedData(RootNameSpace, refreshAll))
 
@@ -529,8 +530,9 @@ Partial Public Class DataBaseManager
 
                 End If
 
-
+                Finally
                 DBStateDictionary(RootNameSpace).isInitInProgress = False
+                End Try
 
             End If
         Catch ex As Exception
