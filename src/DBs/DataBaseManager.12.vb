@@ -150,6 +150,7 @@ Partial Public Class DataBaseManager
                                                 ' separator is taken from the same culture. Example
                                                 ' with "," as separator: 1234,56 gives 2 digits
                                                 ' after and 4 before, 6 in total.
+                                                d = Math.Abs(d)
                                                 Dim digitsAfterSeparator As Integer = If(d.ToString.IndexOf(sep) > 0, d.ToString.Substring(d.ToString.IndexOf(sep) + 1).Length, 0)
                                                 Dim digitsBeforeSeparator As Integer = If(d.ToString.IndexOf(sep) > 0, d.ToString.Remove(d.ToString.IndexOf(sep)).Length, d.ToString.Length)
                                                 If Not d.ToString.Replace(sep, "").Length > precision AndAlso digitsBeforeSeparator <= [integer] AndAlso digitsAfterSeparator <= scale Then
@@ -229,8 +230,8 @@ Partial Public Class DataBaseManager
                             If IsDBNull(extraFieldRow.ItemArray(i)) Then
                                 valueList.Add(DBNull.Value)
                             Else
-                                Dim number As New Double
-                                If Double.TryParse(extraFieldRow(i), number) Then
+                                Dim number As New Decimal
+                                If Decimal.TryParse(extraFieldRow(i), number) Then
                                     valueList.Add(CDec(number))
                                 Else
                                     valueList.Add(DBNull.Value)
