@@ -166,7 +166,7 @@ Namespace DBs
 
                             Dim qs As queryStruct = FindInQueryStructs(BrisaTecConfig.RootNameSpace, tableName)
                             If Not IsNothing(qs.dataSetTableName) Or Not IsNothing(qs.tableName) Then
-                                Dim ds As DataSet = GetDataByRowFilter(BrisaTecConfig.RootNameSpace, qs, rowFilter, 0, 0)
+                                Dim ds As DataSet = GetDataByRowFilter(BrisaTecConfig.RootNameSpace, qs, rowFilter, offset, fetchNext)
                                 If Not IsNothing(ds) AndAlso ds.Tables.Count > 0 Then
                                     If ds.Tables(0).Rows.Count > 0 Then
                                         Return ds.Tables(0)
@@ -180,7 +180,7 @@ Namespace DBs
                                 If pDB.RootNameSpace <> BrisaTecConfig.RootNameSpace Then
                                     Dim qs2 As queryStruct = FindInQueryStructs(pDB.RootNameSpace, tableName)
                                     If Not IsNothing(qs2.dataSetTableName) Or Not IsNothing(qs2.tableName) Then
-                                        Dim ds As DataSet = GetDataByRowFilter(pDB.RootNameSpace, qs2, rowFilter, 0, 0)
+                                        Dim ds As DataSet = GetDataByRowFilter(pDB.RootNameSpace, qs2, rowFilter, offset, fetchNext)
                                         If Not IsNothing(ds) AndAlso ds.Tables.Count > 0 Then
                                             If ds.Tables(0).Rows.Count > 0 Then
                                                 Return ds.Tables(0)
