@@ -149,8 +149,8 @@ Partial Public Class DataBaseManager
     Private Shared Sub RefreshTimer_Elapsed(sender As Object, e As EventArgs)
         Try
             Dim tme = DirectCast(sender, Timers.Timer)
-            ' The timer is stopped so a slow refresh cannot overlap the next Elapsed; an exception
-            ' or forceOfflineMode leaves it stopped.
+            ' The timer is stopped so a slow refresh cannot overlap the next Elapsed;
+            ' forceOfflineMode leaves it stopped.
             tme.Stop()
             If forceOfflineMode Then Return
             Dim RootNameSpace = ""
@@ -165,6 +165,8 @@ Partial Public Class DataBaseManager
             tme.Start()
         Catch ex As Exception
             LogManager.logError(ex, sender.ToString, True, False)
+            Dim failedTimer = TryCast(sender, Timers.Timer)
+            If Not IsNothing(failedTimer) AndAlso Not forceOfflineMode Then failedTimer.Start()
         End Try
 
     End Sub
@@ -204,6 +206,7 @@ Partial Public Class DataBaseManager
                     cnn.Open()
                 End If
 
+                Try
                 Dim rdr As OleDbDataReader = cmd.ExecuteReader()
                 rdr.Read()
 
@@ -216,6 +219,9 @@ Partial Public Class DataBaseManager
                     RaiseEvent connectionStringOffline(ConnectionString)
                     Return False
                 End If
+                Finally
+                    cnn.Close()
+                End Try
             End If
 
 
@@ -249,6 +255,7 @@ Partial Public Class DataBaseManager
                 '---------------------
                 Connection.Open()
 
+                Try
                 'Execute the SELECT query.
                 '--------------------------
                 DataReader = Command.ExecuteReader
@@ -271,6 +278,9 @@ Partial Public Class DataBaseManager
 
                     isDBStillReachable = False
                 End If
+                Finally
+                    Connection.Close()
+                End Try
             Else
                 RaiseEvent connectionStringOnline(ConnectionString)
 
