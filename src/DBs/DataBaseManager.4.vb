@@ -56,8 +56,8 @@ Partial Public Class DataBaseManager
     ''' <returns></returns>
     Private Shared Function ExecuteOfflineQueries(ByVal dataSetToExecute As DataSet, ByVal RootNameSpace As String) As Boolean
         'get all queries from offline data set, due syncronsation of this data 
+        Dim dbconnectionMine As SqlConnection = New SqlConnection()
         Try
-            Dim dbconnectionMine As SqlConnection = New SqlConnection()
             Dim dbcommandMine As SqlCommand = New SqlCommand
             Dim dbAdapterMine As SqlDataAdapter = New SqlDataAdapter
             dbconnectionMine.ConnectionString = DBDictionary(RootNameSpace).config.ConnectionString
@@ -76,11 +76,11 @@ Partial Public Class DataBaseManager
                     If dataSetToExecute.Tables.Contains("offlineDictionaryQueryTable") Then
 
                         'check if extraFieldTableRowQueries with the same ID reference (Mapping) and referenced Dictionary Parameter needs to be set.
-                        Dim DictionaryQueries As DataRow() = dataSetToExecute.Tables.Item("offlineDictionaryQueryTable").Select(tableRow.Table.TableName + "ID = " & tableRow.Item(tableRow.Table.TableName + "ID"))
+                        Dim DictionaryQueries As DataRow() = dataSetToExecute.Tables.Item("offlineDictionaryQueryTable").Select("ReferencedID = " & tableRow.Item("ReferencedID"))
 
-                        ' Only dictionary rows whose "<TableName>ID" column matches the current
-                        ' extra-field row are replayed here. For a row of "extraFieldQueries" with
-                        ' value 5, the filter is "extraFieldQueriesID = 5".
+                        ' Only dictionary rows whose ReferencedID matches the current extra-field
+                        ' row are replayed here. For a row with ReferencedID 5, the filter is
+                        ' "ReferencedID = 5".
                         For Each itemDictonaryQuery As DataRow In DictionaryQueries
                             ' Insert or Update or Delete depends Query of the dictionaryRowItem.
                             dbcommandMine.CommandText = itemDictonaryQuery.Item("Query")
@@ -115,8 +115,8 @@ Partial Public Class DataBaseManager
                                 End If
                             End If
                         Next
-                        dataSetToExecute.Tables("Dictionary").EndLoadData()
-                        dataSetToExecute.Tables("Dictionary").AcceptChanges()
+                        dataSetToExecute.Tables("offlineDictionaryQueryTable").EndLoadData()
+                        dataSetToExecute.Tables("offlineDictionaryQueryTable").AcceptChanges()
                     End If
 
                     ' Before each extra-field query the connection is reopened if it was closed.
@@ -155,6 +155,8 @@ Partial Public Class DataBaseManager
             ' transaction is used, so queries already executed stay in the database.
             LogManager.logError(ex, "Failed in ExecuteOfflineQueries", True, False)
             Return False
+        Finally
+            dbconnectionMine.Dispose()
         End Try
     End Function
 
@@ -213,8 +215,8 @@ Partial Public Class DataBaseManager
                     newRowStatus = DataSetToXML(DBDictionary(RootNameSpace).extraFieldOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.extra))
                 Else
                     'add the new rowTables to the DataSet
-                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Tables.Add(extraFieldQueryTable)
-                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Tables.Add(offlineDictionaryQueryTable)
+                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Merge(extraFieldQueryTable)
+                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Merge(offlineDictionaryQueryTable)
                     'save the DataSet on Disk
                     newRowStatus = DataSetToXML(DBDictionary(RootNameSpace).extraFieldOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.extra))
                 End If
@@ -267,7 +269,7 @@ Partial Public Class DataBaseManager
                     newRowStatus = DataSetToXML(DBDictionary(RootNameSpace).extraFieldOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.extra))
                 Else
                     'add the new rowTables to the DataSet
-                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Tables.Add(extraFieldQueryTable)
+                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Merge(extraFieldQueryTable)
                     'save the DataSet on Disk
                     newRowStatus = DataSetToXML(DBDictionary(RootNameSpace).extraFieldOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.extra))
                 End If

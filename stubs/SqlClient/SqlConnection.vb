@@ -76,6 +76,11 @@ Namespace System.Data.SqlClient
             Inner.Close()
         End Sub
 
+        Public Sub Dispose()
+            Close()
+            Inner.Dispose()
+        End Sub
+
         Public Function BeginTransaction(Optional isolationLevel As IsolationLevel = IsolationLevel.ReadCommitted) As SqlTransaction
             CurrentTransaction = SqlException.Run(Function() New SqlTransaction(Me, Inner.BeginTransaction(isolationLevel)))
             Return CurrentTransaction
