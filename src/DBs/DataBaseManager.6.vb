@@ -132,16 +132,16 @@ Partial Public Class DataBaseManager
         Select Case tableInfo.dataBaseType
             Case DataBaseType.Standard
                 If DBConnString.StartsWith("Provider") Then
-                    DBtoDataSet(BuildAccessQuery(RootNameSpace, tableInfo, False, whereStatement), tableInfo.dataSetTableName, RootNameSpace, DBConnString, targetDataset, Not isoLevel = 0, IsolationLevel.ReadCommitted)
+                    DBtoDataSet(BuildAccessQuery(RootNameSpace, tableInfo, False, whereStatement), tableInfo.dataSetTableName, RootNameSpace, DBConnString, targetDataset, Not isoLevel = 0, isoLevel)
                 Else
-                    DBtoDataSet(BuildSQLServerQuery(RootNameSpace, tableInfo, False, whereStatement, 0, 0, False), tableInfo.dataSetTableName, RootNameSpace, DBConnString, targetDataset, Not isoLevel = 0, IsolationLevel.ReadCommitted)
+                    DBtoDataSet(BuildSQLServerQuery(RootNameSpace, tableInfo, False, whereStatement, 0, 0, False), tableInfo.dataSetTableName, RootNameSpace, DBConnString, targetDataset, Not isoLevel = 0, isoLevel)
                 End If
 
             Case DataBaseType.WiWa
                 If DBWiWaConnString.StartsWith("Provider") Then
-                    DBtoDataSet(BuildAccessQuery(RootNameSpace, tableInfo, False, whereStatement), tableInfo.dataSetTableName, RootNameSpace, DBWiWaConnString, targetDataset, Not isoLevel = 0, IsolationLevel.ReadCommitted)
+                    DBtoDataSet(BuildAccessQuery(RootNameSpace, tableInfo, False, whereStatement), tableInfo.dataSetTableName, RootNameSpace, DBWiWaConnString, targetDataset, Not isoLevel = 0, isoLevel)
                 Else
-                    DBtoDataSet(BuildSQLServerQuery(RootNameSpace, tableInfo, False, whereStatement, 0, 0, False), tableInfo.dataSetTableName, RootNameSpace, DBWiWaConnString, targetDataset, Not isoLevel = 0, IsolationLevel.ReadCommitted)
+                    DBtoDataSet(BuildSQLServerQuery(RootNameSpace, tableInfo, False, whereStatement, 0, 0, False), tableInfo.dataSetTableName, RootNameSpace, DBWiWaConnString, targetDataset, Not isoLevel = 0, isoLevel)
                 End If
             Case Else
                 LogManager.logError(Nothing, "Table " & tableInfo.tableName & " was not found in any DataBase", True, False)
