@@ -37,8 +37,12 @@ Partial Public Class DataBaseManager
 
                     Return True
                 Catch ex As Exception
-                    If Not IsNothing(sqlTransaction) Then sqlTransaction.Rollback()
                     LogManager.logError(ex, "Fehler beim Schreiben in die Datenbank. ", True, False)
+                    Try
+                        If Not IsNothing(sqlTransaction) Then sqlTransaction.Rollback()
+                    Catch rollbackEx As Exception
+                        LogManager.logError(rollbackEx, "Rollback fehlgeschlagen. ", True, False)
+                    End Try
                 Finally
                     conn.Close()
                 End Try
@@ -158,7 +162,7 @@ Partial Public Class DataBaseManager
 
             Catch ex As Exception
                 LogManager.logError(ex, "Fehler beim Schreiben in die Datenbank. Bulk-SQL-Query: " &
-                                    If(affected >= sqlCommands.Count, sqlCommands.Last, sqlCommands(affected)), True, False)
+                                    If(sqlcmdNumber >= sqlCommands.Count, sqlCommands.Last, sqlCommands(sqlcmdNumber)), True, False)
 
                 If Not IsNothing(sqlSQLTransaction) AndAlso Not IsNothing(sqlSQLTransaction.Connection) Then
                     sqlSQLTransaction.Rollback()
