@@ -172,7 +172,7 @@ Partial Public Class DataBaseManager
         If IsNothing(item) OrElse IsDBNull(item) OrElse item.Equals(New DateTime) OrElse item.year < 1900 Then
             Return "1900-01-01T00:00:00.000"
         Else
-            Return item.ToString()
+            Return CDate(item).ToString("yyyy-MM-dd'T'HH:mm:ss.fff", CultureInfo.InvariantCulture)
         End If
     End Function
 
@@ -197,7 +197,11 @@ Partial Public Class DataBaseManager
                     sourceTable.ImportRow(rowToAdd)
                 Next
                 If sourceTable.Rows.Count > 0 Then
-                    rows.Tables.Add(sourceTable)
+                    If rows.Tables.Contains(sourceTable.TableName) Then
+                        rows.Tables(sourceTable.TableName).Merge(sourceTable)
+                    Else
+                        rows.Tables.Add(sourceTable)
+                    End If
                 End If
             End If
         Next
