@@ -267,10 +267,9 @@ skipMessyWaitScreen:
                 Dim repuprposeDeletedArticlesWithStock As New List(Of Article)
 
                 For Each artikel As Article In nonDeletedArticles
-                    ' An article is kept only if a sheet row matched it by number. A row whose
-                    ' lookup threw is never recorded, so its article is treated as missing and
-                    ' deleted when its stock is zero.
-                    If Not artikel.inDeletedState AndAlso newlyFilledArticles.FindAll(Function(x) x.articleNo = artikel.articleNo).Count = 0 Then
+                    ' An article is kept only if a sheet row matched it by number. If any row
+                    ' failed, no article is deleted.
+                    If failureLog.Count = 0 AndAlso Not artikel.inDeletedState AndAlso newlyFilledArticles.FindAll(Function(x) x.articleNo = artikel.articleNo).Count = 0 Then
                         artikel.BeginEdit(artikel)
                         ' Only zero stock allows deletion. Other articles stay unchanged and are
                         ' listed in the final message.
@@ -288,9 +287,9 @@ skipMessyWaitScreen:
                 Next
 
                 If ArticlesToSave.Count > 0 Then
-                    ' This count includes new articles. For example, 3 new and 2 changed give
-                    ' added 3 and updated 5.
-                    Dim updatedArticleCount As Integer = ArticlesToSave.FindAll(Function(x) Not x.inDeletedState).ToList.Count
+                    ' This count excludes new articles. For example, 3 new and 2 changed give
+                    ' added 3 and updated 2.
+                    Dim updatedArticleCount As Integer = ArticlesToSave.FindAll(Function(x) Not x.inDeletedState And x.ID.HasValue).ToList.Count
                     Dim addedArticleCount As Integer = ArticlesToSave.FindAll(Function(x) Not x.inDeletedState And Not x.ID.HasValue).Count
                     Dim deletedArticleCount As Integer = ArticlesToSave.FindAll(Function(x) x.inDeletedState And x.ID.HasValue).Count
 
