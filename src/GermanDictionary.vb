@@ -300,18 +300,18 @@ Public Class GermanDictionary
                     Return String.Concat(TranslationDictionary.Item(word.ToUpper.Substring(0, word.IndexOf(Suffixes._isnull.ToString))), " nicht vorhanden")
                 End If
             ElseIf word.Contains(".") OrElse word.Contains(suffixseparator) OrElse word.Contains("\") Then
-                ' The third part is translated first, then joined to the second part and
-                ' translated again. For example, "Orders.stock.VAT" becomes
+                ' The parts from the third on are translated first, then joined to the second
+                ' part and translated again. For example, "Orders.stock.VAT" becomes
                 ' "Bestellungen.Lagerbestand.MwSt".
                 Dim words() As String = word.Replace(suffixseparator, ".").Replace("\", ".").Split(".")
                 If words.Count > 1 Then
-                    Return String.Concat(translate(words(0)), ".", translate(String.Concat(words(1), If(words.Count > 2, String.Concat(".", translate(words(2))), ""))))
+                    Return String.Concat(translate(words(0)), ".", translate(String.Concat(words(1), If(words.Count > 2, String.Concat(".", translate(String.Join(".", words, 2, words.Length - 2))), ""))))
                 End If
             ElseIf word.ToUpper.EndsWith("ID") Then
 
                 ' For example, "CustomersID" becomes "Kunden-Nr.".
-                If TranslationDictionary.ContainsKey(word.ToUpper.Replace("ID", "")) Then
-                    Return String.Concat(TranslationDictionary.Item(word.ToUpper.Replace("ID", "")), "-Nr.")
+                If TranslationDictionary.ContainsKey(word.ToUpper.Substring(0, word.Length - 2)) Then
+                    Return String.Concat(TranslationDictionary.Item(word.ToUpper.Substring(0, word.Length - 2)), "-Nr.")
                 End If
             Else
                 ' The first key found in enumeration that is a prefix of the word wins. Only the
