@@ -43,6 +43,7 @@ Public Class LogManagerNoXaml
 
   Sub New()
     Try
+      logfilePathExists(logfilePath)
       debugTextStream = File.AppendText(debugLogFile)
       debugTextStream.AutoFlush = True
       debugTextStream.Close()
@@ -64,19 +65,20 @@ Public Class LogManagerNoXaml
   ''' <returns></returns>
   Friend Shared Function sendMailVELNEVIA(ByRef subject As String, ByRef message As String) As Boolean
     Dim mailAddress As String = "ErrorLog@contoso.example"
-    Dim mailClient As New SmtpClient
-    mailClient.Host = "203.0.113.10"
-    Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf customCertValidation
-    mailClient.EnableSsl = True
-    mailClient.Port = 25
-    Dim mgs As New MailMessage
-    mgs.Attachments.Add(New System.Net.Mail.Attachment(errorLogFile))
-    mgs.From = New MailAddress(RootNameSpace & "@contoso.example")
-    mgs.To.Add(mailAddress)
-    mgs.Subject += subject
-    mgs.Body = message
-    mailClient.Send(mgs)
-    mailClient.Dispose()
+    Using mailClient As New SmtpClient
+      mailClient.Host = "203.0.113.10"
+      Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf customCertValidation
+      mailClient.EnableSsl = True
+      mailClient.Port = 25
+      Using mgs As New MailMessage
+        mgs.Attachments.Add(New System.Net.Mail.Attachment(errorLogFile))
+        mgs.From = New MailAddress(RootNameSpace & "@contoso.example")
+        mgs.To.Add(mailAddress)
+        mgs.Subject += subject
+        mgs.Body = message
+        mailClient.Send(mgs)
+      End Using
+    End Using
     Return True
 
   End Function
@@ -90,7 +92,7 @@ Public Class LogManagerNoXaml
   ''' <param name="errors"></param>
   ''' <returns></returns>
   Private Shared Function customCertValidation(ByVal sender As Object, ByVal cert As Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As Security.Cryptography.X509Certificates.X509Chain, ByVal errors As Net.Security.SslPolicyErrors) As Boolean
-    Return True
+    Return errors = Net.Security.SslPolicyErrors.None
   End Function
 
   Enum Logtype As Integer
@@ -188,7 +190,6 @@ Public Class LogManagerNoXaml
           logFatalError(ex, eventlogWriteError)
         End If
       End Try
-      WriteApplicationLog(logtext)
 
       If showFatalErrorFailed Then
         showFatalErrorFailed = False
@@ -245,7 +246,7 @@ Public Class LogManagerNoXaml
     Try
       Dim callingMethod As String = New StackTrace().GetFrame(1).GetMethod().DeclaringType.Name
       logtext = getClazzInfo(callingMethod, logtext)
-      Write(Logtype.INFO, logtext, withNewline, False, True)
+      Write(Logtype.INFO, logtext, withNewline, True, True)
     Catch ex As Exception
       logFatalError(ex, "Es ist ein Fehler beim Speichern der Info aufgetreten: ")
     End Try
@@ -297,7 +298,7 @@ Public Class LogManagerNoXaml
         End If
         logtext &= Environment.NewLine & "-----------------------------------------------------"
       End If
-      Write(Logtype.ERR, logtext, withNewline, False, True)
+      Write(Logtype.ERR, logtext, withNewline, True, True)
     Catch exc As Exception
       logFatalError(ex, "Es ist ein Fehler beim Speichern des Fehlers aufgetreten: " & exc.Message)
     End Try
@@ -393,6 +394,7 @@ Public Class LogManagerNoXaml
 
         If IsNothing(standardTextStream.BaseStream) Then
           standardTextStream = File.AppendText(standardLogFile)
+          checkLogfileSize(standardLogFile, standardTextStream)
           standardTextStream.AutoFlush = True
 
           If (isNewStandardTextStream) Then
@@ -613,8 +615,8 @@ Public Class LogManagerNoXaml
     Dim fehlerMailString As String
     fehlerMailString = Environment.UserDomainName & "\" & Environment.UserName & "\" & Environment.MachineName
     fehlerMailString &= vbNewLine & RootNameSpace & vbNewLine & message
-    sendMailVELNEVIA(subject, fehlerMailString)
     writeErrorLogFile(tmpmessage)
+    sendMailVELNEVIA(subject, fehlerMailString)
 
   End Sub
 
