@@ -518,9 +518,11 @@ Public Class ObjectCreationManager
         End If
 
         ' Fix to load delivery tables!
-        If IsNothing(RNSObjectDictionary) Then
-            RNSObjectDictionary = New Dictionary(Of String, Dictionary(Of Type, List(Of BaseClassData)))
-        End If
+        SyncLock AddToDictionary
+            If IsNothing(RNSObjectDictionary) Then
+                RNSObjectDictionary = New Dictionary(Of String, Dictionary(Of Type, List(Of BaseClassData)))
+            End If
+        End SyncLock
         ' Offline mode forces the cache lookup and turns SQLDataBaseOnly into All, so even a
         ' database-only request can return cached or local-table objects.
         If DataBaseManager.forceOfflineMode Then
@@ -554,8 +556,8 @@ Public Class ObjectCreationManager
                 Else
                     Dim currentTable As DataTable = DataBaseManager.getTable(loadedObject.tableName, RNS)
 
-                    ' When the local table is missing or empty, no database read is made, and the
-                    ' instance built by the parameterless constructor is kept.
+                    ' When the local table is missing or empty, the row is read from the database
+                    ' unless only local tables were requested.
                     If Not IsNothing(currentTable) AndAlso currentTable.Rows.Count > 0 Then
                         Dim rowArray As DataRow()
                         ' The row is matched on the primary key column if one is set, otherwise on
@@ -580,6 +582,11 @@ Public Class ObjectCreationManager
                             If Not IsNothing(row) Then
                                 loadedObject = DirectCast(Activator.CreateInstance(T, row), BaseClassData)
                             End If
+                        End If
+                    ElseIf Not loadSource = LoadSource.LocalTablesAndObjectList And Not loadSource = LoadSource.LocalTablesOnly Then
+                        Dim row As DataRow = DataBaseManager.getRowByID(loadedObject.tableName, ID, isoLevel, RNS)
+                        If Not IsNothing(row) Then
+                            loadedObject = DirectCast(Activator.CreateInstance(T, row), BaseClassData)
                         End If
                     End If
                 End If
@@ -661,9 +668,11 @@ Public Class ObjectCreationManager
             RNS = defaultRootNameSpace
         End If
 
-        If IsNothing(RNSObjectDictionary) Then
-            RNSObjectDictionary = New Dictionary(Of String, Dictionary(Of Type, List(Of BaseClassData)))
-        End If
+        SyncLock AddToDictionary
+            If IsNothing(RNSObjectDictionary) Then
+                RNSObjectDictionary = New Dictionary(Of String, Dictionary(Of Type, List(Of BaseClassData)))
+            End If
+        End SyncLock
         ' Check for table existence
         Try
             ' Create Instance based on type
@@ -818,8 +827,8 @@ Public Class ObjectCreationManager
              "SELECT MandateTemplateID FROM MandateTemplate as P " &
              " WHERE IsInactive = 'false'" &
              " AND EXISTS(SELECT 1 FROM Offer as O WHERE O.MandateTemplateID = P.MandateTemplateID) " &
-             "  AND ( NOT DayInterval is NULL AND DATEADD(DD,Dayinterval , LastPayDate) <  CAST(CURRENT_TIMESTAMP AS DATE)) " &
-             " OR  ( Not MonthInterval Is NULL And DateAdd(MM, MonthInterval , LastPayDate) <  CAST(CURRENT_TIMESTAMP As Date))"
+             "  AND (( NOT DayInterval is NULL AND DATEADD(DD,Dayinterval , LastPayDate) <  CAST(CURRENT_TIMESTAMP AS DATE)) " &
+             " OR  ( Not MonthInterval Is NULL And DateAdd(MM, MonthInterval , LastPayDate) <  CAST(CURRENT_TIMESTAMP As Date)))"
             },
             {QueryEnum.ReservedMandateIDsByArticleIDs,
              "SELECT mp.MandateID FROM dbo.MandatePosition AS MP" & vbNewLine &
@@ -847,8 +856,8 @@ Public Class ObjectCreationManager
         ReservedMandatePositionsByArticleIDs
     End Enum
     ''' <summary>
-    ''' Lock object held by LoadObjectByID, LoadObjectList, getListByFilter and addObjectToList
-    ''' while they change the cache.
+    ''' Lock object held by LoadObjectByID, LoadObjectList, getListByFilter, addObjectToList and
+    ''' CreateObjectsByDataRows while they change the cache.
     ''' </summary>
     Public Shared AddToDictionary = New Object()
     ''' <summary>
@@ -954,6 +963,7 @@ Public Class ObjectCreationManager
                     If Not IsNothing(createdObject) Then
                         ' Rows whose RNS has no cache entry are skipped and do not appear in the
                         ' event list.
+                        SyncLock AddToDictionary
                         If RNSObjectDictionary.ContainsKey(RNS) AndAlso RNSObjectDictionary(RNS).ContainsKey(baseClassDataType) Then
                             ' The event list holds the newly built instances, not the cached ones.
                             filteredBaseClassDataList.Add(createdObject)
@@ -977,6 +987,7 @@ Public Class ObjectCreationManager
                                 RNSObjectDictionary(RNS).Add(baseClassDataType, New List(Of BaseClassData) From {createdObject})
                             End If
                         End If
+                        End SyncLock
                     End If
                 End If
             Next
@@ -1169,7 +1180,7 @@ Public Class ObjectCreationManager
     Public Shared Sub invokeObjectAddedOrChanged(obj As BaseClassData, RNS As String)
         Try
             If Not IsNothing(obj) Then
-                If Not DataBaseManager.doNotSaveInRNSObjectList(obj.tableName, RNS) Then
+                If DataBaseManager.doNotSaveInRNSObjectList(obj.tableName, RNS) Then
                     Return
                 End If
 
