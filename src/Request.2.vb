@@ -96,9 +96,8 @@ Imports RBLicense
         Get
             Dim Fehler As String = ""
 
-            ' Only a negative articleID adds this message. An articleID of Nothing makes the
-            ' lifted comparison Nothing, which If treats as false.
-            If articleID < 0 Then
+            ' A missing or negative articleID adds this message.
+            If Not articleID.HasValue OrElse articleID.Value < 0 Then
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(articleID)))
                 Fehler &= "ArticleNr. nicht gesetzt" & Environment.NewLine
             End If
