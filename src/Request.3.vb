@@ -645,9 +645,9 @@
     End Property
 
     ''' <summary>
-    ''' Starts as a State without an ID so the getter loads from _stateID on first read.
+    ''' Starts as Nothing so the getter loads from _stateID on first read.
     ''' </summary>
-    Private _state As State = New State
+    Private _state As State
 
     Public Property state As State
         Get
@@ -817,6 +817,7 @@
                             Me.Save()
 
                         Else
+                            Me.CancelEdit()
                             Return False
                         End If
                     End If
@@ -931,6 +932,10 @@
                     If stockLocation.stock = 0 Then
                         LogManager.logError(Nothing, "Kann die Anforderung nicht abschließen, " & stockLocation.translatedDocumentName &
                                             " hat keine Menge vorhanden (" & stockLocation.stock & ") ", True)
+                        If Not IsNothing(articleLotNumber) AndAlso articleLotNumber.editMode Then
+                            articleLotNumber.CancelEdit()
+                        End If
+                        stockLocation.CancelEdit()
                         CancelEdit()
                         Return False
                     End If
@@ -1037,16 +1042,16 @@
             ' Failures while building the text are swallowed, and the text built so far is
             ' returned.
             Try
-                msg &= " erstellt am " & createTime.ToString("dd.MM.yyyy HH:ss")
+                msg &= " erstellt am " & createTime.ToString("dd.MM.yyyy HH:mm")
                 Select Case Me.stateEnum
                     Case RequestState.Closed
-                        msg &= Environment.NewLine & " abgeschlossen von " & If(Not IsNothing(users), users.fullName, usersID) & " am " & modifyTime.ToString("dd.MM.yyyy HH:ss")
+                        msg &= Environment.NewLine & " abgeschlossen von " & If(Not IsNothing(users), users.fullName, usersID) & " am " & modifyTime.ToString("dd.MM.yyyy HH:mm")
                     Case RequestState.Open
                         msg &= Environment.NewLine & " noch nicht angenommen."
                     Case RequestState.Cancelled
-                        msg &= Environment.NewLine & " abgebrochen  am " & modifyTime.ToString("dd.MM.yyyy HH:ss")
+                        msg &= Environment.NewLine & " abgebrochen  am " & modifyTime.ToString("dd.MM.yyyy HH:mm")
                     Case RequestState.InProgress
-                        msg &= Environment.NewLine & " angenommen von " & If(Not IsNothing(users), users.fullName, usersID) & " am " & modifyTime.ToString("dd.MM.yyyy HH:ss")
+                        msg &= Environment.NewLine & " angenommen von " & If(Not IsNothing(users), users.fullName, usersID) & " am " & modifyTime.ToString("dd.MM.yyyy HH:mm")
 
                 End Select
             Catch ex As Exception
