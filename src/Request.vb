@@ -321,19 +321,22 @@ Partial Public Class Request
         If Not editMode Then BeginEdit(Me)
         stockLocation = newStockLocation
         If article.isLotNumberArticle Then
-            If articleLotNumber.editMode Then
+            If Not IsNothing(articleLotNumber) AndAlso articleLotNumber.editMode Then
                 logDebug("Stop editing previous lotnumber: " & articleLotNumber.translatedFullDocumentName)
                 articleLotNumber.CancelEdit(articleLotNumber.editedByObject)
             End If
             articleLotNumber = newStockLocation.articleLotNumber
-            logDebug("Start editing new lotnumber: " & articleLotNumber.translatedFullDocumentName)
-            articleLotNumber.BeginNestedEdit(Me.editedByObject, False, True)
+            If Not IsNothing(newStockLocation.articleLotNumber) Then
+                logDebug("Start editing new lotnumber: " & articleLotNumber.translatedFullDocumentName)
+                articleLotNumber.BeginNestedEdit(Me.editedByObject, False, True)
+            Else
+                articleLotNumberID = Nothing
+            End If
         End If
         logDebug(translatedDocumentName & ": selected next stocklocation. " & If(IsNothing(newStockLocation), "", " new location is " & newStockLocation.description))
-        ' The result of Save is not checked. True is returned once the location is changed in
-        ' memory.
-        Save()
-        Return True
+        ' True is returned only when the save succeeds.
+        If Save() > 0 Then Return True
+        Return False
 
     End Function
 
@@ -409,7 +412,7 @@ Partial Public Class Request
                     ' dropped.
                     If nextLocations.Any(Function(x) x.productionReturn) Then
                         nextLocations = nextLocations.FindAll(Function(x) x.productionReturn)
-                        logDebug("There are " & nextLocations.Count & " Stocklocations marked as returned from Production (Flag ProductionReturn), those will be used first: " & String.Join(",", nextLocations.Select(Function(x) x.articleLotNumber.lotNumber).Distinct))
+                        logDebug("There are " & nextLocations.Count & " Stocklocations marked as returned from Production (Flag ProductionReturn), those will be used first: " & String.Join(",", nextLocations.Select(Function(x) If(IsNothing(x.articleLotNumber), x.description, x.articleLotNumber.lotNumber)).Distinct))
                     End If
 
                     'check for expiration date:
@@ -716,6 +719,7 @@ Partial Public Class Request
                 If Save() > 0 Then
                     Return True
                 End If
+                If editMode Then CancelEdit(Me)
             Else
                 CancelEdit(Me)
                 logInfo(translatedDocumentName & " ist nicht mehr geöffnet.")
