@@ -140,7 +140,7 @@ Partial Public Class State
                 returnError &= "GroupOrder cannot be below 0." & Environment.NewLine
             End If
             If String.IsNullOrEmpty(stateGroup) Then
-                OnPropertyChanged(Me, New PropertyChangedEventArgs("stategroup"))
+                OnPropertyChanged(Me, New PropertyChangedEventArgs(NameOf(stateGroup)))
                 returnError &= "StateGroup cannot be empty." & Environment.NewLine
             End If
             Return returnError
@@ -179,9 +179,9 @@ Partial Public Class State
     Private Shared _stateList As List(Of State)
 
     ''' <summary>
-    ''' All groups are cached together and filtered per call. States saved after the first load are
-    ''' not added to this cache. The result is never Nothing: an empty list comes back when nothing
-    ''' matches or loading fails.
+    ''' All groups are cached together and filtered per call. Of the states saved after the first
+    ''' load, only those getState creates are added to this cache. The result is never Nothing: an
+    ''' empty list comes back when nothing matches or loading fails.
     ''' </summary>
     Public Shared ReadOnly Property getFullStateList(stateGroupName As String) As List(Of State)
         Get
@@ -265,6 +265,7 @@ Partial Public Class State
                         If IsNothing(returnState) Then
                             returnState = New State With {._beginEdit = True, .stateText = stateEnum.ToString, .stateGroup = stateGroup, .groupOrder = stateEnum}
                             returnState.Save()
+                            If returnState.ID.HasValue AndAlso Not IsNothing(_stateList) Then _stateList.Add(returnState)
                         Else
                             ' The row is put into edit mode before it is renamed and saved.
                             returnState.BeginEdit()
@@ -278,6 +279,7 @@ Partial Public Class State
                     If IsNothing(returnState) Then
                         returnState = New State With {._beginEdit = True, .stateText = stateEnum.ToString, .stateGroup = stateGroup, .groupOrder = stateEnum}
                         returnState.Save()
+                        If returnState.ID.HasValue AndAlso Not IsNothing(_stateList) Then _stateList.Add(returnState)
                     End If
                 End If
             End If
