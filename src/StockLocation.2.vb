@@ -234,6 +234,7 @@ Public Class StockLocation
 
             If Not Object.Equals(Me._articleID, value) Then
                 Me._articleID = value
+                Me._article = Nothing
                 Me.OnPropertyChanged(Me, New PropertyChangedEventArgs(NameOf(articleID)))
             End If
         End Set
@@ -286,6 +287,7 @@ Public Class StockLocation
 
             If Not Object.Equals(Me._articleLotNumberID, value) Then
                 Me._articleLotNumberID = value
+                Me._articleLotNumber = Nothing
                 Me.OnPropertyChanged(Me, New PropertyChangedEventArgs(NameOf(articleLotNumberID)))
                 Me.OnPropertyChanged(Me, New PropertyChangedEventArgs(NameOf(articleLotNumber)))
             End If
