@@ -152,6 +152,7 @@ Public Class StockLocation
         Set(value As Integer?)
             If Not Object.Equals(_articleID, value) Then
                 _articleID = value
+                _article = Nothing
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(articleID)))
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(article)))
             End If
@@ -193,6 +194,7 @@ Public Class StockLocation
         Set(value As Integer?)
             If Not Object.Equals(_articleLotNumberID, value) Then
                 _articleLotNumberID = value
+                _articleLotNumber = Nothing
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(articleLotNumberID)))
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(articleLotNumber)))
             End If
