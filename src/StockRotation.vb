@@ -235,13 +235,13 @@ Public Class StockRotation
 
 
     ''' <summary>
-    ''' An empty string means the record is valid. An articleID of Nothing compares as Nothing in
-    ''' VB, so the first check reports only negative IDs.
+    ''' An empty string means the record is valid. The first check reports an articleID that is
+    ''' Nothing or negative.
     ''' </summary>
     Public Overrides ReadOnly Property [Error] As String
         Get
             Dim msg As String = ""
-            If articleID < 0 Then
+            If Not articleID.HasValue OrElse articleID < 0 Then
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("articleID"))
                 msg &= "ArticleID not set." & Environment.NewLine
             End If
