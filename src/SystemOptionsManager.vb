@@ -88,6 +88,7 @@ Public NotInheritable Class SystemOptionsManager
     Public Shared Function reloadSystemOptions() As Boolean
         Try
             InitializeData(forceReload:=True)
+            _modulesEnabled = Nothing
 
             ' Reading every property here runs its getter, including the lazy loading in
             ' ModulesEnabled.
