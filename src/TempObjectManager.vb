@@ -203,12 +203,12 @@ Public Class TempObjectManager
                         Exit Sub
                     End If
                 End If
-                Dim fs As New System.IO.FileStream(getTempPath(objectTag), System.IO.FileMode.Create)
-                bFormatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
-                If objectDictionary.ContainsKey(objectTag) Then
-                    bFormatter.Serialize(fs, objectDictionary(objectTag))
-                End If
-                fs.Close()
+                Using fs As New System.IO.FileStream(getTempPath(objectTag), System.IO.FileMode.Create)
+                    bFormatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                    If objectDictionary.ContainsKey(objectTag) Then
+                        bFormatter.Serialize(fs, objectDictionary(objectTag))
+                    End If
+                End Using
 
             End If
         Catch ex As Exception
@@ -218,9 +218,11 @@ Public Class TempObjectManager
 
     Private Shared Sub ReSaveTimer_Elapsed() Handles reSaveTimer.Elapsed
         Try
-            For Each key As String In objectDictionary.Keys
-                Call SaveTempObject(key)
-            Next
+            Application.Current.Dispatcher.Invoke(New Action(Sub()
+                                                                  For Each key As String In objectDictionary.Keys
+                                                                      Call SaveTempObject(key)
+                                                                  Next
+                                                              End Sub))
         Catch ex As Exception
         End Try
     End Sub
