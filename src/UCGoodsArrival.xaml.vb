@@ -47,7 +47,13 @@ Public Class UCGoodsArrival
             adaptResults()
         End If
         Me.txtArticleSearch.Focus()
+        RemoveHandler ObjectCreationManager.ObjectAddedOrChanged, AddressOf handleObjectManagerEvent
+        AddHandler ObjectCreationManager.ObjectAddedOrChanged, AddressOf handleObjectManagerEvent
         isInit = False
+    End Sub
+
+    Private Sub UCGoodsArrival_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ObjectCreationManager.ObjectAddedOrChanged, AddressOf handleObjectManagerEvent
     End Sub
 
     Private Delegate Sub handleObjectManagerEventDelegate(ByVal addedOrChangedObject As BaseClassData)
