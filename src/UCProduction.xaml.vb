@@ -141,8 +141,17 @@ Public Class UCProduction
             dgRequestList.ItemsSource = AlraVex.getRequestList
         End If
         txtLineID.Text = Configs.BrisaTecConfig.LineID & ""
+        RemoveHandler BrisaTec.frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
+        RemoveHandler Configs.ConfigManager.configChanged, AddressOf handleChangedConfig
+        AddHandler BrisaTec.frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
+        AddHandler Configs.ConfigManager.configChanged, AddressOf handleChangedConfig
         txtArticleSearch.Focus()
         isInit = False
+    End Sub
+
+    Private Sub UCProduction_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
+        RemoveHandler BrisaTec.frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
+        RemoveHandler Configs.ConfigManager.configChanged, AddressOf handleChangedConfig
     End Sub
 
 
