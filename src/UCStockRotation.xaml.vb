@@ -51,6 +51,15 @@ Public Class UCStockRotation
         txtArticleSearch.Focus()
         isInit = False
 
+        RemoveHandler ObjectCreationManager.ObjectAddedOrChanged, AddressOf handleObjectManagerEvent
+        AddHandler ObjectCreationManager.ObjectAddedOrChanged, AddressOf handleObjectManagerEvent
+
+    End Sub
+
+    Private Sub UCStockRotation_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
+
+        RemoveHandler ObjectCreationManager.ObjectAddedOrChanged, AddressOf handleObjectManagerEvent
+
     End Sub
 
 #End Region
@@ -207,8 +216,8 @@ Public Class UCStockRotation
         If IsNothing(dpDate.SelectedDate) Then
             dpDate.SelectedDate = Date.Today
         End If
-        dpDate.SelectedDate = dpDate.SelectedDate.Value.AddDays(1)
         txtArticleSearch.Text = ""
+        dpDate.SelectedDate = dpDate.SelectedDate.Value.AddDays(1)
 
     End Sub
 
@@ -218,8 +227,8 @@ Public Class UCStockRotation
         If IsNothing(dpDate.SelectedDate) Then
             dpDate.SelectedDate = Date.Today
         End If
-        dpDate.SelectedDate = dpDate.SelectedDate.Value.AddDays(-1)
         txtArticleSearch.Text = ""
+        dpDate.SelectedDate = dpDate.SelectedDate.Value.AddDays(-1)
 
     End Sub
 
