@@ -95,6 +95,8 @@ Public Class UCStockTaking
                         removeFilter()
                     End If
                 End If
+            ElseIf IsNothing(selStockLocation) Then
+                MsgBox("Kein Lagerort ausgewählt.")
             Else
                 MsgBox(selStockLocation.translatedFullDocumentName & " ist belegt und kann daher nicht gelöscht werden.")
             End If
@@ -105,10 +107,17 @@ Public Class UCStockTaking
 
     Private Sub Me_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles MyBase.Loaded
 
+        RemoveHandler frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
+        AddHandler frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
+
         Me.FontSize = Configs.BrisaTecConfig.ResultingFontSize
 
         loadStockLocations()
 
+    End Sub
+
+    Private Sub Me_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles MyBase.Unloaded
+        RemoveHandler frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
     End Sub
 
     Private Sub forceActualizeData()
@@ -245,6 +254,9 @@ Public Class UCStockTaking
             If BaseClassData.SaveObjects(worklist) Then
                 toggleEditMode(False)
             End If
+        ElseIf IsNothing(selStockLocation) Then
+            LogManager.logInfo("Kein Lagerort ausgewählt.", True)
+            toggleEditMode(False)
         Else
             LogManager.logInfo(selStockLocation.translatedFullDocumentName & " wurde nicht geändert.", True)
             toggleEditMode(False)
@@ -260,9 +272,11 @@ Public Class UCStockTaking
             If Not selStockLocation.inDeletedState Then
                 ' Setting the text runs the exact-name filter through TextChanged before the
                 ' filter box is disabled.
-                txtStockLocationFilter.Text = selStockLocation.description
+                Dim editedLocation As StockLocation = selStockLocation
+                txtStockLocationFilter.Text = editedLocation.description
+                dgLocationList.SelectedItem = editedLocation
                 toggleEditMode(True)
-                selStockLocation.BeginEdit()
+                editedLocation.BeginEdit()
             Else
                 LogManager.logError(Nothing, "Editieren nicht möglich: " & selStockLocation.translatedFullDocumentName & " wurde gelöscht.", True)
             End If
