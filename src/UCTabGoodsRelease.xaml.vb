@@ -33,7 +33,7 @@ Public Class UCTabGoodsRelease
                 End Try
             Else
 
-                If Me.IsVisible Then
+                If Me.IsVisible AndAlso IsNothing(selStockLocation) Then
                     triggerActualizeData()
                 End If
 
@@ -47,13 +47,13 @@ Public Class UCTabGoodsRelease
         If Not isInit Then
             Select Case addedOrChangedObject.GetType
                 Case GetType(StockLocation)
-                    dgLocationList.ItemsSource = AlraVex.getStockLocationToReleaseList(False)
+                    If String.IsNullOrEmpty(txtArticleNoFilter.Text) Then dgLocationList.ItemsSource = AlraVex.getStockLocationToReleaseList(False) Else validateArticleNoInput()
                 Case GetType(StockRotation)
-                    dgLocationList.ItemsSource = AlraVex.getStockLocationToReleaseList(False)
+                    If String.IsNullOrEmpty(txtArticleNoFilter.Text) Then dgLocationList.ItemsSource = AlraVex.getStockLocationToReleaseList(False) Else validateArticleNoInput()
                 Case GetType(Article)
-                    dgLocationList.ItemsSource = AlraVex.getStockLocationToReleaseList(False)
+                    If String.IsNullOrEmpty(txtArticleNoFilter.Text) Then dgLocationList.ItemsSource = AlraVex.getStockLocationToReleaseList(False) Else validateArticleNoInput()
                 Case GetType(ArticleLotNumber)
-                    dgLocationList.ItemsSource = AlraVex.getStockLocationToReleaseList(False)
+                    If String.IsNullOrEmpty(txtArticleNoFilter.Text) Then dgLocationList.ItemsSource = AlraVex.getStockLocationToReleaseList(False) Else validateArticleNoInput()
             End Select
         End If
     End Sub
@@ -176,6 +176,7 @@ Public Class UCTabGoodsRelease
                     baseStockLocation.palletLocked = False
                     baseStockLocation.Save()
                 Catch ex As Exception
+                    baseStockLocation.CancelEdit(baseStockLocation)
                     LogManager.logError(ex, "Ware freigeben fehlgeschlagen.", True, False)
                 End Try
             End If
