@@ -484,7 +484,7 @@ Public Class UCTabIncomingStock
 
     Private Sub adaptInfoLabels()
         If String.IsNullOrEmpty(lblLocationInfo.Content) Then
-            iconLocationInfo.Visibility = Visibility.Hidden
+            lblLocationInfo.Visibility = Visibility.Hidden
             iconLocationInfo.Visibility = Visibility.Hidden
         Else
             lblLocationInfo.Visibility = Visibility.Visible
