@@ -162,7 +162,7 @@ Public Class UCTabInventoryList
                                 If Not IsNothing(stockLocation.articleLotNumber) Then
                                     ' A lot article gives one row per stock location. Locations
                                     ' without a lot number are logged and left out of the file.
-                                    csvRows.Add(currentArticle.articleNo & ";" & stockLocation.stock & ";" & stockLocation.quantity & ";" & currentArticle.description.Replace(";", ",") & ";" & stockLocation.description & ";" & stockLocation.articleLotNumber.lotNumber & ";" & DateToStringConverter.convertDateToString(stockLocation.articleLotNumber.expirationDate))
+                                    csvRows.Add(currentArticle.articleNo & ";" & stockLocation.stock & ";" & stockLocation.quantity & ";" & currentArticle.description.Replace(";", ",") & ";" & If(stockLocation.description, "").Replace(";", ",") & ";" & stockLocation.articleLotNumber.lotNumber & ";" & DateToStringConverter.convertDateToString(stockLocation.articleLotNumber.expirationDate))
                                 Else
                                     logDebug("Should not happen: " & currentArticle.articleNo & " is lotnumber article but location does not have an articlelotnumber assigned.")
                                 End If
@@ -173,7 +173,7 @@ Public Class UCTabInventoryList
                             csvRows.Add(currentArticle.articleNo & ";" & currentArticle.stock & ";" & currentArticle.totalQuantity & ";" & currentArticle.description.Replace(";", ",") & ";;;")
                         End If
                     Else
-                        strLocationDescriptions = String.Join(", ", currentArticle.stockLocationList.Select(Function(x) x.description))
+                        strLocationDescriptions = String.Join(", ", currentArticle.stockLocationList.Select(Function(x) x.description)).Replace(";", ",")
                         csvRows.Add(currentArticle.articleNo & ";" & currentArticle.stock & ";" & currentArticle.totalQuantity & ";" & currentArticle.description.Replace(";", ",") & ";" & strLocationDescriptions)
                     End If
                 Catch ex As Exception
