@@ -165,7 +165,7 @@ Public Class UCTabStock
             End Try
         Else
             dgOpenRequests.ItemsSource = activeRequests
-            OperationMode = UIMode.Idle
+            If OperationMode = UIMode.Idle Then OperationMode = UIMode.Idle
             If dgRequestHistory.IsVisible AndAlso expRequests.IsVisible AndAlso
                     expRequests.IsExpanded Then refreshRequestHistory()
         End If
@@ -480,10 +480,9 @@ Public Class UCTabStock
             If Not baseRequest.editMode Then
                 baseRequest.BeginEdit(baseRequest)
             End If
-            ' Quantity is validated only when no stock location is set. Empty input counts as "0",
-            ' and parsing uses the thread culture set in the constructor.
+            ' Empty input counts as "0", and parsing uses the thread culture set in the constructor.
+            If String.IsNullOrEmpty(txtQuantity.Text) Then txtQuantity.Text = "0"
             If IsNothing(baseRequest.stockLocation) Then
-                If String.IsNullOrEmpty(txtQuantity.Text) Then txtQuantity.Text = "0"
                 If Not IsNumeric(txtQuantity.Text) Then
                     LogManager.logWarning("Für " & baseRequest.article.articleNo & " muss die Stückzahl als Zahl angegeben werden.", True)
                     txtQuantity.Focus()
@@ -532,7 +531,11 @@ Public Class UCTabStock
                     baseRequest.articleLotNumber.expirationDate = expirationDateFromText.Value
                 End If
             End If
-            baseRequest.correctedQuantity = Decimal.Parse(txtQuantity.Text)
+            If Not Decimal.TryParse(txtQuantity.Text, baseRequest.correctedQuantity) Then
+                LogManager.logWarning("Die Stückzahl ist nicht numerisch.", True)
+                txtQuantity.Focus()
+                Exit Sub
+            End If
             ' On success the request is cleared and the list refreshed. On failure the station
             ' stays in PendingRequest with the entered data kept, so the user can retry.
             If baseRequest.complete() Then
