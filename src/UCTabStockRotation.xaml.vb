@@ -150,18 +150,18 @@ Public Class UCTabStockRotation
             ' yesterday.
             If IsNothing(dpDate.SelectedDate) Then dpDate.SelectedDate = Date.Today
             ' The new date reloads the list through SelectedDateChanged.
-            dpDate.SelectedDate = dpDate.SelectedDate.Value.AddDays(1)
             txtArticleSearch.Text = ""
             txtStockLocationSearch.Text = ""
+            dpDate.SelectedDate = dpDate.SelectedDate.Value.AddDays(1)
         End If
     End Sub
 
     Private Sub goPreviousDay()
         If Not isInit Then
             If IsNothing(dpDate.SelectedDate) Then dpDate.SelectedDate = Date.Today
-            dpDate.SelectedDate = dpDate.SelectedDate.Value.AddDays(-1)
             txtArticleSearch.Text = ""
             txtStockLocationSearch.Text = ""
+            dpDate.SelectedDate = dpDate.SelectedDate.Value.AddDays(-1)
         End If
     End Sub
 
