@@ -165,7 +165,7 @@ Public Class VisualTreeHelpers
     ''' </summary>
     ''' <param name="parentName">x:Name or Name of Parent</param>
     ''' <param name="child">The item whose tree is searched.</param>
-    ''' <returns>The root of the visual tree, if it matches the type parameter; otherwise nothing</returns>
+    ''' <returns>The root of the visual tree, if it matches the type parameter and parentName; otherwise nothing</returns>
     Public Shared Function FindParent(Of T As DependencyObject)(child As DependencyObject, parentName As String) As T
         If child Is Nothing Then Return Nothing
         Dim _parentObject As DependencyObject = VisualTreeHelper.GetParent(child)
@@ -176,7 +176,7 @@ Public Class VisualTreeHelpers
                 Return DirectCast(child, T)
             End If
         ElseIf (Not IsNothing(_parentObject)) Then
-            Return VisualTreeHelpers.FindParent(Of T)(_parentObject)
+            Return VisualTreeHelpers.FindParent(Of T)(_parentObject, parentName)
         End If
         Return Nothing
     End Function
