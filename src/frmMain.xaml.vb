@@ -312,7 +312,7 @@ Public Class frmMain
     Private Sub ConfigInitialized(initializedRootNamespace As String)
         If initializedRootNamespace = [Assembly].GetEntryAssembly.EntryPoint.DeclaringType.Namespace Then
             RemoveHandler BrisaTec.Configs.ConfigManager.configInitialized, AddressOf ConfigInitialized
-            BrisaTecConfig.WiWaConnectionString = BrisaTecConfig.ConnectionString
+            If String.IsNullOrEmpty(BrisaTecConfig.WiWaConnectionString) Then BrisaTecConfig.WiWaConnectionString = BrisaTecConfig.ConnectionString
             config = ConfigManager.getConfig(Reflection.Assembly.GetEntryAssembly.EntryPoint.DeclaringType.Namespace)
             adaptButtons()
             If config.IisDefaultConfig = False Then
@@ -706,6 +706,7 @@ Public Class frmMain
             tabMain.IsSelected = True
             If openModules.ContainsKey(moduleType) OrElse openModules.ContainsKey(sender.Tag) Then
                 openModules.Remove(moduleType)
+                openModules.Remove(sender.Tag)
             End If
             startOrStopDBCheckTimer()
         End If
