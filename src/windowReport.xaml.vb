@@ -49,9 +49,6 @@ Public Class windowReport
             If Not IsNothing(printReport) Then
                 crvPrintViewer.Owner = Me
 
-                Dim WhOwner = New Interop.WindowInteropHelper(Me)
-                WhOwner.Owner = WhOwner.Handle
-
                 crvPrintViewer.ViewerCore.ReportSource = printReport
             End If
         Catch ex As Exception
