@@ -226,12 +226,12 @@ Not text.StartsWith("[") Then
 
     End Sub
     ''' <summary>
-    ''' Off the UI thread this always returns False: the marshalled call's result is discarded.
+    ''' Off the UI thread the check is marshalled to the UI thread; it returns False if that call is interrupted.
     ''' </summary>
     Public Function isAlive() As Boolean
         If Not Dispatcher.CheckAccess Then
             Try
-                Dispatcher.Invoke(New InWrongThreadDelegate(AddressOf isAlive))
+                Return CBool(Dispatcher.Invoke(New Func(Of Boolean)(AddressOf isAlive)))
             Catch ex As System.Threading.ThreadInterruptedException
                 'In this case threads > 1 will result in error (e.g. racing events)
             End Try
