@@ -243,7 +243,7 @@ Partial Public Class DataBaseManager
                     newRowStatus = DataSetToXML(DBDictionary(RootNameSpace).dictionaryOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.dictionary))
                 Else
                     ' add the new rowTables to the DataSet
-                    DBDictionary(RootNameSpace).dictionaryOfflineQueries.Tables.Add(offlineDictionaryQueryTable)
+                    DBDictionary(RootNameSpace).dictionaryOfflineQueries.Merge(offlineDictionaryQueryTable)
                     'save the DataSet on Disk
                     newRowStatus = DataSetToXML(DBDictionary(RootNameSpace).dictionaryOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.dictionary))
                 End If
