@@ -212,8 +212,12 @@ Partial Public Class DataBaseManager
                     sqlTransaction.Commit()
 
                 Catch ex As Exception
-                    If Not IsNothing(sqlTransaction) Then sqlTransaction.Rollback()
                     LogManager.logError(ex, "Fehler beim Schreiben in die Datenbank. ", True, False)
+                    Try
+                        If Not IsNothing(sqlTransaction) Then sqlTransaction.Rollback()
+                    Catch rollbackEx As Exception
+                        LogManager.logError(rollbackEx, "Rollback fehlgeschlagen. ", True, False)
+                    End Try
                 Finally
                     conn.Close()
                 End Try
@@ -304,8 +308,12 @@ Partial Public Class DataBaseManager
                     result.Load(sqlCmd.ExecuteReader)
                     sqlTransaction.Commit()
                 Catch ex As Exception
-                    If Not IsNothing(sqlTransaction) Then sqlTransaction.Rollback()
                     LogManager.logError(ex, "An error occured while executing OleDB Command: " & Environment.NewLine & sqlCommand, True, False)
+                    Try
+                        If Not IsNothing(sqlTransaction) Then sqlTransaction.Rollback()
+                    Catch rollbackEx As Exception
+                        LogManager.logError(rollbackEx, "Rollback fehlgeschlagen. ", True, False)
+                    End Try
                 Finally
                     conn.Close()
                 End Try
