@@ -121,8 +121,7 @@ Partial Public Class Request
             Dim str As String = ""
 
 
-            ' A Nothing articleID is not flagged here, only a negative one.
-            If articleID < 0 Then
+            If Not articleID.HasValue OrElse articleID < 0 Then
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("articleID"))
                 str = str & "ArticleNr. nicht gesetzt" & Environment.NewLine
             End If

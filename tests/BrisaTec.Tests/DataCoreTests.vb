@@ -17,6 +17,12 @@ Public Class DataCoreTests
         Return location
     End Function
 
+    Private Shared Function newOpenRequest() As Request
+        Dim art As New Article(True) With {.articleNo = DatabaseFixture.UniqueName("ART"), .description = "Testartikel", .articleTypeToken = "V", .state = State.getState(State.DefaultStates.None, BrisaTecDB.TAB.Article)}
+        art.Save()
+        Return New Request(True) With {.article = art, .lineID = 1, .state = State.getRequestState(Request.RequestState.Open)}
+    End Function
+
     Private Shared Function readFromDataBase(Of T As BaseClassData)(id As Integer?) As T
         Return ObjectCreationManager.getObjectByID(id, GetType(T), RNS, ObjectCreationManager.LoadSource.SQLDataBaseOnly)
     End Function
@@ -138,7 +144,7 @@ Public Class DataCoreTests
         Assert.False(DirectCast(DataBaseManager.DataBase(RNS), BaseDB).DeleteObject(location))
         Assert.NotNull(readFromDataBase(Of StockLocation)(location.ID))
 
-        Dim request As New Request(True) With {.lineID = 1, .state = State.getRequestState(Request.RequestState.Open)}
+        Dim request As Request = newOpenRequest()
         request.Save()
         Assert.True(request.ID.HasValue)
         Assert.True(request.Delete())
