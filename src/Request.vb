@@ -894,6 +894,8 @@ Partial Public Class Request
                     ' Stock 0 also ends here when the user declined booking from incoming.
                     If stockLocation.stock = 0 Then
                         logError(Nothing, "Kann die Anforderung nicht abschließen, " & stockLocation.translatedDocumentName & " hat keine Menge vorhanden (" & stockLocation.stock & ") ")
+                        If Not IsNothing(articleLotNumber) Then articleLotNumber.CancelEdit(Me)
+                        stockLocation.CancelEdit(Me)
                         CancelEdit(Me)
                         Return False
                     Else
