@@ -234,6 +234,7 @@ Partial Public Class Request
         Set(value As Integer?)
             If Not Equals(_articleLotNumberID, value) Then
                 _articleLotNumberID = value
+                _articleLotNumber = Nothing
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("articleLotNumberID"))
             End If
         End Set
