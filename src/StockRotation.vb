@@ -355,6 +355,7 @@ Public Class StockRotation
         Set(ByVal value As Integer?)
             If Not Object.Equals(_articleLotNumberID, value) Then
                 _articleLotNumberID = value
+                _articleLotNumber = Nothing
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("articleLotNumberID"))
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("articleLotNumber"))
             End If
