@@ -75,9 +75,7 @@
             ' Each failed check raises PropertyChanged for its field so bound views refresh it. An
             ' empty string means valid.
             Dim msg As String = ""
-            ' Only a negative articleID is reported. With Nothing the comparison yields Nothing,
-            ' which If treats as False.
-            If Me.articleID < 0 Then
+            If Not Me.articleID.HasValue OrElse Me.articleID < 0 Then
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("articleID"))
                 msg &= "ArticleNr. nicht gesetzt" & Environment.NewLine
 
@@ -198,6 +196,7 @@
         Set(value As Integer?)
             If Not Object.Equals(_articleLotNumberID, value) Then
                 _articleLotNumberID = value
+                _articleLotNumber = Nothing
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("articleLotNumberID"))
 
             End If
@@ -295,8 +294,8 @@
                     Me.articleLotNumber = sl.articleLotNumber
                 End If
                 LogManager.logDebug(Me.translatedDocumentName & ": selected next stocklocation. " & If(Not IsNothing(sl), " new location is " & sl.description, ""), True, Nothing)
-                Me.Save()
-                Return True
+                If Me.Save() > 0 Then Return True
+                Return False
             Else
                 LogManager.logDebug(Me.translatedDocumentName & ": No other stocklocation available. ", True, Nothing)
 
@@ -731,6 +730,7 @@
                 If Me.Save > 0 Then
                     Return True
                 End If
+                Me.CancelEdit()
             Else
                 Me.CancelEdit()
                 LogManager.logInfo(translatedDocumentName & " ist nicht mehr geöffnet.", True)
