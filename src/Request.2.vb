@@ -30,7 +30,6 @@ Imports RBLicense
 
     Public Sub New(ByVal createNewGuiObject As Boolean)
 
-        _state = New State()
         If createNewGuiObject Then
             Try
                 ' A failure while setting defaults is logged, not thrown, so the object may lack
@@ -43,7 +42,6 @@ Imports RBLicense
     End Sub
 
     Public Sub New()
-        _state = New State()
     End Sub
 
     ''' <summary>
@@ -51,7 +49,6 @@ Imports RBLicense
     ''' </summary>
     Public Sub New(ByVal requestRow As DataRow)
         MyBase.New(requestRow)
-        _state = New State()
 
         Try
             Dim drw As DataRow = requestRow
@@ -222,6 +219,7 @@ Imports RBLicense
         Set(value As Integer?)
             If Not Object.Equals(_articleLotNumberID, value) Then
                 _articleLotNumberID = value
+                _articleLotNumber = Nothing
 
                 OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(articleLotNumberID)))
             End If
@@ -311,8 +309,8 @@ Imports RBLicense
 
                 LogManager.logDebug(Me.translatedDocumentName & ": selected next stocklocation. " & If(Not IsNothing(newLocation), " new location is " & newLocation.description, ""), True, Nothing)
                 ' The new location is persisted immediately, not left for a later save.
-                Me.Save()
-                Return True
+                If Me.Save() > 0 Then Return True
+                Return False
             Else
                 LogManager.logDebug(Me.translatedDocumentName & ": No other stocklocation available. ", True, Nothing)
             End If
@@ -778,6 +776,7 @@ Imports RBLicense
                 If Save() > 0 Then
                     Return True
                 End If
+                If editMode Then CancelEdit(Me)
             Else
                 CancelEdit(Me)
                 LogManager.logInfo(Me.translatedDocumentName & " ist nicht mehr geöffnet.", True, False)
@@ -960,6 +959,8 @@ Imports RBLicense
                     stockLocation.BeginEdit(Me)
                     If stockLocation.stock = 0 Then
                         LogManager.logError(Nothing, "Kann die Anforderung nicht abschließen, " & stockLocation.translatedDocumentName & " hat keine Menge vorhanden (" & stockLocation.stock & ") ", True, False)
+                        If Not IsNothing(articleLotNumber) Then articleLotNumber.CancelEdit(Me)
+                        stockLocation.CancelEdit(Me)
                         CancelEdit(Me)
                         Return False
                     End If
