@@ -64,6 +64,12 @@ Public Class UCTabInventoryList
 
         Me.dgArticleList.ItemsSource = AlraVex.getArticleList(True)
         Me.validateArticleInput()
+        RemoveHandler frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
+        AddHandler frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
+    End Sub
+
+    Private Sub UCInventoryList_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler frmMain.DataChangedEvent, AddressOf handleObjectManagerEvent
     End Sub
 
     Private isInit As Boolean = True
