@@ -261,6 +261,7 @@ Public Class UCTabStockTaking
                 LogManager.logError(Nothing, "Sie haben nicht die Berechtigung, gesperrte Ware zu editieren.", True, False)
             Else
                 txtStockLocationFilter.Text = baseStockLocation.description
+                dgLocationList.SelectedItem = baseStockLocation
                 toggleEditMode(True)
                 baseStockLocation.BeginEdit(baseStockLocation)
                 txtQuantity.Text = baseStockLocation.quantity
