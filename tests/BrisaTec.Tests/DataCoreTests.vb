@@ -151,6 +151,19 @@ Public Class DataCoreTests
         Assert.Null(readFromDataBase(Of Request)(request.ID))
     End Sub
 
+    ''' <summary>
+    ''' A request that another user has deleted meanwhile: deleting it removes no row, so it is not
+    ''' reported as deleted.
+    ''' </summary>
+    <Fact>
+    Public Sub Delete_RowAlreadyRemoved_IsNotReportedAsDeleted()
+        Dim request As Request = newOpenRequest()
+        request.Save()
+        Assert.True(readFromDataBase(Of Request)(request.ID).Delete())
+
+        Assert.False(request.Delete())
+    End Sub
+
     <Fact>
     Public Sub SaveObjects_WritesNewReferencedObjectsAndLinksBothWays()
         Dim state As New State(True) With {.stateText = DatabaseFixture.UniqueName("St"), .stateGroup = "StockLocation"}

@@ -76,4 +76,11 @@ Public Class DatabaseTests
         Assert.Equal("UsersID", requestUser("PK_COLUMN_NAME").ToString())
     End Sub
 
+    ''' <summary>getRowsByFilter without a namespace returns the requested page.</summary>
+    <Fact>
+    Public Sub GetRowsByFilter_WithoutNamespace_ReturnsTheRequestedPage()
+        Assert.True(DataBaseManager.getRowsByFilter("State", "StateGroup = 'Request'").Rows.Count > 2)
+        Assert.Equal(2, DataBaseManager.getRowsByFilter("State", "StateGroup = 'Request'", "", 1, 2).Rows.Count)
+    End Sub
+
 End Class

@@ -197,6 +197,31 @@ Public Class StartTests
     End Sub
 
     ''' <summary>
+    ''' A reload of the system options (the settings' Cancel) gives the module list as stored, also
+    ''' when the list was read before the stored option changed.
+    ''' </summary>
+    <Fact>
+    Public Sub SystemOptions_ModuleListReadBeforeTheStoredOptionChanged_IsReloaded()
+        Dim hadOpenItem As Boolean = SystemOptionsManager.ModulesEnabled.Contains(SystemOptionsManager.DranolorNGModule.OpenItem)
+        Dim storedOption As SysOpt = ObjectCreationManager.getObjectList(GetType(SysOpt), RNS).Cast(Of SysOpt).FirstOrDefault(Function(x) String.Equals(x.description, "ModulesEnabled", StringComparison.CurrentCultureIgnoreCase))
+        If IsNothing(storedOption) Then storedOption = New SysOpt(True) With {.description = "ModulesEnabled"}
+        Dim storedValue As String = storedOption.value
+        Try
+            storedOption.BeginEdit(storedOption)
+            storedOption.value = If(hadOpenItem, "", SystemOptionsManager.DranolorNGModule.OpenItem.ToString)
+            Assert.True(storedOption.Save > 0)
+
+            Assert.True(SystemOptionsManager.reloadSystemOptions())
+            Assert.Equal(Not hadOpenItem, SystemOptionsManager.ModulesEnabled.Contains(SystemOptionsManager.DranolorNGModule.OpenItem))
+        Finally
+            storedOption.BeginEdit(storedOption)
+            storedOption.value = storedValue
+            storedOption.Save()
+            SystemOptionsManager.reloadSystemOptions()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Rights edited in the user list and saved with SaveObjects are the rights ACLManager reports.
     ''' </summary>
     <Fact>

@@ -195,6 +195,36 @@ Public Class StockJobsTests
         Assert.Equal(returned.ID, req.getNextStockLocation().ID)
     End Sub
 
+    ''' <summary>
+    ''' A pallet booked before the article was switched to lot tracking has no lot number; a
+    ''' production return of it does not keep the earliest expiry from being taken.
+    ''' </summary>
+    <Fact>
+    Public Sub NextStockLocation_ProductionReturnWithoutLot_StillTakesEarliestExpiry()
+        Dim art = newArticle(Article.TypeToken.V)
+        bookPallet(art, 10, productionReturn:=True)
+        art.BeginEdit(art)
+        art.articleTypeToken = Article.getTypeToken("Chargen")
+        Assert.True(BaseClassData.SaveObjects(New List(Of BaseClassData) From {art}))
+        Dim earliestExpiry = bookPallet(art, 10, "LB050", New Date(2030, 6, 1), productionReturn:=True)
+        bookPallet(art, 10, "LB060", New Date(2031, 6, 1), productionReturn:=True)
+
+        Dim req As New Request(True) With {.article = art}
+        Assert.Equal(earliestExpiry.ID, req.getNextStockLocation().ID)
+    End Sub
+
+    ''' <summary>A production request needs an article: without one it is not saved.</summary>
+    <Fact>
+    Public Sub ProductionRequest_WithoutArticle_IsNotSaved()
+        Dim req As New Request(True) With {.state = State.getRequestState(Request.RequestState.Open), .lineID = 5}
+        Try
+            Assert.Null(req.Save())
+        Finally
+            ' An open request without an article would disturb getNextStockLocation for every article.
+            If req.ID.HasValue Then req.Delete()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AlraVexLists_ReturnWhatWasSaved()
         ensureCurrentUser()
