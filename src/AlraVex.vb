@@ -155,7 +155,7 @@ Public Class AlraVex
             ' Otherwise all articles load and the inDeletedState filter below removes them.
             If Not (articleStateDeletedID) Is Nothing Then
                 If forceRefresh Then
-                    Dim listUndeleted As List(Of Article) = ObjectCreationManager.getObjectList(GetType(Article), RNS, True, False, True).Cast(Of Article).ToList
+                    ObjectCreationManager.getObjectList(GetType(Article), RNS, True, False, True)
                 End If
 
                 _articleList.AddRange(ObjectCreationManager.getListByFilter("stateID <> " + CStr(articleStateDeletedID), GetType(Article), RNS).Cast(Of Article).ToList)

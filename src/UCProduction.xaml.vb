@@ -4,7 +4,6 @@ Imports System.Windows.Input
 
 Public Class UCProduction
     Private isInit As Boolean = True
-    Dim RNS As String = BrisaTec.Configs.BrisaTecConfig.RootNameSpace
     Public WithEvents dgvOverview As New ObservableCollection(Of BaseClassData)
     Dim allArticlesCount As Integer = 0
 

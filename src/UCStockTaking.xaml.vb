@@ -12,7 +12,6 @@ Public Class UCStockTaking
     ''' ignore events raised during InitializeComponent and the constructor.
     ''' </summary>
     Dim isInit As Boolean = True
-    Dim RNS As String = Configs.BrisaTecConfig.RootNameSpace 'RootNameSpace 
 
 #Region "FormLoading"
     Public Sub New()

@@ -8,7 +8,6 @@ Public Class UCTabGoodsRelease
     Implements IModule
 
     Dim isInit As Boolean = True
-    Dim RNS As String = Configs.BrisaTecConfig.RootNameSpace
 
     Public Sub New()
         Thread.CurrentThread.CurrentCulture = New CultureInfo(Configs.BrisaTecConfig.LanguageCode)

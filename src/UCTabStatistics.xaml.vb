@@ -145,7 +145,6 @@ Public Class UCTabStatistics
     Public Sub HandleRibbonButtonEvent(ByVal sender As Object, e As RoutedEventArgs)
 
         Try
-            Dim ribbonBtn As New System.Windows.Controls.Button
             Dim activeDataGrid As System.Windows.Controls.DataGrid = dgDatabaseView
 
             If dgDatabaseViewProc.IsVisible Then
@@ -1387,10 +1386,6 @@ Public Class UCTabStatistics
                 ' The procedure grid wins when both grids report visible.
                 If dgDatabaseViewProc.IsVisible Then
                     activeDataGrid = dgDatabaseViewProc
-                End If
-
-                If Not IsNothing(activeDataGrid) AndAlso activeDataGrid.IsVisible Then
-                    Dim countAvailableCols As Integer = activeDataGrid.Columns.Count
                 End If
 
             End If

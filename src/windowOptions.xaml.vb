@@ -65,7 +65,7 @@ Public Class windowOptions
                     Next
 
                     For Each space As String In nameSpaceTip
-                        Dim currentConfig = ConfigManager.getConfig(space)
+                        ConfigManager.getConfig(space)
                     Next
 
                     MsgBox("Konfiguration erfolgreich übertragen, bitte starten Sie das Programm neu")

@@ -92,7 +92,6 @@ Partial Public Class DataBaseManager
 
 
         Dim referencedData As New DataSet
-        Dim tabTable As New DataTable
         Dim extraFieldTable As String = tableName & "_Extra"
 
 

@@ -59,7 +59,6 @@ Partial Public Class DataBaseManager
         Dim dbconnectionMine As SqlConnection = New SqlConnection()
         Try
             Dim dbcommandMine As SqlCommand = New SqlCommand
-            Dim dbAdapterMine As SqlDataAdapter = New SqlDataAdapter
             dbconnectionMine.ConnectionString = DBDictionary(RootNameSpace).config.ConnectionString
             dbcommandMine.Connection = dbconnectionMine
 

@@ -51,7 +51,6 @@ Partial Public Class DataBaseManager
 
             Dim connection As New SqlConnection
             Dim sqlCommandObject As New SqlCommand
-            Dim dataadapter As New SqlDataAdapter
             Dim sqlSQLTransaction As SqlTransaction = Nothing
 
             Try
@@ -123,7 +122,6 @@ Partial Public Class DataBaseManager
                     If tmpBulkSize <= 0 Then Exit While
 
                     Dim toDoCmds As List(Of String) = sqlCommands.GetRange(sqlcmdNumber, tmpBulkSize)
-                    Dim oVerwNr As Integer = sqlcmdNumber
 
                     If Not IsNothing(waitScreenProgress) Then
                         waitScreenProgress.updateProgressMinor("Führe Datenbankbefehle aus (jeweils " & bulkSize & " je Transaktion) ..", sqlcmdNumber, sqlCommands.Count)
