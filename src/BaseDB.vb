@@ -107,7 +107,7 @@ Partial Public MustInherit Class BaseDB
 			If IsNothing(delObj) Then Return False
 
 			If Not delObj.canMoveOrDelete Then
-				Throw New Exception("Object of type " & delObj.GetType.Name.ToString & " cannot be deleted (canMoveOrDelete = false).")
+				Throw New Exception("Object of type " & delObj.GetType.Name & " cannot be deleted (canMoveOrDelete = false).")
 			End If
 
 			' With a usable transaction on the same connection string, the command joins it.

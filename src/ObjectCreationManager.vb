@@ -466,7 +466,7 @@ Public Class ObjectCreationManager
             ' input. Answering No returns an empty list.
             If resultTable.Rows.Count > 5000 Then
                 LogManager.logDebug("More than 5000 results for Query:" & query)
-                If MessageBox.Show("Mehr als 5000 Ergebnisse für " & ResultType.Name.ToString() & " gefunden (" & resultTable.Rows.Count & "). Wollen Sie fortfahren? Dies wird vermutlich eine sehr lange Zeit in Anspruch nehmen.", "Fortfahren?", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.No Then
+                If MessageBox.Show("Mehr als 5000 Ergebnisse für " & ResultType.Name & " gefunden (" & resultTable.Rows.Count & "). Wollen Sie fortfahren? Dies wird vermutlich eine sehr lange Zeit in Anspruch nehmen.", "Fortfahren?", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.No Then
                     Return loadedResults
                 End If
             End If

@@ -8,7 +8,7 @@ Public Class StockLocation
 
     Public Overrides ReadOnly Property inDeletedState As Boolean
         Get
-            Dim deletedState As State = State.getState(State.DefaultStates.Deleted, Me.GetType().Name.ToString())
+            Dim deletedState As State = State.getState(State.DefaultStates.Deleted, Me.GetType().Name)
             ' True only when a Deleted state exists for this type's name, both sides carry an ID
             ' and the current state's ID matches it. Reading state here can trigger its lazy load.
             If Not IsNothing(deletedState) AndAlso deletedState.ID.HasValue AndAlso stateID.HasValue AndAlso Not IsNothing(state) AndAlso state.stateID = deletedState.stateID Then

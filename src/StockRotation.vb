@@ -224,7 +224,7 @@ Public Class StockRotation
                     _referencedID = value.ID
                     ' The table name is stored as the class name, for example "StockLocation".
                     ' That is the name the getter later passes to getTypeByTableName.
-                    _referencedTable = value.GetType.Name.ToString
+                    _referencedTable = value.GetType.Name
 
                     OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("referencedID"))
                 End If

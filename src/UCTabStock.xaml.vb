@@ -672,12 +672,12 @@ Public Class UCTabStock
             ' number are taken from it, and the expiry box is locked when a date was found.
             ' Shorter input is treated as a typed lot number.
             If e.Key = Key.Enter AndAlso txtArticleLotNo.Text.Length >= 20 Then
-                Dim date1 = BarcodeHelper.parseExpirationDateFromBarcode(txtArticleLotNo.Text.ToString)
+                Dim date1 = BarcodeHelper.parseExpirationDateFromBarcode(txtArticleLotNo.Text)
                 If Not String.IsNullOrEmpty(date1) Then
                     txtExpirationDate.Text = date1
                     txtExpirationDate.IsEnabled = False
                 End If
-                Dim article = BarcodeHelper.parseArticleLotNoFromBarcode(txtArticleLotNo.Text.ToString)
+                Dim article = BarcodeHelper.parseArticleLotNoFromBarcode(txtArticleLotNo.Text)
                 If Not String.IsNullOrEmpty(article) Then
                     txtArticleLotNo.Text = article
                 End If

@@ -108,9 +108,7 @@ Public Class Users
     End Sub
 
     Public Overloads Overrides Function Save() As Integer?
-        ' The cast selects the base class overload that takes a BaseClassData, rather than calling
-        ' this parameterless override again.
-        Return Save(CType(Me, BaseClassData))
+        Return Save(Me)
     End Function
 
     Public Overrides Sub CreateNewGUIObject(Optional resetAll As Boolean = True)

@@ -135,7 +135,7 @@ Public Class frmMain
                     dataListToPlaceOrChange = AlraVex.getArticleList(False).Cast(Of BaseClassData).ToList
                 Case GetType(ArticleLotNumber)
                 Case Else
-                    LogManager.logDebug("Cannot throw addedorchangedevent for unknown type " & addedOrChangedObject.GetType.Name.ToString, True, Nothing)
+                    LogManager.logDebug("Cannot throw addedorchangedevent for unknown type " & addedOrChangedObject.GetType.Name, True, Nothing)
                     Exit Sub
             End Select
             If Not IsNothing(dataListToPlaceOrChange) Then
