@@ -134,7 +134,7 @@ Public Class AlraVex
             Return _requestStateCancelledID
         End Get
     End Property
-    Public Shared ReadOnly Property requestStateInProgrerssID As Integer?
+    Public Shared ReadOnly Property requestStateInProgressID As Integer?
         Get
             If IsNothing(_requestStateInProgressID) Then
                 _requestStateInProgressID = State.getRequestState(Request.RequestState.InProgress).stateID
@@ -335,7 +335,7 @@ Public Class AlraVex
             Throw New Exception("Der Request-Status 'Offen' existiert nicht in der Datenbank.")
         End If
 
-        Return ObjectCreationManager.getListByFilter("StateID = " + CStr(requestStateInProgrerssID) + " AND CreateTime > '" + CStr(Date.Today.AddDays(-1)) + "'", GetType(Request), RNS).Cast(Of Request).ToList
+        Return ObjectCreationManager.getListByFilter("StateID = " + CStr(requestStateInProgressID) + " AND CreateTime > '" + CStr(Date.Today.AddDays(-1)) + "'", GetType(Request), RNS).Cast(Of Request).ToList
     End Function
 
     Public Shared Function getRequestList() As List(Of Request)

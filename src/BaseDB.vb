@@ -9,7 +9,7 @@ Partial Public MustInherit Class BaseDB
 	''' Shared, so every subscriber receives progress from any DB instance. The event is raised
 	''' only by WriteObjects.
 	''' </summary>
-	Public Shared Event SavedObjectsEvent(obCounter As Integer, maxobjects As Integer) 'introduce ob and obmax to report GUI progress of writing
+	Public Shared Event SavedObjectsEvent(obCounter As Integer, maxobjects As Integer) 'obCounter and maxobjects report GUI progress of writing
 
 	Public Overridable Sub InitializeMe() Implements IDataBase.InitializeMe
 

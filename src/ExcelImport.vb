@@ -264,7 +264,7 @@ skipMessyWaitScreen:
                 ' Only articles not already deleted are candidates for deletion.
                 Dim nonDeletedArticles As List(Of Article) = ArticleList.FindAll(Function(x) Not x.inDeletedState)
 
-                Dim repuprposeDeletedArticlesWithStock As New List(Of Article)
+                Dim notDeletedArticlesWithStock As New List(Of Article)
 
                 For Each artikel As Article In nonDeletedArticles
                     ' An article is kept only if a sheet row matched it by number. If any row
@@ -280,7 +280,7 @@ skipMessyWaitScreen:
                             'Cannot set article to deleted, because still stock is set. Log and cancel edit.
                             LogManager.logDebug(artikel.translatedFullDocumentName & ": Cannot set article to state deleted because there is still stock set. ", True, Nothing)
                             artikel.CancelEdit(artikel)
-                            repuprposeDeletedArticlesWithStock.Add(artikel)
+                            notDeletedArticlesWithStock.Add(artikel)
                         End If
 
                     End If
@@ -301,8 +301,8 @@ skipMessyWaitScreen:
                         SystemOptionsManager.LastArticleImportDate = DateTime.Now
                         SystemOptionsManager.saveSystemOptions()
                         Dim importFinishedMessage As String = "Artikelimport erfolgreich abgeschlossen. " & ArticlesToSave.Count & " Artikel wurden eingelesen:" & Environment.NewLine & " - " & addedArticleCount & " neue Artikel hinzugefügt. " & Environment.NewLine & " - " & updatedArticleCount & " Artikel geupdated. " & Environment.NewLine & " - " & deletedArticleCount & " Artikel gelöscht." & Environment.NewLine
-                        If repuprposeDeletedArticlesWithStock.Count > 0 Then
-                            importFinishedMessage = importFinishedMessage & Environment.NewLine & "Folgende Artikel wurden NICHT gelöscht, weil sie noch Lagerbestand haben: " & Environment.NewLine & String.Join(Environment.NewLine, repuprposeDeletedArticlesWithStock.Select(Function(x) x.translatedFullDocumentName).ToList) & Environment.NewLine
+                        If notDeletedArticlesWithStock.Count > 0 Then
+                            importFinishedMessage = importFinishedMessage & Environment.NewLine & "Folgende Artikel wurden NICHT gelöscht, weil sie noch Lagerbestand haben: " & Environment.NewLine & String.Join(Environment.NewLine, notDeletedArticlesWithStock.Select(Function(x) x.translatedFullDocumentName).ToList) & Environment.NewLine
                         End If
                         importFinishedMessage = importFinishedMessage & "Starten Sie die Lagerverwaltung neu, um die Änderungen zu sehen."
                         LogManager.logDebug(importFinishedMessage, True, Nothing)

@@ -34,13 +34,13 @@ Public Class UCProduction
                     ' selected "12345678" falls through to the exact search below.
                     If CType(dgArticleList.SelectedItem, Article).articleNo <> txtArticleSearch.Text Then
                         'try to find article maually
-                        Dim ArafindArticle As Article = getArticleList.Find(Function(x As Article) x.articleNo = txtArticleSearch.Text)
-                        If IsNothing(ArafindArticle) Then
+                        Dim foundArticle As Article = getArticleList.Find(Function(x As Article) x.articleNo = txtArticleSearch.Text)
+                        If IsNothing(foundArticle) Then
                             logInfo("Artikel-Nr. " & txtArticleSearch.Text & " nicht gefunden!")
                             Return Nothing
                         Else
-                            dgArticleList.SelectedItem = ArafindArticle
-                            Return ArafindArticle
+                            dgArticleList.SelectedItem = foundArticle
+                            Return foundArticle
                         End If
                     Else
                         Return CType(dgArticleList.SelectedItem, Article)

@@ -165,20 +165,20 @@ Public Class UCStockRotation
             End If
 
             Dim searchString As String = txtArticleSearch.Text.Replace("'", "").Replace(";", "").ToLower
-            Dim z_StockRotationList As List(Of StockRotation)
+            Dim stockRotations As List(Of StockRotation)
             ' With an empty search the date decides the list; a name search ignores the date.
             If String.IsNullOrEmpty(searchString) Then
-                z_StockRotationList = AlraVex.getStockRotationList(dpDate.SelectedDate.Value,
+                stockRotations = AlraVex.getStockRotationList(dpDate.SelectedDate.Value,
                                                                                  chkIncoming.IsChecked.Value,
                                                                                  chkOutgoing.IsChecked.Value,
                                                                                  chkStockTaking.IsChecked.Value)
             Else
-                z_StockRotationList = AlraVex.getStockRotationListByArticleNameQuery(searchString,
+                stockRotations = AlraVex.getStockRotationListByArticleNameQuery(searchString,
                                                                                                    chkIncoming.IsChecked.Value,
                                                                                                    chkOutgoing.IsChecked.Value,
                                                                                                    chkStockTaking.IsChecked.Value)
             End If
-            dgRotations.ItemsSource = z_StockRotationList
+            dgRotations.ItemsSource = stockRotations
 
         Catch ex As Exception
 

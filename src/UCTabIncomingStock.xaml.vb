@@ -318,20 +318,20 @@ Public Class UCTabIncomingStock
                             stockRotationEntry.referencedObject = stlStockLocation
 
                             If articleOnStock.isLotNumberArticle Then
-                                Dim alnNr As New ArticleLotNumber
+                                Dim newLotNumber As New ArticleLotNumber
 
-                                alnNr.BeginEdit(articleOnStock)
-                                alnNr.article = stlStockLocation.article
-                                alnNr.lotNumber = txtArticleLotNo.Text.ToUpper
-                                alnNr.incomingStockRotation = stockRotationEntry
+                                newLotNumber.BeginEdit(articleOnStock)
+                                newLotNumber.article = stlStockLocation.article
+                                newLotNumber.lotNumber = txtArticleLotNo.Text.ToUpper
+                                newLotNumber.incomingStockRotation = stockRotationEntry
                                 ' Unreadable dates are blocked before this point, so
                                 ' DateTime.MinValue is stored only when the date field was left
                                 ' empty.
-                                alnNr.expirationDate = If(Me.expirationDateFromText.HasValue,
+                                newLotNumber.expirationDate = If(Me.expirationDateFromText.HasValue,
                                                           Me.expirationDateFromText.Value,
                                                           DateTime.MinValue)
-                                stlStockLocation.articleLotNumber = alnNr
-                                stockRotationEntry.articleLotNumber = alnNr
+                                stlStockLocation.articleLotNumber = newLotNumber
+                                stockRotationEntry.articleLotNumber = newLotNumber
                             End If
 
                             ' The stock movement and the location are saved in one call, and the
@@ -400,23 +400,23 @@ Public Class UCTabIncomingStock
                     Return Nothing
                 End If
                 If IsNumeric(txtExpirationDate.Text) Then
-                    Dim tsdt As Date = Date.MinValue
+                    Dim parsedDate As Date = Date.MinValue
                     ' Six digits are read as month and year, with the day set to the first:
                     ' "062025" gives 1 June 2025. Otherwise the digits are read as day, month,
                     ' year: "31082025" gives 31 August 2025. Shorter or 7-digit input makes
                     ' Substring or the Date constructor throw, and the empty Catch turns that into
                     ' Nothing.
                     If txtExpirationDate.Text.Length = 6 Then
-                        tsdt = New Date(Integer.Parse(txtExpirationDate.Text.Substring(2, 4)),
+                        parsedDate = New Date(Integer.Parse(txtExpirationDate.Text.Substring(2, 4)),
                                             CInt(txtExpirationDate.Text.Substring(0, 2)), 1)
                     Else
-                        tsdt = New Date(Integer.Parse(txtExpirationDate.Text.Substring(4, 4)),
+                        parsedDate = New Date(Integer.Parse(txtExpirationDate.Text.Substring(4, 4)),
                                             CInt(txtExpirationDate.Text.Substring(2, 2)),
                                             CInt(txtExpirationDate.Text.Substring(0, 2)))
                     End If
                     ' Years outside 2011 to 2999 yield no date.
-                    If Not IsNothing(tsdt) AndAlso tsdt.Year > 2010 And tsdt.Year < 3000 Then
-                        Return tsdt
+                    If Not IsNothing(parsedDate) AndAlso parsedDate.Year > 2010 And parsedDate.Year < 3000 Then
+                        Return parsedDate
                     End If
                 End If
             Catch ex As Exception
@@ -455,11 +455,11 @@ Public Class UCTabIncomingStock
     Private Function validateLocationInput() As Boolean
         If isInit Then Return False
         Try
-            Dim lctLocation As StockLocation = selectedStockLocationFromDB
-            If Not IsNothing(lctLocation) Then
+            Dim location As StockLocation = selectedStockLocationFromDB
+            If Not IsNothing(location) Then
                 ' An occupied place shows red and returns False. Unknown text returns True and
                 ' shows orange, because the place will be created on saving.
-                If lctLocation.stock = 0 Then
+                If location.stock = 0 Then
                     Me.lblLocationInfo.Content = ""
                     Return True ' => allow to save stocklocation/stockrotation
                 Else

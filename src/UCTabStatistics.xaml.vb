@@ -643,13 +643,13 @@ Public Class UCTabStatistics
                     If Not IsNothing(controlList) Then
                         Dim nameSet As Boolean = False
                         If controlList.Count > 1 Then
-                            For Each ctrFilerDate As DatePicker In controlList
-                                If String.IsNullOrEmpty(viewFilterRangeAddon) OrElse ctrFilerDate.Name.Contains(viewFilterRangeAddon) Then
-                                    ctrFilerDate.Name = ctrFilerDate.Name + "Procedure"
+                            For Each datePicker As DatePicker In controlList
+                                If String.IsNullOrEmpty(viewFilterRangeAddon) OrElse datePicker.Name.Contains(viewFilterRangeAddon) Then
+                                    datePicker.Name = datePicker.Name + "Procedure"
                                     ' Date parameters get a plain assignment, and the comparison
                                     ' operator of the statistics tag is dropped, because EXEC
                                     ' arguments take only "name = value".
-                                    ctrFilerDate.Tag = Row("PARAMETER_NAME") & " = '{TEXT}'"
+                                    datePicker.Tag = Row("PARAMETER_NAME") & " = '{TEXT}'"
                                     nameSet = True
                                     Exit For
                                 End If
@@ -1405,9 +1405,9 @@ Public Class UCTabStatistics
                 ' cboOrderByColumn1 is bound directly to a Dictionary, which raises no change
                 ' notifications, so the items must be refreshed after each Add.
                 cboOrderByColumn1.Items.Refresh()
-                Dim BExprCbo As BindingExpression = cboOrderByColumn1.GetBindingExpression(ItemsControl.ItemsSourceProperty)
-                If Not IsNothing(BExprCbo) Then
-                    BExprCbo.UpdateTarget()
+                Dim bindingExpression As BindingExpression = cboOrderByColumn1.GetBindingExpression(ItemsControl.ItemsSourceProperty)
+                If Not IsNothing(bindingExpression) Then
+                    bindingExpression.UpdateTarget()
                 End If
             Else
                 Throw New Exception("refreshBinding: cboOrderByColumn1 Property not set")

@@ -158,22 +158,22 @@ Namespace DBs
                             ' dataSetTableName falls back to tableName so that getTable below has
                             ' a name to look up.
                             If String.IsNullOrEmpty(item.dataSetTableName) Then item.dataSetTableName = item.tableName
-                            Dim rtT As Boolean
+                            Dim refreshTable As Boolean
                             ' An unset RefreshTable counts as False.
                             If Not IsNothing(item.RefreshTable) Then
-                                rtT = item.RefreshTable
+                                refreshTable = item.RefreshTable
                             Else
-                                rtT = False
+                                refreshTable = False
                             End If
-                            Dim lDur As Boolean
+                            Dim loadAtStartup As Boolean
                             If Not IsNothing(item.loadDuringStartup) Then
-                                lDur = item.loadDuringStartup
+                                loadAtStartup = item.loadDuringStartup
                             Else
-                                lDur = False
+                                loadAtStartup = False
                             End If
                             ' A table is read if RefreshTable is set, or if loadDuringStartup is
                             ' set and the caller asked for startup tables.
-                            If rtT = True Or (lDur = True And GetLoadDuringStartups) Then
+                            If refreshTable = True Or (loadAtStartup = True And GetLoadDuringStartups) Then
                                 ' The result is not checked for Nothing. A name getTable cannot
                                 ' resolve throws, and the catch returns the still empty retVal.
                                 Dim dbTable As DataTable = DBDictionary(RootNameSpace).getTable(item.dataSetTableName)
@@ -206,21 +206,21 @@ Namespace DBs
                     If Not IsNothing(DBDictionary(RootNameSpace)) AndAlso Not IsNothing(DBDictionary(RootNameSpace).specialQueries) Then
                         For Each item As queryStruct In DBDictionary(RootNameSpace).specialQueries
                             If String.IsNullOrEmpty(item.dataSetTableName) Then item.dataSetTableName = item.tableName
-                            Dim rtT As Boolean
+                            Dim refreshTable As Boolean
                             If Not IsNothing(item.RefreshTable) Then
-                                rtT = item.RefreshTable
+                                refreshTable = item.RefreshTable
                             Else
-                                rtT = False
+                                refreshTable = False
                             End If
-                            Dim lDur As Boolean
+                            Dim loadAtStartup As Boolean
                             If Not IsNothing(item.loadDuringStartup) Then
-                                lDur = item.loadDuringStartup
+                                loadAtStartup = item.loadDuringStartup
                             Else
-                                lDur = False
+                                loadAtStartup = False
                             End If
                             ' Special queries follow the same rules as tables and also pull in
                             ' child tables. The query itself always goes to newSpecList.
-                            If rtT = True Or (lDur = True And GetLoadDuringStartups) Then ' if it's set to refresh the table then add it to the list
+                            If refreshTable = True Or (loadAtStartup = True And GetLoadDuringStartups) Then ' if it's set to refresh the table then add it to the list
                                 Dim dbTable As DataTable = DBDictionary(RootNameSpace).getTable(item.dataSetTableName)
                                 If dbTable.ChildRelations.Count > 0 Then
                                     For Each child As DataRelation In dbTable.ChildRelations
