@@ -76,7 +76,7 @@ Public Class DataCoreTests
 
     ''' <summary>
     ''' A location read from a row keeps an ID-less State until its state is read; saving a change
-    ''' must keep its StateID, else getUnDeletedStockLocation no longer finds it (jobs 17, 24, 30).
+    ''' must keep its StateID, else getUnDeletedStockLocation no longer finds it.
     ''' </summary>
     <Fact>
     Public Sub Save_LocationWhoseStateWasNotRead_KeepsItsStateID()

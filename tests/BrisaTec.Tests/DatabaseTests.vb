@@ -4,7 +4,7 @@ Imports BrisaTec.DBs
 Imports Xunit
 
 ''' <summary>
-''' The database layer on the local stand-in server (issue 4), through DataBaseManager's own calls:
+''' The database layer on the local stand-in server, through DataBaseManager's own calls:
 ''' the online probe, tables loaded with their keys, new IDs, foreign keys and rolled-back writes.
 ''' </summary>
 <Collection("Database")>

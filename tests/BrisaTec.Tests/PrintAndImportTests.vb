@@ -8,8 +8,8 @@ Imports BrisaTec.SelsaRen
 Imports Xunit
 
 ''' <summary>
-''' Printing a statistic (job 39) through the Crystal Reports stand-in, the Excel read of the article
-''' import (job 8) through the OLE DB stand-in, and the licence check.
+''' Printing a statistic through the Crystal Reports stand-in, the Excel read of the article
+''' import through the OLE DB stand-in, and the licence check.
 ''' </summary>
 <Collection("Database")>
 Public Class PrintAndImportTests

@@ -4,7 +4,7 @@ Imports BrisaTec.DBs
 Imports Xunit
 
 ''' <summary>
-''' Statistics tab (jobs 36-39). The tab is a UserControl and cannot be built here, so these tests
+''' Statistics tab. The tab is a UserControl and cannot be built here, so these tests
 ''' send the SQL texts that UCTabStatistics builds (its filter tags filled in as fillPlaceholder
 ''' does) through the DataBaseManager calls it makes, and run the Tokenizer of its print filter.
 ''' </summary>

@@ -4,7 +4,7 @@ Imports BrisaTec.Configs
 Imports Xunit
 
 ''' <summary>
-''' Stock jobs (jobs.md 17-35, 8): goods receipt, production requests, stock taking, goods release,
+''' Stock jobs: goods receipt, production requests, stock taking, goods release,
 ''' the AlraVex lists, lot numbers, article import helpers and the barcode parsers. Jobs whose logic
 ''' sits in a tab's code-behind save the same objects through SaveObjects as the handler does.
 ''' </summary>
@@ -27,7 +27,7 @@ Public Class StockJobsTests
     End Function
 
     ''' <summary>
-    ''' Creates an article as UCTabIncomingStock.checkChosenArticle does (job 18).
+    ''' Creates an article as UCTabIncomingStock.checkChosenArticle does.
     ''' </summary>
     Private Shared Function newArticle(token As Article.TypeToken) As Article
         Dim art As New Article(True) With {
@@ -42,7 +42,7 @@ Public Class StockJobsTests
 
     ''' <summary>
     ''' Books one pallet onto a new, empty location as UCTabIncomingStock.checkChosenStockLocation
-    ''' and saveArticle do (jobs 19 and 17). Returns the location.
+    ''' and saveArticle do. Returns the location.
     ''' </summary>
     Private Shared Function bookPallet(art As Article, quantity As Decimal, Optional lotNumber As String = "LB100",
                                        Optional expiry As Date = Nothing, Optional productionReturn As Boolean = False,
@@ -147,7 +147,7 @@ Public Class StockJobsTests
         Dim location = bookPallet(art, 50, "LB200", New Date(2030, 1, 1))
         Dim lotID = location.articleLotNumberID
 
-        ' Job 21 accept, job 25 give back, job 24 complete.
+        ' Accept, give back, complete.
         Dim req = newRequest(art, location)
         Assert.True(req.acceptRequest())
         Assert.True(fromDB(Of Request)(req.ID).isInProgress)
@@ -174,7 +174,7 @@ Public Class StockJobsTests
         ' A closed request cannot be completed again.
         Assert.False(req.complete())
 
-        ' Job 26: cancel an open request.
+        ' Cancel an open request.
         Dim other = newRequest(art, Nothing)
         Assert.True(other.cancelRequest())
         Assert.True(fromDB(Of Request)(other.ID).isCancelled)
@@ -248,7 +248,7 @@ Public Class StockJobsTests
         Dim location = bookPallet(art, 50, "LB300", New Date(2030, 1, 1))
         Dim lotID = location.articleLotNumberID
 
-        ' Job 30: UCTabStockTaking.btnEditQuantity/btnSaveStockLocation with 45 counted.
+        ' UCTabStockTaking.btnEditQuantity/btnSaveStockLocation with 45 counted.
         location.BeginEdit(location)
         location.quantity = Decimal.Parse("45")
         Assert.True(location.isModified)
@@ -262,7 +262,7 @@ Public Class StockJobsTests
         Assert.Equal(5D, storedCorrection.quantity)
         Assert.Equal(AlraVex.rotationTypeStockTaking.ID, storedCorrection.stateID)
 
-        ' Job 31: UCTabStockTaking.btnClearStock.
+        ' UCTabStockTaking.btnClearStock.
         location.BeginEdit(location)
         Dim clearing = stockTakingRotation(location)
         clearing.amount = -location.stock
@@ -305,7 +305,7 @@ Public Class StockJobsTests
         Dim location = bookPallet(art, 20, palletLocked:=True)
         Assert.Contains(AlraVex.getStockLocationToReleaseList(True), Function(x) x.ID = location.ID)
 
-        ' Job 34: UCTabGoodsRelease.btnRelease_Click.
+        ' UCTabGoodsRelease.btnRelease_Click.
         location.BeginEdit(location)
         location.palletLocked = False
         Assert.True(location.Save > 0)
@@ -322,7 +322,7 @@ Public Class StockJobsTests
         location.state = State.getState(State.DefaultStates.None, "StockLocation")
         Assert.True(location.Save > 0)
 
-        ' Job 32: UCTabStockTaking.toggleDeleteStockLocation, delete and then restore.
+        ' UCTabStockTaking.toggleDeleteStockLocation, delete and then restore.
         location.BeginEdit(location)
         location.state = State.getState(State.DefaultStates.Deleted, location.GetType.Name)
         Assert.True(location.Save > 0)
@@ -359,15 +359,15 @@ Public Class StockJobsTests
 
     <Fact>
     Public Sub Barcodes_ParseArticleLotExpiryAndLocation()
-        ' Job 17 and 27: article number after "FS".
+        ' Article number after "FS".
         Assert.Equal("12345678", BarcodeHelper.parseArticleNoBarcode("FS12345678"))
         Assert.Equal("", BarcodeHelper.parseArticleNoBarcode("12345678"))
-        ' Job 17 and 24: "99", two characters, yyMMdd, "10", then the lot from L on.
+        ' "99", two characters, yyMMdd, "10", then the lot from L on.
         Assert.Equal("15.03.2027", BarcodeHelper.parseExpirationDateFromBarcode("9901270315" & "10" & "LB12345678"))
         Assert.Equal("LB12345678", BarcodeHelper.parseArticleLotNoFromBarcode("9901270315" & "10" & "LB12345678"))
         Assert.Equal("", BarcodeHelper.parseExpirationDateFromBarcode("9901271315" & "10" & "LB12345678"))
         Assert.Equal("", BarcodeHelper.parseArticleLotNoFromBarcode("9901270315" & "10" & "XB12345678"))
-        ' Job 17: location after "XXX".
+        ' Location after "XXX".
         Assert.Equal("0102", BarcodeHelper.parseStockLocationBarcode("XXX0102"))
         Assert.Equal("", BarcodeHelper.parseStockLocationBarcode("A-0102"))
     End Sub
