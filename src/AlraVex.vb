@@ -172,8 +172,8 @@ Public Class AlraVex
     End Function
     Public Shared Function getStockLocationList(Optional forceRefresh As Boolean = False, Optional showDeleted As Boolean = False) As List(Of StockLocation)
         ' A call with showDeleted = True always reloads. It replaces the shared cache with the
-        ' deleted locations.
-        If _locationList.Count = 0 Or forceRefresh Or showDeleted Then
+        ' deleted locations, so a later call that finds deleted locations in the cache reloads too.
+        If _locationList.Count = 0 Or forceRefresh Or showDeleted Or _locationList.Exists(Function(x) x.inDeletedState) Then
             _locationList.Clear()
             _locationList.AddRange(ObjectCreationManager.getObjectList(GetType(StockLocation), RNS, True, False, True).Cast(Of StockLocation).ToList)
             ' Keeps only locations whose deleted flag equals showDeleted, so the list holds either

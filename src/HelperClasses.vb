@@ -761,8 +761,8 @@ Public Class HelperClasses
                                     ' The apostrophe stops a spreadsheet from reading a leading
                                     ' '+' as a formula or a sign.
                                     If cellContent.StartsWith("+") Then cellContent = "'" & cellContent
-                                    If cellContent.Contains(Environment.NewLine) OrElse cellContent.Contains(vbCr) Then
-                                        cellContent = cellContent.Replace(Environment.NewLine, " / ")
+                                    If cellContent.Contains(vbLf) OrElse cellContent.Contains(vbCr) Then
+                                        cellContent = cellContent.Replace(vbCrLf, " / ").Replace(vbCr, " / ").Replace(vbLf, " / ")
                                     End If
                                 End If
                             Catch ex As Exception
@@ -869,7 +869,7 @@ Public Class HelperClasses
         ''' </summary>
         Private Shared Function GetValue(row As DataRow, name As String) As String
             Dim objectValue As Object = row(name)
-            If objectValue = DBNull.Value Then
+            If IsDBNull(objectValue) Then
                 Return Nothing
             Else
                 Return DirectCast(objectValue, String)

@@ -12,7 +12,7 @@ Public Class ObjectCreationManager
     ''' Nothing until LoadObjectByID or LoadObjectList first runs, and members that index it
     ''' directly rely on that having happened.
     ''' </summary>
-    Private Shared RNSObjectDictionary As Dictionary(Of String, Dictionary(Of Type, List(Of BaseClassData)))
+    Private Shared RNSObjectDictionary As New Dictionary(Of String, Dictionary(Of Type, List(Of BaseClassData)))
 #End Region
 
 #Region "Public types/events"

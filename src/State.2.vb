@@ -384,6 +384,7 @@ Partial Public Class State
         Set(value As String)
             If Not Equals(_stateColor, value) Then
                 _stateColor = value
+                _stateColorBrush = Nothing
                 OnPropertyChanged(Me, New PropertyChangedEventArgs(NameOf(stateColor)))
             End If
         End Set

@@ -506,6 +506,7 @@ Public Class State
         Set(ByVal value As String)
             If Not Object.Equals(_stateColor, value) Then
                 _stateColor = value
+                _stateColorBrush = Nothing
                 Me.OnPropertyChanged(Me, New PropertyChangedEventArgs("stateColor"))
             End If
         End Set

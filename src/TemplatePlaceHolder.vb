@@ -9,7 +9,7 @@ Public Structure TemplatePlaceHolder
     Public Shared TITLE As String = "$TITLE$"
     Public Shared SALUTATIONS As String = "$SALUTATIONS$"
     Public Shared TOTAL As String = "$TOTAL$"
-    Public Shared PAYDATE As String = "$ABRECHNUNGSDATUM"
+    Public Shared PAYDATE As String = "$ABRECHNUNGSDATUM$"
     Public Shared PAYDATE_MONTH As String = "$ABRECHNUNGSMONAT$"
     Public Shared PAYDATE_YEAR As String = "$ABRECHNUNGSJAHR$"
     Public Shared DOCUMENTDATE As String = "$DOKUMENTDATUM$"

@@ -622,8 +622,9 @@ Public Class UCTabStatistics
                                     ' name for the parameter name: "Users_Name = '{TEXT}'" for
                                     ' "@Users_Name" becomes "@Users_Name = '{TEXT}'". Without a
                                     ' suffix, the first Replace looks for a literal that the shown
-                                    ' tags do not contain, so it changes nothing.
-                                    ctrlFilter.Tag = ctrlFilter.Tag.Replace(If(String.isnullorempty(viewFilterRangeAddon), "BLA", viewFilterRangeAddon), "").Replace(viewFilterName, Row("PARAMETER_NAME"))
+                                    ' tags do not contain, so it changes nothing. A range tag's >=
+                                    ' or <= becomes =, because EXEC arguments take only "name = value".
+                                    ctrlFilter.Tag = ctrlFilter.Tag.Replace(If(String.isnullorempty(viewFilterRangeAddon), "BLA", viewFilterRangeAddon), "").Replace(viewFilterName, Row("PARAMETER_NAME")).Replace(">=", "=").Replace("<=", "=")
                                     nameSet = True
                                     Exit For
                                 End If
@@ -631,11 +632,11 @@ Public Class UCTabStatistics
                             ' No text box name matched the suffix, so the first text box is used.
                             If Not nameSet AndAlso controlList.Count > 0 Then
                                 controlList.FirstOrDefault().Name = controlList.FirstOrDefault().Name.Replace("View", "ParamProcedure")
-                                controlList.FirstOrDefault().Tag = controlList.FirstOrDefault().Tag.Replace(If(String.IsNullOrEmpty(viewFilterRangeAddon), "BLA", viewFilterRangeAddon), "").Replace(viewFilterName, Row("PARAMETER_NAME"))
+                                controlList.FirstOrDefault().Tag = controlList.FirstOrDefault().Tag.Replace(If(String.IsNullOrEmpty(viewFilterRangeAddon), "BLA", viewFilterRangeAddon), "").Replace(viewFilterName, Row("PARAMETER_NAME")).Replace(">=", "=").Replace("<=", "=")
                             End If
                         ElseIf controlList.Count = 1 Then
                             controlList.FirstOrDefault().Name = controlList.FirstOrDefault().Name.Replace("View", "ParamProcedure")
-                            controlList.FirstOrDefault().Tag = controlList.FirstOrDefault().Tag.Replace(If(String.IsNullOrEmpty(viewFilterRangeAddon), "BLA", viewFilterRangeAddon), "").Replace(viewFilterName, Row("PARAMETER_NAME"))
+                            controlList.FirstOrDefault().Tag = controlList.FirstOrDefault().Tag.Replace(If(String.IsNullOrEmpty(viewFilterRangeAddon), "BLA", viewFilterRangeAddon), "").Replace(viewFilterName, Row("PARAMETER_NAME")).Replace(">=", "=").Replace("<=", "=")
                         End If
                     End If
 
@@ -1449,9 +1450,9 @@ Public Class UCTabStatistics
                                     End If
                                 ElseIf TypeOf filterVisual Is DatePicker Then
                                     If Not String.IsNullOrWhiteSpace(CType(filterVisual, DatePicker).Text) AndAlso Not String.IsNullOrEmpty(CType(filterVisual, DatePicker).Tag) Then
-                                        ' The date is used as the displayed text, not as
-                                        ' SelectedDate.
-                                        filtersToApply.Add(fillPlaceholder(CType(filterVisual, DatePicker).Tag, CType(filterVisual, DatePicker).Text))
+                                        ' The selected date is written in ISO 8601 form, which
+                                        ' SQL Server reads the same under any language setting.
+                                        filtersToApply.Add(fillPlaceholder(CType(filterVisual, DatePicker).Tag, If(CType(filterVisual, DatePicker).SelectedDate.HasValue, CType(filterVisual, DatePicker).SelectedDate.Value.ToString("yyyy-MM-ddTHH:mm:ss.fff"), CType(filterVisual, DatePicker).Text)))
                                     End If
                                 ElseIf TypeOf filterVisual Is ComboBox Then
                                     If Not String.IsNullOrWhiteSpace(CType(filterVisual, ComboBox).Text) AndAlso Not String.IsNullOrEmpty(CType(filterVisual, ComboBox).Tag) Then

@@ -257,7 +257,7 @@ Public Class UCTabStockTaking
             ElseIf baseStockLocation.inDeletedState Then
                 LogManager.logError(Nothing, "Editieren nicht möglich: " & baseStockLocation.translatedDocumentName & " wurde gelöscht.", True, False)
                 Exit Sub
-            ElseIf baseStockLocation.palletLocked AndAlso Not currentUser.goodsReleaseModule Then
+            ElseIf baseStockLocation.palletLocked AndAlso Not If(currentUser?.goodsReleaseModule, False) Then
                 LogManager.logError(Nothing, "Sie haben nicht die Berechtigung, gesperrte Ware zu editieren.", True, False)
             Else
                 txtStockLocationFilter.Text = baseStockLocation.description
@@ -273,7 +273,7 @@ Public Class UCTabStockTaking
         Try
             If IsNothing(baseStockLocation) Then
                 LogManager.logError(Nothing, "Editieren nicht möglich: Kein Lagerort ausgewählt.", True, False)
-            ElseIf baseStockLocation.palletLocked AndAlso Not currentUser.goodsReleaseModule Then
+            ElseIf baseStockLocation.palletLocked AndAlso Not If(currentUser?.goodsReleaseModule, False) Then
                 LogManager.logError(Nothing, "Sie haben nicht die Berechtigung, gesperrte Ware zu editieren.", True, False)
             ElseIf baseStockLocation.stock = 0 And baseStockLocation.quantity = 0 Then
                 Exit Sub

@@ -84,10 +84,11 @@ Partial Public Class DataBaseManager
                             ' Insert or Update or Delete depends Query of the dictionaryRowItem.
                             dbcommandMine.CommandText = itemDictonaryQuery.Item("Query")
                             If dbcommandMine.Connection.State = ConnectionState.Open Then
-                                ' The new ID is read only when the dictionary query affected at
-                                ' least one row. A query that affects no rows leaves the
-                                ' extra-field row's dictionary column unchanged.
-                                If dbcommandMine.ExecuteNonQuery > 0 Then
+                                ' The new ID is read only when an inserting dictionary query
+                                ' affected at least one row. An update, a delete or a query that
+                                ' affects no rows leaves the extra-field row's dictionary column
+                                ' unchanged.
+                                If dbcommandMine.ExecuteNonQuery > 0 AndAlso CStr(itemDictonaryQuery.Item("Query")).TrimStart().StartsWith("INSERT", StringComparison.OrdinalIgnoreCase) Then
                                     'Return last inserted ID from this transaction to Execute the next query.   
                                     dbcommandMine.CommandText = "SELECT @@IDENTITY"
                                     ' SELECT @@IDENTITY returns the last identity value created on

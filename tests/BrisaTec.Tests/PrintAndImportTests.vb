@@ -121,6 +121,19 @@ Public Class PrintAndImportTests
     End Sub
 
     <Fact>
+    Public Sub ConvertTableToCsv_WritesTextAndEmptyCells_WithoutTheIgnoredColumn()
+        Dim table As New DataTable
+        table.Columns.Add("ID", GetType(String))
+        table.Columns.Add("Nr", GetType(String))
+        table.Columns.Add("Text", GetType(String))
+        table.Rows.Add("7", "1", "a, b")
+        table.Rows.Add(DBNull.Value, DBNull.Value, "x")
+
+        Dim nl As String = Environment.NewLine
+        Assert.Equal("Nr,Text" & nl & "1,""a, b""" & nl & ",x" & nl, HelperClasses.CSVHelper.ConvertTableToCsv(table, "id"))
+    End Sub
+
+    <Fact>
     Public Sub GetLicense_WithALicenceKey_GivesNothing_AsActivationRefuses()
         Dim licenseKey As String = SystemOptionsManager.LicenseKey
         Dim decryptionKey As String = BrisaTecConfig.LicenseDecryptionKey

@@ -328,6 +328,9 @@ Public Class StockJobsTests
         Assert.True(location.Save > 0)
         Assert.True(fromDB(Of StockLocation)(location.ID).inDeletedState)
         Assert.Null(AlraVex.getUnDeletedStockLocation(location.ID.Value))
+        ' The list with deleted locations, then a default call: the second shows no deleted one.
+        Assert.Contains(AlraVex.getStockLocationList(False, True), Function(x) x.ID = location.ID)
+        Assert.DoesNotContain(AlraVex.getStockLocationList(), Function(x) x.ID = location.ID)
 
         location.BeginEdit(location)
         location.state = State.getState(State.DefaultStates.None, location.GetType.Name)
