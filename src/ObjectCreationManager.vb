@@ -8,9 +8,8 @@ Public Class ObjectCreationManager
 #Region "Private variables"
 
     ''' <summary>
-    ''' Cache keyed by root namespace, then by object type, holding the loaded objects. It stays
-    ''' Nothing until LoadObjectByID or LoadObjectList first runs, and members that index it
-    ''' directly rely on that having happened.
+    ''' Cache keyed by root namespace, then by object type, holding the loaded objects. It is empty
+    ''' until LoadObjectByID or LoadObjectList first runs.
     ''' </summary>
     Private Shared RNSObjectDictionary As New Dictionary(Of String, Dictionary(Of Type, List(Of BaseClassData)))
 #End Region

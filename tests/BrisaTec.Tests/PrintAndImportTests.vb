@@ -9,7 +9,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Printing a statistic through the Crystal Reports stand-in, the Excel read of the article
-''' import through the OLE DB stand-in, and the licence check.
+''' import through the OLE DB stand-in, the CSV conversion of a table, and the licence check.
 ''' </summary>
 <Collection("Database")>
 Public Class PrintAndImportTests
